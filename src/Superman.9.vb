@@ -1,0 +1,89 @@
+Imports System.Windows.Forms
+Imports GTA
+Imports GTA.Math
+Imports GTA.Native
+Imports GTA.Native.PInvoke
+Imports SHVDN
+Imports Superman_Dot_Net.IniFile
+Imports Superman_Dot_Net.THelper
+
+Partial Public Class Superman
+    Inherits Script
+
+    Partial Private Class d
+        Private mn As Entity
+        Private mo As List(Of Integer)
+        Private mp As Date
+        Public thePed As Ped
+
+        Public Sub tick()
+            If Not THelper.anim_isPlayingPedAnim(thePed, "ragdoll@human", "electrocute", 1) Then
+                ' If the ped cannot take the task now, this is retried on every tick.
+                If THelper.canTaskPlayAnim(thePed) Then THelper.anim_playPedAnim(thePed, "ragdoll@human", "electrocute", 8, THelper.animFlags.normal, False)
+            Else
+                Dim animTime As Double = THelper.anim_getAnimTime(thePed, "ragdoll@human", "electrocute")
+                THelper.anim_setAnimSpeed(thePed, "ragdoll@human", "electrocute", 0.1)
+                ' At speed 0.1, reaching normalized time 0.1 takes ten times longer than at normal
+                ' speed. After that the pose is pinned at 0.1 and speed 0 to hold it stiff.
+                If animTime >= 0.1 Then
+                    THelper.anim_setAnimTime(thePed, "ragdoll@human", "electrocute", 0.1)
+                    THelper.anim_setAnimSpeed(thePed, "ragdoll@human", "electrocute", 0)
+                End If
+            End If
+            ' Fires once the freeze has lasted over 3000 ms since mp. Resetting mp restarts the
+            ' window so the shatter does not repeat on the next tick.
+            If Now.Subtract(mp).TotalMilliseconds > 3000 Then
+                mp = Now
+                destroyPed()
+            End If
+        End Sub
+
+        Private Sub shatterIce()
+            ' All bursts are placed at offsets relative to mn, worked out from the ped's bones.
+            ' Nothing is spawned when mn is gone.
+            If THelper.Exists(mn) Then
+                THelper.ptfx_triggerOnEntity(mn, "ent_ray_pro_tree_crash_snow", "des_pro_tree_crash", mn.GetOffsetFromWorldCoords(thePed.GetBoneCoord(Bone.SKEL_Head)), Vector3.Zero, 0.2)
+                THelper.ptfx_triggerOnEntity(mn, "ent_dst_snow_tombs", "core", mn.GetOffsetFromWorldCoords(thePed.GetBoneCoord(Bone.SKEL_Head)), Vector3.Zero, 0.5)
+                THelper.ptfx_triggerOnEntity(mn, "ent_ray_pro_tree_crash_snow", "des_pro_tree_crash", mn.GetOffsetFromWorldCoords(thePed.GetBoneCoord(Bone.SKEL_L_UpperArm)), Vector3.Zero, 0.2)
+                THelper.ptfx_triggerOnEntity(mn, "ent_ray_pro_tree_crash_snow", "des_pro_tree_crash", mn.GetOffsetFromWorldCoords(thePed.GetBoneCoord(Bone.SKEL_R_UpperArm)), Vector3.Zero, 0.2)
+                THelper.ptfx_triggerOnEntity(mn, "ent_ray_pro_tree_crash_snow", "des_pro_tree_crash", mn.GetOffsetFromWorldCoords(thePed.GetBoneCoord(Bone.SKEL_Spine0)), Vector3.Zero, 0.35)
+                THelper.ptfx_triggerOnEntity(mn, "ent_dst_snow_tombs", "core", mn.GetOffsetFromWorldCoords(thePed.GetBoneCoord(Bone.SKEL_Spine0)), Vector3.Zero, 0.5)
+                THelper.ptfx_triggerOnEntity(mn, "ent_ray_pro_tree_crash_snow", "des_pro_tree_crash", mn.GetOffsetFromWorldCoords(thePed.GetBoneCoord(Bone.SKEL_L_Thigh)), Vector3.Zero, 0.2)
+                THelper.ptfx_triggerOnEntity(mn, "ent_ray_pro_tree_crash_snow", "des_pro_tree_crash", mn.GetOffsetFromWorldCoords(thePed.GetBoneCoord(Bone.SKEL_R_Thigh)), Vector3.Zero, 0.2)
+                THelper.ptfx_triggerOnEntity(mn, "ent_ray_pro_tree_crash_snow", "des_pro_tree_crash", mn.GetOffsetFromWorldCoords(thePed.GetBoneCoord(Bone.SKEL_L_Calf)), Vector3.Zero, 0.2)
+                THelper.ptfx_triggerOnEntity(mn, "ent_ray_pro_tree_crash_snow", "des_pro_tree_crash", mn.GetOffsetFromWorldCoords(thePed.GetBoneCoord(Bone.SKEL_R_Calf)), Vector3.Zero, 0.2)
+                ' Glass bursts go half a unit below and 0.85 above the ped, rotated -90 and +90,
+                ' so they face opposite ways.
+                THelper.ptfx_triggerOnEntity(mn, "ent_ray_train_glass", "des_train_crash", mn.GetOffsetFromWorldCoords(thePed.GetOffsetInWorldCoords(Vector3.RelativeBottom * 0.5F)), New Vector3(-90.0F, 0.0F, 0.0F), 0.8)
+                THelper.ptfx_setAlpha(-1, 10)
+                THelper.ptfx_triggerOnEntity(mn, "ent_ray_train_glass", "des_train_crash", mn.GetOffsetFromWorldCoords(thePed.GetOffsetInWorldCoords(Vector3.RelativeTop * 0.85F)), New Vector3(90.0F, 0.0F, 0.0F), 0.8)
+                THelper.ptfx_setAlpha(-1, 10)
+                THelper.ptfx_triggerOnEntity(mn, "glass_smash", "core", mn.GetOffsetFromWorldCoords(thePed.Position), New Vector3(0.0F, 0.0F, 0.0F), 0.005)
+            End If
+        End Sub
+
+        Public Sub destroyPed()
+            thePed.BlockPermanentEvents = False
+            shatterIce()
+            ' Entries of -1 are skipped. Clearing afterwards keeps handles from being stopped
+            ' twice.
+            For Each fxHandle As Integer In mo
+                If fxHandle <> -1 Then THelper.ptfx_stop(fxHandle)
+            Next
+            mo.Clear()
+            ' Random.Next(1, 4) excludes the upper bound, so this picks freeze_break_1, 2 or 3.
+            THelper.play3DSound(Superman.dh & "freeze_break_" & CStr(Superman.di.Next(1, 4)) & ".mp3", thePed.Position, False, 0.5, 150)
+            THelper.anim_stopPedAnim(thePed, "ragdoll@human", "electrocute", 2)
+            ' Only the player's character is killed, and every other ped is deleted.
+            If thePed.Handle <> Game.Player.Character.Handle Then
+                thePed.Delete()
+            Else
+                thePed.Kill()
+            End If
+            thePed = Nothing
+        End Sub
+
+    End Class
+
+
+End Class
