@@ -12,7 +12,6 @@ Imports GTA.UI
 Partial Public Class Superman
     Inherits Script
 
-    Private Shared rng As Random
 
     Private bForce As Boolean
     Private bRunCamTick As Boolean
@@ -23,8 +22,8 @@ Partial Public Class Superman
     Private bPressOne As Boolean
     Private bPauseAction As Boolean
 
-    Private su As PlayerAbility
-    Private Shared lastToggleAbility As Date
+    Private su As a
+    Private Shared eb As Date
 
     Private npcs As List(Of Ped)
     Private nonConsciousNpcs As List(Of Ped)
@@ -37,8 +36,6 @@ Partial Public Class Superman
     '############### Suit ################
     Private suit As TSuit
     Private Shared soundsPath As String
-    Private Shared handlerTick As Short
-    Private Shared abilities As List(Of PlayerAbility)
 
 
     Private Sub mainTick()
@@ -76,9 +73,9 @@ Partial Public Class Superman
                 handleFriendAI()
                 bController = usingController()
                 bMelee = Game.Player.Character.Weapons.Current.Hash = WeaponHash.Unarmed
-                ' The flight camera keeps running for 100 ms after lastToggleAbility, except in
+                ' The flight camera keeps running for 100 ms after eb, except in
                 ' follow-cam view mode 4.
-                If (su.bFlying OrElse Now.Subtract(lastToggleAbility).TotalMilliseconds < 100) AndAlso Native.Function.Call(Of Integer)(Hash.GET_FOLLOW_PED_CAM_VIEW_MODE) <> 4 Then
+                If (su.bFlying OrElse Now.Subtract(eb).TotalMilliseconds < 100) AndAlso Native.Function.Call(Of Integer)(Hash.GET_FOLLOW_PED_CAM_VIEW_MODE) <> 4 Then
                     camTick(Game.Player.Character, 1.0)
                 ElseIf (Not su.groundSmashAttack.flightAttack2 OrElse Not su.groundSmashAttack.performingMeleeAttack()) AndAlso Not su.attackInProgress() Then
                     deactivateCam()
@@ -139,7 +136,7 @@ Partial Public Class Superman
                     ' before the melee check each tick. So a 0.2 scale set below lasts until the
                     ' next tick unless the slow-motion block sets it again.
                     If keepLaseAttack() Then
-                        su.attack(targEnt, PlayerAbility.TAttackMode.laser)
+                        su.attack(targEnt, a.TAttackMode.laser)
                         If bChargingAttack Then
                             bChargingAttack = False
                             Game.TimeScale = 1.0F
@@ -153,7 +150,7 @@ Partial Public Class Superman
                         End If
                     End If
                     If meleeAttack() Then
-                        su.attack(targEnt, PlayerAbility.TAttackMode.melee)
+                        su.attack(targEnt, a.TAttackMode.melee)
                         If su.keepChargingMeleeAttack() Then
                             Game.TimeScale = 0.2
                             bChargingAttack = True
@@ -218,11 +215,11 @@ Partial Public Class Superman
                 If changeAttackMode() Then
                     su.attackMode += 1
 
-                    If su.attackMode = PlayerAbility.TAttackMode.melee Then
+                    If su.attackMode = a.TAttackMode.melee Then
                         su.attackMode += 1
                     End If
                     If su.attackMode > 5 Then
-                        su.attackMode = PlayerAbility.TAttackMode.wind
+                        su.attackMode = a.TAttackMode.wind
                     End If
                     su.lastAttackMode = su.attackMode
                     UI.ShowSubtitle("Special Attack mode: " & attackModeToString(su.attackMode))
@@ -232,7 +229,7 @@ Partial Public Class Superman
                 ' toggle vision mode
 
                 If changeVisionMode() Then
-                    su.toogleVisionMode(PlayerAbility.TVisionMode.normal)
+                    su.toogleVisionMode(a.TVisionMode.normal)
 
                 End If
 
@@ -337,12 +334,12 @@ Partial Public Class Superman
         Native.Function.Call(Hash.DISABLE_PED_PAIN_AUDIO, p, False)
 
         ' Even odds between the two pain sounds.
-        If rng.NextDouble() < 0.5 Then
+        If rndGen.NextDouble() < 0.5 Then
             playPainSound(p, TPainType.pain_punch_3)
         Else
             playPainSound(p, TPainType.pain_punch_1)
         End If
-        damagePed(p, damage, 1)
+        Native.Function.Call(Hash.APPLY_DAMAGE_TO_PED, p, damage, True)
         If bEfx Then
             ptfx_triggerOnPedBone(p, 31086, "ent_brk_blood", "core", New Vector3(0, 0.15, 0), New Vector3(-45, 0, 0), 1.0, 1.0)
         End If
@@ -411,7 +408,7 @@ Partial Public Class Superman
                         ' The first three cops always join npcs, later ones with a 20% chance.
                         ' Losers go to nonConsciousNpcs, and because both lists are excluded above
                         ' they are never rolled again.
-                        If rng.NextDouble() < 0.2 OrElse npcs.Count < 3 Then
+                        If rndGen.NextDouble() < 0.2 OrElse npcs.Count < 3 Then
                             npcs.Add(n)
                         Else
                             nonConsciousNpcs.Add(n)
@@ -427,7 +424,7 @@ Partial Public Class Superman
             updateHumanCops()
         End If
 
-        ' Only cops in npcs are armed, and only once they are already shooting. A ShootObj is
+        ' Only cops in npcs are armed, and only once they are already shooting. A ᙅ shot is
         ' created only when the current weapon is a railgun with ammo left; otherwise the railgun
         ' is given first.
         For Each guy As Ped In npcs
@@ -436,7 +433,7 @@ Partial Public Class Superman
                     If guy.IsShooting Then
                         If guy.Weapons.Current.Hash = WeaponHash.Railgun AndAlso guy.Weapons.Current.Ammo <> 0 Then
                             guy.Weapons.Give(WeaponHash.Railgun, 1000, True, True)
-                            Dim shoot As ShootObj = New ShootObj(guy)
+                            Dim shoot As ᙅ = New ᙅ(guy)
                         Else
                             guy.Weapons.Give(WeaponHash.Railgun, 1000, True, True)
                         End If
@@ -652,16 +649,16 @@ Partial Public Class Superman
     End Sub
 
 
-    Private Function attackModeToString(mod1 As PlayerAbility.TAttackMode) As String
-        If mod1 = PlayerAbility.TAttackMode.laser Then
+    Private Function attackModeToString(mod1 As a.TAttackMode) As String
+        If mod1 = a.TAttackMode.laser Then
             Return "Heat vision"
-        ElseIf mod1 = PlayerAbility.TAttackMode.laserBlast Then
+        ElseIf mod1 = a.TAttackMode.laserBlast Then
             Return "Heat vision blast"
-        ElseIf mod1 = PlayerAbility.TAttackMode.melee Then
+        ElseIf mod1 = a.TAttackMode.melee Then
             Return "Melee attacks"
-        ElseIf mod1 = PlayerAbility.TAttackMode.wind Then
+        ElseIf mod1 = a.TAttackMode.wind Then
             Return "Wind blow"
-        ElseIf mod1 = PlayerAbility.TAttackMode.freeze Then
+        ElseIf mod1 = a.TAttackMode.freeze Then
             Return "Freeze wind"
         End If
         Return "None"
@@ -727,14 +724,14 @@ Partial Public Class Superman
             End If
             suit = st
             suit.equip(Game.Player.Character, False, True, True)
-            su = New PlayerAbility(Game.Player.Character, suit)
-            abilities.Add(su)
+            su = New a(Game.Player.Character, suit)
+            listSuper.Add(su)
             Dim sound As THelper.T3DSoundPlayer = play3DSound(soundsPath & "flightCharge.mp3", Game.Player.Character, False, 0.1, 150.0)
             Wait(10)
             sound.stopPlay()
         Else
-            ' The ability is unregistered before removal, so isEnemyOrKiller no longer sees it.
-            abilities.Remove(su)
+            ' The ability is unregistered before removal, so gd no longer sees it.
+            listSuper.Remove(su)
             su.remove(False)
             su = Nothing
             suit.removeSuitParts(True, True)
@@ -757,8 +754,8 @@ Partial Public Class Superman
     ''' <summary>
     ''' Matches by handle against every registered ability's user.
     ''' </summary>
-    Private Shared Function isEnemyOrKiller(p As Ped) As Boolean
-        For Each ability As PlayerAbility In abilities
+    Private Shared Function gd(p As Ped) As Boolean
+        For Each ability As a In listSuper
             If (ability.bEnemy OrElse ability.bKiller) AndAlso Exists(ability.user) AndAlso ability.user.Handle = p.Handle Then
                 Return True
             End If

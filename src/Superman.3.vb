@@ -4,8 +4,7 @@ Imports GTA.Native
 
 Partial Public Class Superman
     Inherits Script
-    Private Shared dr As Boolean
-    Private Shared er As List(Of Superman.a), es As Prop, et As Model
+    Private Shared es As Prop, et As Model
 
 
 #Region "FLASH enemies"
@@ -200,14 +199,14 @@ Partial Public Class Superman
         Private gw As List(Of Integer) = New List(Of Integer)
         Public AI_Target As Entity = Nothing, AI_TempTarget As Entity = Nothing, AI_VIP As Entity = Nothing
 
-        Private CBAA1, gx As Vector3
-        Private gy As Date
+        Private AI_Target_Pos, followOldPos As Vector3
+        Private LastDamageAskUser As Date
         ''' <summary>
         ''' Used as both max and current health in the constructor.
         ''' </summary>
         Private gz As Short = 5000
-        Private ha As Date
-        Private hb As Boolean = False
+        Private timerStartDriving As Date
+        Private bWantedExpiration As Boolean = False
 
 
         Public visionMode As TVisionMode = TVisionMode.normal
@@ -217,7 +216,7 @@ Partial Public Class Superman
         Private Shared BBAAA As List(Of ᙃ) = New List(Of ᙃ)
 
         ' ATTACK VARS
-        Private hc As List(Of Entity) = New List(Of Entity)
+        Private loadedEntities As List(Of Entity) = New List(Of Entity)
         Private hd As List(Of Entity) = New List(Of Entity)
         Public attackMode As TAttackMode = TAttackMode.laser, lastAttackMode As TAttackMode = TAttackMode.laser
         Public liftedEntity As Entity = Nothing, liftEntityStep As Short = 0
@@ -225,14 +224,14 @@ Partial Public Class Superman
         Public grabbedPed As Ped = Nothing, grabPedStep As Short = 0, grabPedEntAux As Vehicle = Nothing
         Private hg As String = "ladders", BCAAA As String = "slide_get_off_bottom"
         Public thrownEntStep As Short = 0
-        Private CCAA1 As Date, hh As Vector3
-        Private hi As Date
-        Private hj As Integer = -1
-        Private hk As Ped = Nothing
-        Private hl As Date
-        Private hm As List(Of Entity) = New List(Of Entity)
-        Private hn As Entity = Nothing
-        Private ho As Date
+        Private thrownEntTime As Date, throwDir As Vector3
+        Private throwHoldStart As Date
+        Private throwSoundId As Integer = -1
+        Private flungPed As Ped = Nothing
+        Private flungPedTime As Date
+        Private flungPedHits As List(Of Entity) = New List(Of Entity)
+        Private AI_StuckVehicle As Entity = Nothing
+        Private AI_StuckTimer As Date
 
         Private hp As List(Of Integer) = New List(Of Integer)
         Private hq As Date
@@ -258,34 +257,37 @@ Partial Public Class Superman
         Private io As List(Of Integer) = New List(Of Integer)
         Private ip As Date, iq As T3DSoundPlayer = Nothing
         Private it As List(Of Integer) = New List(Of Integer)
-        Private iu As Date
-        Private iv As List(Of Vector3) = New List(Of Vector3)
-        Private iw As List(Of Integer) = New List(Of Integer)
-        Private ix As List(Of ᙄ) = New List(Of ᙄ)
+        Private timerAttackSwitch As Date
+        Private mpFistTargets As List(Of Vector3) = New List(Of Vector3)
+        Private vehHits As List(Of Integer) = New List(Of Integer)
+        Private vehHitData As List(Of vehHitDataStruct) = New List(Of vehHitDataStruct)
         Public moveDir As Vector3, timerSprinting As Date
-        Private iy As Boolean = False, BGAAA As Boolean = False
-        Private CGAA1 As Double = 20, iz As Double = 20
-        Private ja As Double = 200
+        Private iy As Boolean = False, bSprintBoostActive As Boolean = False
+        Private animSpeed As Double = 20, minSpeed As Double = 20
+        Private maxSpeed As Double = 200
+        ''' <summary>
+        ''' -1 means the boost is off, 0 is the base boost, and 1 to 3 are the speed stages.
+        ''' </summary>
         Public sprintStep As Short = -1
-        Private jb As Double = 4
-        Private jc As List(Of Integer) = New List(Of Integer)
-        Private jd As Date, je As Boolean = False
-        Private jf As Date, jg As Double = 0.0
+        Private currentBoostSpeed As Double = 4
+        Private listTrail As List(Of Integer) = New List(Of Integer)
+        Private timerEndSpeedBoost As Date, bTrailsEnding As Boolean = False
+        Private timerSpawedDebris As Date, currentRotMod As Double = 0.0
 
 
         ' SUPERMAN FLAGS
-        Private jh As Boolean = False, ji As Boolean = True
+        Private bSpecialIdle As Boolean = False, bFlightChargeStart As Boolean = True
 
 
         ' FLIGHT VARS
-        Private BHAAA As Date, CHAA1 As Integer = -1, jj As T3DSoundPlayer = Nothing
+        Private flightChargeTime As Date, extraVehicleToThrowFx As Integer = -1, flightChargeSound As T3DSoundPlayer = Nothing
         Public flightChargeAmount As Double = 0.0
         Private jk As Boolean = False
         Public bChargingSupersonic As Boolean = False
-        Private jl As Short = 0
+        Private flightChargeSupersonicStep As Short = 0
         Public bCancelNextChargeSupersonic As Boolean = False
-        Private jm As Boolean = False, jn As Boolean = False, jo As Double = 0.0, jp As Short = 1, jq As Double = 0.0, jr As Short = 1, js As Double = 0.00025
-        Private BA0AA As Double = 0.0, CA0A1 As Double = 0.0
+        Private bIgnoreNextToggle As Boolean = False, bCancelNextLoopAnimationCheck As Boolean = False, standLegTimeCoef As Double = 0.0, standLegTimeStep As Short = 1, standLegTimeTempCoef As Double = 0.0, standLegSpeedStep As Short = 1, standLegSpeedCoef As Double = 0.00025
+        Private airFistTimeCoef As Double = 0.0, CA0A1 As Double = 0.0
         Public flightRotExtra As Vector3
         Public flightVel As Vector3
         Public flightTempVel As Vector3
@@ -295,8 +297,8 @@ Partial Public Class Superman
         Public flightCoef As Double = 0.0
         Public timerMovingLeft As Date
         Public timerMovingRight As Date
-        Private jt As Short = 0, ju As Short = 0, jv As Double, jw As Short = 200, jx As Boolean = False, jy As Short = 80
-        Private jz As Date, ka As Boolean = False, kb As Double = 1.1
+        Private jt As Short = 0, flightPrevStep As Short = 0, jv As Double, jw As Short = 200, jx As Boolean = False, jy As Short = 80
+        Private jz As Date, bSupersonicFx As Boolean = False, supersonicMaxSpeedCoef As Double = 1.1
 
         ' PTFX VARS
         Private kc As List(Of Integer) = New List(Of Integer), B00AA As List(Of Integer) = New List(Of Integer)
@@ -387,7 +389,7 @@ Partial Public Class Superman
 
         Public Sub remove(ByVal bDeleteUser As Boolean)
             If Exists(user) Then
-                ls(False)
+                land(False)
                 resetPedMovementClipset(user, 1)
                 If blipExists(user.CurrentBlip) Then user.CurrentBlip.Remove()
                 ' The player's ped is never deleted or released, and user stays set. Other peds
@@ -399,7 +401,7 @@ Partial Public Class Superman
             End If
             ' Cleanup of the other helpers runs even when the ped no longer exists.
             lz()
-            lq()
+            stopPtfxVehThrowFx()
             If Exists(gn) Then gn.Delete()
             If Exists(go) Then go.Delete()
         End Sub

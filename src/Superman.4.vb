@@ -7,66 +7,17 @@ Imports GTA.Math
 Partial Public Class Superman
     Inherits Script
 
-    Partial Private Class TSuperPed
-        Public user As Ped
-        Public bPlayer As Boolean
-
-        '=======================================
-        'THROWING ENTITIES LIKE LIGHT POSTS ETC.
-        '=======================================
-        Private throwTarget As Entity        '=== target aimed by the player
-        Public liftedEntity As Entity   '=== an entity that is lifted, either a prop or ped
-        Public liftEntityStep As Short
-        Public grabbedPed As Ped
-        Private liftAnimDict As String
-        Private liftAnimName As String
-        Public thrownEntStep As Short
-
-        'THROWING ENTITIES AT OTHER ENTITIES
-        Private thrownEntTime As DateTime
-        Private throwDir As Vector3
-        Private throwHoldStart As DateTime
-        Private throwSoundId As Integer
-
-        'THROWN PED DAMAGE
-        Private flungPed As Ped
-        Private flungPedTime As DateTime
-        ''' <summary>
-        ''' Entities already struck by the current flung ped.
-        ''' </summary>
-        Private flungPedHits As List(Of Entity)
-
-        'LAST DROPPED ENTITY
-        Private droppedEntity As Entity
-        Private droppedEntityTime As DateTime
-
-        Public attackDir As Vector3
-
-        'particle effects started on the bones
-        Private ptfxHandles As List(Of Integer)
-
-        Private ragdollBlockTime As DateTime
-
+    Partial Private Class a
         '=======================================
         'SUPERMAN MELEE STUFF
         '=======================================
-        Public currentMeleeAttack As TMelee
-        Public groundSmashAttack As TMelee
 
         'going into the sky
         Private skyLaunchStep As Short
         'melee circle attack
         Private bCircleAttack As Boolean
-        'flying by the player
-        Public bFlying As Boolean
         Private bPreparingAttack As Boolean
-        'Charging the supersonic attack
-        Public bChargingSupersonic As Boolean
         Private bEntityDropped As Boolean
-
-        Private flightSpeed As Double
-
-        Private maxGroundAttackSpeed As Short
 
         ''' <summary>
         ''' Called per frame. thrownEntStep 0 means idle; 1 start anim, 2 wind-up, 3 hold, 4
@@ -141,8 +92,8 @@ Partial Public Class Superman
                     ' A grabbed ped takes priority over a lifted entity as the thing thrown.
                     If (Exists(grabbedPed)) Then ENTToMove = grabbedPed
 
-                    If (Exists(throwTarget)) Then
-                        throwDir = Vector3.Normalize(throwTarget.Position - ENTToMove.GetOffsetInWorldCoords(Vector3.Zero))
+                    If (Exists(he)) Then
+                        throwDir = Vector3.Normalize(he.Position - ENTToMove.GetOffsetInWorldCoords(Vector3.Zero))
                     Else
                         throwDir = attackDir
                     End If
@@ -176,9 +127,9 @@ Partial Public Class Superman
                             anim_setAnimSpeed(user, "weapons@first_person@aim_rng@generic@projectile@thermal_charge@thermal_charge_str", "throw_m_fb_forward", 1.2)
                         End If
                     ElseIf (thrownEntStep = 3) Then
-                        ' The wind-up is held 200 ms × getAttackSpeedMult(). During it peds sway
+                        ' The wind-up is held 200 ms × kv(). During it peds sway
                         ' at speed 0.25, while props keep it frozen.
-                        If ((Now.Subtract(throwHoldStart)).TotalMilliseconds > (200 * getAttackSpeedMult())) Then
+                        If ((Now.Subtract(throwHoldStart)).TotalMilliseconds > (200 * kv())) Then
                             thrownEntStep = 4
                             anim_setAnimSpeed(user, "weapons@first_person@aim_rng@generic@projectile@thermal_charge@thermal_charge_str", "throw_m_fb_forward", 1.2)
                         Else
@@ -197,9 +148,9 @@ Partial Public Class Superman
                                     ' Thrown ped damage is the greater of 50 and 5% of MaxHealth,
                                     ' e.g. 2000 gives 100 and 200 gives 50. The player with
                                     ' MaxHealth under 300 takes half, so 25.
-                                    Superman.damagePed(CType(ENTToMove, Ped), CType(Math.Max(50, ENTToMove.MaxHealth * 0.05) * 0.5, Integer), True, Nothing)
+                                    Superman.damagePed(CType(ENTToMove, Ped), CType(System.Math.Max(50, ENTToMove.MaxHealth * 0.05) * 0.5, Integer), True, Nothing)
                                 Else
-                                    Superman.damagePed(CType(ENTToMove, Ped), CType(Math.Max(50, ENTToMove.MaxHealth * 0.05), Integer), True, Nothing)
+                                    Superman.damagePed(CType(ENTToMove, Ped), CType(System.Math.Max(50, ENTToMove.MaxHealth * 0.05), Integer), True, Nothing)
                                 End If
                             Else
                                 playSoundFromEntity(-1, "CAR_DROP_WRAP", ENTToMove, "")
@@ -213,9 +164,9 @@ Partial Public Class Superman
                                 If (Not (Superman.bNoCamShake)) Then
                                     shakePlayerCam(2, 0.1)
                                 End If
-                                ' The blast is blamed on playerAttacker() for the player and on
+                                ' The blast is blamed on BAAAA() for the player and on
                                 ' the user otherwise.
-                                addExplosion((user.Position + Vector3.WorldDown * 2), TExplosionType.Boat, 0.005, 0, False, False, playerAttacker())
+                                addExplosion((user.Position + Vector3.WorldDown * 2), TExplosionType.Boat, 0.005, 0, False, False, BAAAA())
                             Else
                                 addExplosion((user.Position + Vector3.WorldDown * 2), TExplosionType.Boat, 0.005, 0.5, False, False, user)
                             End If
@@ -234,7 +185,7 @@ Partial Public Class Superman
                         Dim animTime As Double = anim_getAnimTime(user, "weapons@first_person@aim_rng@generic@projectile@thermal_charge@thermal_charge_str", "throw_m_fb_forward")
                         ' The animation slows to 0.5 only inside 0.2879–0.2951 of its time; step 6
                         ' widens this to ±0.01.
-                        If (Math.Abs(animTime - 0.2915) < 0.0036) Then
+                        If (System.Math.Abs(animTime - 0.2915) < 0.0036) Then
                             anim_setAnimSpeed(user, "weapons@first_person@aim_rng@generic@projectile@thermal_charge@thermal_charge_str", "throw_m_fb_forward", 0.5)
                         Else
                             anim_setAnimSpeed(user, "weapons@first_person@aim_rng@generic@projectile@thermal_charge@thermal_charge_str", "throw_m_fb_forward", 1.2)
@@ -254,8 +205,8 @@ Partial Public Class Superman
                                 flungPedHits.Clear()
                             End If
                             ' The push lasts 50 ms for props or 100 ms for peds, scaled by
-                            ' getAttackSpeedMult(). After that it ends.
-                            If ((Now.Subtract(thrownEntTime)).TotalMilliseconds < (timeout * getAttackSpeedMult())) Then
+                            ' kv(). After that it ends.
+                            If ((Now.Subtract(thrownEntTime)).TotalMilliseconds < (timeout * kv())) Then
                                 [Function].Call(Hash.SET_ENTITY_MAX_SPEED, ENTToMove, 1000.0)
 
                                 If (bWasPed) Then
@@ -281,7 +232,7 @@ Partial Public Class Superman
                     ElseIf (thrownEntStep = 6) Then
                         '=== slow down anim speed around the release point
                         Dim animTime As Double = anim_getAnimTime(user, "weapons@first_person@aim_rng@generic@projectile@thermal_charge@thermal_charge_str", "throw_m_fb_forward")
-                        If (Math.Abs(animTime - 0.2915) < 0.01) Then
+                        If (System.Math.Abs(animTime - 0.2915) < 0.01) Then
                             anim_setAnimSpeed(user, "weapons@first_person@aim_rng@generic@projectile@thermal_charge@thermal_charge_str", "throw_m_fb_forward", 0.5)
                         Else
                             anim_setAnimSpeed(user, "weapons@first_person@aim_rng@generic@projectile@thermal_charge@thermal_charge_str", "throw_m_fb_forward", 1.2)
@@ -310,8 +261,8 @@ Partial Public Class Superman
             If (throwSoundId > 0) Then stopSound(throwSoundId)
 
             If (Exists(liftedEntity)) Then
-                droppedEntity = liftedEntity
-                droppedEntityTime = Now
+                AI_StuckVehicle = liftedEntity
+                AI_StuckTimer = Now
 
                 liftedEntity.Detach()
                 liftedEntity.ResetAlpha()
@@ -327,7 +278,7 @@ Partial Public Class Superman
             End If
 
             anim_stopPedAnim(user, "veh@aligns@bike@ds", "pickup", 2)
-            anim_stopPedAnim(user, liftAnimDict, liftAnimName, 2)
+            anim_stopPedAnim(user, hg, BCAAA, 2)
 
             liftedEntity = Nothing
             liftEntityStep = 0
@@ -336,12 +287,12 @@ Partial Public Class Superman
 
         ''' <summary>
         ''' Does nothing during any other attack, while charging or preparing, or when flying faster
-        ''' than maxGroundAttackSpeed.
+        ''' than jw.
         ''' </summary>
         Public Sub groundAttack(ByVal pTarget As Entity, ByVal pFlyingSupersonic As Boolean, ByVal pFlying As Boolean)
             If (attackInProgress() OrElse bChargingSupersonic OrElse bPreparingAttack) Then Exit Sub
 
-            If (bFlying AndAlso flightSpeed > maxGroundAttackSpeed) Then Exit Sub
+            If (bFlying AndAlso CA0A1 > jw) Then Exit Sub
 
             ' A lifted entity is dropped before the flight checks below, so it is dropped even if
             ' the attack then exits.
@@ -372,11 +323,11 @@ Partial Public Class Superman
 
             Dim ballTrailWidth As Double = 0.7
 
-            ' Trail handles on both hands and feet are collected in ptfxHandles.
-            ptfxHandles.Add(ptfx_startOnPedBone(user, Bone.SKEL_L_Hand, "scr_tennis_ball_trail", "scr_minigametennis", New Vector3(0, 0, 0), Vector3.Zero, ballTrailWidth, 2.3))
-            ptfxHandles.Add(ptfx_startOnPedBone(user, Bone.SKEL_R_Hand, "scr_tennis_ball_trail", "scr_minigametennis", New Vector3(0, 0, 0), Vector3.Zero, ballTrailWidth, 2.3))
-            ptfxHandles.Add(ptfx_startOnPedBone(user, Bone.SKEL_L_Foot, "scr_tennis_ball_trail", "scr_minigametennis", New Vector3(0, 0, 0), Vector3.Zero, ballTrailWidth, 2.3))
-            ptfxHandles.Add(ptfx_startOnPedBone(user, Bone.SKEL_R_Foot, "scr_tennis_ball_trail", "scr_minigametennis", New Vector3(0, 0, 0), Vector3.Zero, ballTrailWidth, 2.3))
+            ' Trail handles on both hands and feet are collected in hp.
+            hp.Add(ptfx_startOnPedBone(user, Bone.SKEL_L_Hand, "scr_tennis_ball_trail", "scr_minigametennis", New Vector3(0, 0, 0), Vector3.Zero, ballTrailWidth, 2.3))
+            hp.Add(ptfx_startOnPedBone(user, Bone.SKEL_R_Hand, "scr_tennis_ball_trail", "scr_minigametennis", New Vector3(0, 0, 0), Vector3.Zero, ballTrailWidth, 2.3))
+            hp.Add(ptfx_startOnPedBone(user, Bone.SKEL_L_Foot, "scr_tennis_ball_trail", "scr_minigametennis", New Vector3(0, 0, 0), Vector3.Zero, ballTrailWidth, 2.3))
+            hp.Add(ptfx_startOnPedBone(user, Bone.SKEL_R_Foot, "scr_tennis_ball_trail", "scr_minigametennis", New Vector3(0, 0, 0), Vector3.Zero, ballTrailWidth, 2.3))
         End Sub
 
         '=== returns TRUE if the player is doing something that
@@ -402,8 +353,8 @@ Partial Public Class Superman
 
             If (Superman.frameCount Mod 500 = 0) Then
                 ' Every 500 frames ragdoll is re-enabled once more than 1 s has passed since
-                ' ragdollBlockTime.
-                If ((Now.Subtract(ragdollBlockTime)).TotalMilliseconds > 1000) Then
+                ' hq.
+                If ((Now.Subtract(hq)).TotalMilliseconds > 1000) Then
                     [Function].Call(Hash.SET_PED_CAN_RAGDOLL, user, True)
                 End If
             End If
@@ -436,7 +387,7 @@ Partial Public Class Superman
                 For i As Short = 1 To 5
                     ' Five rock bursts fall within 3 × strength × a random fraction of the ped,
                     ' half a unit below it.
-                    ptfx_triggerOnEntity(Superman.effectsProp, "ent_dst_rocks", "core", Superman.effectsProp.GetOffsetFromWorldCoords(pPed.Position.Around(pStrength * 3 * Superman.randomGen.NextDouble) + (Vector3.WorldDown * 0.5)), Vector3.Zero, Math.Max(0.5, 1.25 * pStrength))
+                    ptfx_triggerOnEntity(Superman.effectsProp, "ent_dst_rocks", "core", Superman.effectsProp.GetOffsetFromWorldCoords(pPed.Position.Around(pStrength * 3 * Superman.randomGen.NextDouble) + (Vector3.WorldDown * 0.5)), Vector3.Zero, System.Math.Max(0.5, 1.25 * pStrength))
                 Next
             End If
 
@@ -450,7 +401,7 @@ Partial Public Class Superman
             If (pPed.Handle = Game.Player.Character.Handle) Then GameplayCamera.StopShaking()
 
             ' radius is 15 × strength clamped to 5–20: 0.2 gives 5, 1 gives 15, 2 gives 20.
-            Dim radius As Double = Math.Min(20, Math.Max(5, 15 * pStrength))
+            Dim radius As Double = System.Math.Min(20, System.Math.Max(5, 15 * pStrength))
 
             For Each l As Entity In World.GetNearbyEntities(pPed.Position, radius)
                 ' Each entity has its own Try so one failure does not stop the rest.

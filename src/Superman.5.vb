@@ -5,50 +5,8 @@ Imports GTA.Math
 Partial Public Class Superman
     Inherits Script
 
-    Partial Private Class SuperPed
-        Public user As Ped
-        Public bPlayer As Boolean
-        Public AI_Target As Entity
-        Public AI_VIP As Entity
-        Public attackMode As TAttackMode
-        Public liftedEntity As Entity
-        Public liftEntityStep As Short
-        Public grabbedPed As Ped
-        Public grabPedEntAux As Vehicle
-        Private sLiftAnimDict As String
-        Private sLiftAnimClip As String
-        Private AI_StuckVehicle As Entity
-        Private AI_StuckTimer As Date
-        Public currentMeleeAttack As TMelee
-        Public groundSmashAttack As TMelee
+    Partial Private Class a
         Private timerPainAnim As Double
-        Private bLeftHandAttack As Boolean
-        Private timerAttackSwitch As Date
-        Private mpFistTargets As List(Of Vector3)
-        Private vehHits As List(Of Integer)
-        Private vehHitData As List(Of vehHitDataStruct)
-        Public moveDir As Vector3
-        Public timerSprinting As Date
-        Private bSuperBoostMoving As Boolean
-        Private bSprintBoostActive As Boolean
-        Private animSpeed As Double
-        Private minSpeed As Double
-        Private maxSpeed As Double
-        ''' <summary>
-        ''' -1 means the boost is off, 0 is the base boost, and 1 to 3 are the speed stages.
-        ''' </summary>
-        Public sprintStep As Short
-        Private currentBoostSpeed As Double
-        Private listTrail As List(Of Integer)
-        Private timerEndSpeedBoost As Date
-        Private bTrailsEnding As Boolean
-        Private timerSpawedDebris As Date
-        Private currentRotMod As Double
-        Public bFlying As Boolean
-        Private currentSpeed As Double
-        Public timerMovingBwd As Date
-        Public timerMovingLeft As Date
-        Public timerMovingRight As Date
         Private sprintBoostFactor As Double
 
         Private Sub doFlightLandEffect(ByVal hit As RaycastResult)
@@ -62,9 +20,9 @@ Partial Public Class Superman
                 ' effect intensity
                 Dim fIntensity As Double = 1
                 Dim minDist As Double = 0.05
-                ' bLeftHandAttack makes effects 15 times larger (0.1 becomes 1.5, plus up to 0.2
+                ' BFAAA makes effects 15 times larger (0.1 becomes 1.5, plus up to 0.2
                 ' at random) and spaces them at least 0.2 apart.
-                If bLeftHandAttack Then
+                If BFAAA Then
                     fIntensity = 15
                     minDist = 0.2
                 End If
@@ -138,7 +96,7 @@ Partial Public Class Superman
             End If
             ' a left-hand hit sets the record to 200 hits and removes all doors and four windows
             ' before the hit is applied.
-            If bLeftHandAttack Then
+            If BFAAA Then
                 hits.hits = 200
                 veh.BreakDoor(VehicleDoor.BackLeftDoor)
                 veh.BreakDoor(VehicleDoor.BackRightDoor)
@@ -163,7 +121,7 @@ Partial Public Class Superman
 
             ' above speed 20 the probes reach 1 unit ahead with two more at ±0.35 to the side; the
             ' centre probe runs twice, so an entity there can be hit twice per call.
-            If currentSpeed > 20 Then
+            If CA0A1 > 20 Then
                 doFistMeleeAttack(Vector3.RelativeFront * 1.0F)
                 doFistMeleeAttack(Vector3.RelativeFront * 1.0F)
                 doFistMeleeAttack(Vector3.RelativeFront * 1.0F + Vector3.RelativeRight * 0.35F)
@@ -209,7 +167,7 @@ Partial Public Class Superman
                     Dim ped As Ped = CType(hitResult.HitEntity, Ped)
                     ' slow movement, and ragdolled peds lying below the user, do not count as
                     ' hits.
-                    If currentSpeed < 2 OrElse (ped.IsRagdoll AndAlso ped.Position.Z < user.Position.Z) Then Return
+                    If CA0A1 < 2 OrElse (ped.IsRagdoll AndAlso ped.Position.Z < user.Position.Z) Then Return
                     If ped.MaxHealth > 200 OrElse ped.IsRagdoll OrElse ped.IsDead Then Return
 
                     THelper.playPainSound(ped, THelper.TPainType.pain_punch_1)
@@ -228,24 +186,24 @@ Partial Public Class Superman
                     ped.ApplyForce(ped.Velocity.Length() * Vector3.Normalize(ped.Position - user.Position), Vector3.WorldNorth + Vector3.WorldEast)
                 Else
                     If isUserVehicle(hitResult.HitEntity) Then Return
-                    registerHitEntity(hitResult.HitEntity)
+                    ke(hitResult.HitEntity)
                 End If
 
                 ' push the hit entity away
-                Dim minForce As Double = Math.Max(4, currentSpeed * 1.05)
+                Dim minForce As Double = System.Math.Max(4, CA0A1 * 1.05)
                 Dim dir As Vector3 = Vector3.Normalize(hitResult.HitEntity.Position - user.Position)
                 ' dir.Z is at least 0.1, so every push lifts slightly.
-                dir.Z = CSng(Math.Max(0.1, dir.Z))
-                Dim hitPower As Double = Math.Min(1, currentSpeed / 20)
-                Dim entPower As Double = Math.Min(1.0F, hitResult.HitEntity.Velocity.Length() / 20.0F)
+                dir.Z = CSng(System.Math.Max(0.1, dir.Z))
+                Dim hitPower As Double = System.Math.Min(1, CA0A1 / 20)
+                Dim entPower As Double = System.Math.Min(1.0F, hitResult.HitEntity.Velocity.Length() / 20.0F)
                 ' an entity already moving faster than the punch is slowed to 10% of its speed
                 ' along dir; otherwise it gets 75% and only if that is faster than its current
-                ' speed. At currentSpeed 20, minForce is 21 and newVel is 15.75.
+                ' speed. At CA0A1 20, minForce is 21 and newVel is 15.75.
                 If entPower > hitPower Then
                     hitPower = entPower
-                    hitResult.HitEntity.Velocity = CSng(Math.Max(minForce, hitResult.HitEntity.Velocity.Length())) * dir * 0.1F
+                    hitResult.HitEntity.Velocity = CSng(System.Math.Max(minForce, hitResult.HitEntity.Velocity.Length())) * dir * 0.1F
                 Else
-                    Dim newVel As Vector3 = CSng(Math.Max(minForce, hitResult.HitEntity.Velocity.Length())) * dir * 0.75F
+                    Dim newVel As Vector3 = CSng(System.Math.Max(minForce, hitResult.HitEntity.Velocity.Length())) * dir * 0.75F
                     If hitResult.HitEntity.Velocity.Length() < newVel.Length() Then
                         ' raises the entity's speed cap to 1.1 * maxSpeed first, so the velocity
                         ' set next is not clamped by a lower limit.
@@ -258,7 +216,7 @@ Partial Public Class Superman
                 If THelper.isVehicle(hitResult.HitEntity) Then
                     If hitPower > 0.2 AndAlso isVehicleCarBike(CType(hitResult.HitEntity, Vehicle)) Then THelper.playSoundFromEntity(-1, "FAMILY1_CAR_CRASH_BIG", hitResult.HitEntity, "")
                     ' even a slow punch deals at least half of the full 200/150 damage.
-                    Dim dmgMult As Double = Math.Max(0.5, hitPower)
+                    Dim dmgMult As Double = System.Math.Max(0.5, hitPower)
                     ' 0.25 is exact in binary, so the loop runs exactly five times, at -0.5,
                     ' -0.25, 0, 0.25 and 0.5.
                     For zOffset As Double = -0.5 To 0.5 Step 0.25
@@ -278,7 +236,7 @@ Partial Public Class Superman
 
             ' rock debris appears only when flying faster than 10 and hitting the map, not an
             ' entity.
-            If bFlying AndAlso currentSpeed > 10 AndAlso hitResult.DitHitAnything AndAlso Not hitResult.DitHitEntity AndAlso isDebrisAllowed() Then
+            If bFlying AndAlso CA0A1 > 10 AndAlso hitResult.DitHitAnything AndAlso Not hitResult.DitHitEntity AndAlso isDebrisAllowed() Then
                 THelper.ptfx_triggerOnEntity(effectsEntity, "ent_dst_rocks", "core", effectsEntity.GetOffsetFromWorldCoords(hitResult.HitCoords), Vector3.Zero, 0.75)
             End If
         End Sub
@@ -317,7 +275,7 @@ Partial Public Class Superman
                 ' and the ped is not flying.
                 If sprintStep > -1 AndAlso Date.Now.Subtract(timerSprinting).TotalMilliseconds < 150 AndAlso Not bFlying Then
                     ' start move speed boost
-                    bSuperBoostMoving = True
+                    iy = True
                     bSprintBoostActive = True
                     If Not THelper.anim_isPlayingPedAnim(user, "move_m@generic", "sprint", 1) Then
                         If THelper.canTaskPlayAnim(user) Then
@@ -328,18 +286,18 @@ Partial Public Class Superman
                         End If
                     Else
                         If liftEntityStep = 6 Then
-                            If Not THelper.anim_isPlayingPedAnim(user, sLiftAnimDict, sLiftAnimClip, 1) Then
+                            If Not THelper.anim_isPlayingPedAnim(user, hg, BCAAA, 1) Then
                                 If THelper.canTaskPlayAnim(user) Then
                                     If Not bPlayer Then
                                         user.Task.ClearAllImmediately()
                                     End If
-                                    THelper.anim_playPedAnim(user, sLiftAnimDict, sLiftAnimClip, 10, THelper.animFlags.loop Or THelper.animFlags.notInterruptable Or THelper.animFlags.upperBody Or THelper.animFlags.secondary, False)
+                                    THelper.anim_playPedAnim(user, hg, BCAAA, 10, THelper.animFlags.loop Or THelper.animFlags.notInterruptable Or THelper.animFlags.upperBody Or THelper.animFlags.secondary, False)
                                 End If
                             End If
                         End If
                         ' playback rate rises once animSpeed passes 35% of maxSpeed, e.g.
                         ' animSpeed = 0.7 * maxSpeed gives 2 before the superboost multiplier.
-                        THelper.anim_setAnimSpeed(user, "move_m@generic", "sprint", Math.Max(1, animSpeed / (maxSpeed * 0.35)) * getSuperboostSpeedMult())
+                        THelper.anim_setAnimSpeed(user, "move_m@generic", "sprint", System.Math.Max(1, animSpeed / (maxSpeed * 0.35)) * kv())
 
                         ' angle is only nonzero while left or right input was seen within the last
                         ' 100 ms.
@@ -371,7 +329,7 @@ Partial Public Class Superman
                             ' keeps the runner about 1 unit above the map sampled 1 unit ahead,
                             ' capped at 1 upward: 1.5 units up at speed 10 gives (1 - 1.5) * 10 *
                             ' 0.5 = -2.5, and 0.8 up gives 0.2 * 5 = 1.
-                            inputDir.Z = CSng(Math.Min(1, (1.0F - (user.Position.Z - rFront.HitCoords.Z)) * currentBoostSpeed * 0.5))
+                            inputDir.Z = CSng(System.Math.Min(1, (1.0F - (user.Position.Z - rFront.HitCoords.Z)) * currentBoostSpeed * 0.5))
                         Else
                             ' no ground within 10 units below the probe, so sprinting ends and
                             ' flight is toggled; the early return skips setting the boosted
@@ -392,7 +350,7 @@ Partial Public Class Superman
                         End If
 
                         ' boost
-                        user.Velocity = inputDir * CSng(getSuperboostSpeedMult())
+                        user.Velocity = inputDir * CSng(kv())
 
                         ' boost the trail
                         If sprintStep > 0 Then
@@ -433,7 +391,7 @@ Partial Public Class Superman
                 ' speedNeeded is clamped to at most zero, so this only ever pulls the ped down: 3
                 ' units above the map gives 1 - 3 = -2 and lowers vertical velocity by 2, while
                 ' 0.5 units above gives 0 and changes nothing.
-                Dim speedNeeded As Double = Math.Min(0.0F, 1.0F - (user.Position.Z - hitResult.HitCoords.Z))
+                Dim speedNeeded As Double = System.Math.Min(0.0F, 1.0F - (user.Position.Z - hitResult.HitCoords.Z))
                 user.Velocity = user.Velocity + Vector3.WorldUp * CSng(speedNeeded)
             End If
         End Sub
@@ -444,10 +402,10 @@ Partial Public Class Superman
             listTrail.Clear()
         End Sub
         Private Sub endsuperSpeed(Optional ByVal bAllowFlightThusAvoidEndFlight As Boolean = False)
-            bSuperBoostMoving = False
+            iy = False
             bSprintBoostActive = False
             If sprintStep > 1 Then
-                stopSprintBoostEffect()
+                stopBlackout()
             End If
             ' marks the boost as off; incSprintSpeed starts again from step 0.
             sprintStep = -1
@@ -476,17 +434,17 @@ Partial Public Class Superman
                 sprintStep += 1S
                 If sprintStep = 1 Then
                     maxMult = 0.2
-                    doSprintBoostEffect(0.1, False)
+                    playSupersonicStartFx(0.1, False)
                 ElseIf sprintStep = 2 Then
                     maxMult = 0.5
-                    doSprintBoostEffect(0.3, False)
+                    playSupersonicStartFx(0.3, False)
                 ElseIf sprintStep = 3 Then
                     maxMult = 1
-                    doSprintBoostEffect(1, False)
+                    playSupersonicStartFx(1, False)
                     sprintBoostFactor = 1.5
                 End If
                 ' never lowers a speed that is already above the new stage's floor.
-                animSpeed = Math.Max(animSpeed, maxSpeed * maxMult)
+                animSpeed = System.Math.Max(animSpeed, maxSpeed * maxMult)
                 timerSpawedDebris = Date.Now
             End If
         End Sub

@@ -6,11 +6,6 @@ Partial Public Class Superman
 
     Partial Private Class a
 
-        Dim ju As Short
-        Dim jv As Double
-        Dim jw As Short
-        Dim jx As Boolean
-        Dim B00AA As List(Of Integer)
         ''' <summary>
         ''' Runs once per tick and does nothing unless bFlying is set. Each steering input counts as
         ''' held for 100 ms after its timer was last stamped.
@@ -49,7 +44,7 @@ Partial Public Class Superman
                         If jx Then
                             Dim ray2 As RaycastResult = World.Raycast(user.Position + Vector3.WorldUp - THelper.HeadingToDirection(user.Heading), user.Position + Vector3.WorldDown * 3.0F, IntersectOptions.Everything, user)
                             If ray2.DitHitAnything Then
-                                ls(False)
+                                land(False)
                                 user.Velocity = Vector3.WorldDown
                                 groundAttack(he, True, False)
                                 Return
@@ -163,7 +158,7 @@ Partial Public Class Superman
                         Me.flightCoef += 0.5
                     End If
                 ElseIf Now.Subtract(Me.timerMovingBwd).TotalMilliseconds < 100 Then
-                    If Me.iy Then Me.lo(False)
+                    If Me.iy Then Me.endsuperSpeed(False)
                     ' Braking continues past zero, so flightCoef can turn negative and the hero
                     ' flies backwards. It stops just below -10.
                     If Me.flightCoef > 100.0 Then
@@ -352,18 +347,18 @@ Partial Public Class Superman
 
         Partial Public Class TMelee
 
-            Dim B9AAA As a
+            Dim parent As a
             Public meleeAttack As THelper.TMeleeAttack = Nothing
             Public bFlyingAttack As Boolean = False
             Public bGroundSmash As Boolean = False
             Public attackStep As Short = 0
-            Dim mc As Date
+            Dim tsLastStep As Date
             Dim md As Vector3
             Dim [me] As Double
             Public flightAttack As Boolean = False
             Public flightAttack2 As Boolean = False
-            Dim mf As Vector3
-            Dim mg As Double = 0.0
+            Dim flightDir As Vector3
+            Dim currPitch As Double = 0.0
             Dim mh As Date
             Public anim As String = ""
             Public animSet As String = ""
@@ -373,13 +368,13 @@ Partial Public Class Superman
             Public timeEndAnim As Double = 0.0
             Public target As Entity = Nothing
             Sub New(pSuper As Superman.a, tMeleeAttack As THelper.TMeleeAttack)
-                Me.B9AAA = pSuper
+                Me.parent = pSuper
                 Me.meleeAttack = tMeleeAttack
             End Sub
 
             Sub attack(pTargetEnt As Entity, pAttackDir As Vector3, Optional pAttackDestPos As Vector3 = Nothing)
 
-                Me.B9AAA.user.FreezePosition = False
+                Me.parent.user.FreezePosition = False
 
                 Me.target = pTargetEnt
 
@@ -397,14 +392,14 @@ Partial Public Class Superman
                     ' A Vector3.Zero destination counts as not given, and the point 100 ahead of
                     ' the ped is used instead.
                     If pAttackDestPos = Nothing Then
-                        Me.md = Me.B9AAA.user.GetOffsetInWorldCoords(Vector3.RelativeFront * 100.0F)
+                        Me.md = Me.parent.user.GetOffsetInWorldCoords(Vector3.RelativeFront * 100.0F)
                     Else
                         Me.md = pAttackDestPos
                     End If
                 End If
-                Me.C9AA1 = Vector3.Normalize(Me.md - Me.B9AAA.user.Position)
-                Me.[me] = Me.B9AAA.user.Velocity.Length()
-                Me.mg = 0.0
+                Me.C9AA1 = Vector3.Normalize(Me.md - Me.parent.user.Position)
+                Me.[me] = Me.parent.user.Velocity.Length()
+                Me.currPitch = 0.0
                 Me.mh = Now
                 Me.wasFlying = False
             End Sub
@@ -420,11 +415,11 @@ Partial Public Class Superman
 
                 ' The ground smash step runs before the animation step in the same tick.
                 If Me.bGroundSmash Then
-                    Me.mj()
+                    Me.stepThrough()
                 End If
 
                 If Me.anim <> "" Then
-                    Me.mi()
+                    Me.doTick()
                 End If
 
             End Sub

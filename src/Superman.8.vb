@@ -5,21 +5,9 @@ Imports GTA.Native
 Partial Public Class Superman
     Inherits Script
 
-    Partial Private Class THero
+    Partial Private Class a
 
         Partial Public Class TMelee
-            Public meleeAttack As THelper.TMeleeAttack
-            Public attackStep As Int16
-            Dim tsLastStep As DateTime
-            Dim posTarget As Vector3
-            Dim speedTarget As Double
-            Public flightAttack As Boolean
-            Public flightAttack2 As Boolean
-            Dim flightDir As Vector3
-            Dim currPitch As Double
-            Dim trigger As DateTime
-            Public target As Entity
-            Private parent As THero
 
             ''' <summary>
             ''' Per-tick state machine for one melee attack. Step 0 is idle, 1 is wind-up, 2 is
@@ -31,22 +19,22 @@ Partial Public Class Superman
             Private Sub stepThrough()
 
 
-                ' If the target is gone, posTarget keeps its last known position.
+                ' If the target is gone, md keeps its last known position.
                 If Exists(target) Then
-                    posTarget = target.Position
+                    md = target.Position
                 End If
 
                 ' The dash direction is re-aimed only while winding up. Steps 2 and 3 keep the
                 ' last value.
                 If attackStep = 1 AndAlso flightAttack2 Then
-                    flightDir = Vector3.Normalize(posTarget - parent.user.Position)
+                    flightDir = Vector3.Normalize(md - parent.user.Position)
                 End If
 
                 If attackStep = 1 Then
                     ' Abort if the wind-up has not completed within 2 s of trigger, or if the user
                     ' is ragdolled. All three animations are stopped, and the freeze from the wait
                     ' below is released.
-                    If DateAndTime.Now.Subtract(trigger).TotalMilliseconds > 2000 OrElse parent.user.IsRagdoll Then
+                    If DateAndTime.Now.Subtract(mh).TotalMilliseconds > 2000 OrElse parent.user.IsRagdoll Then
                         anim_stopPedAnim(parent.user, "swimming@swim", "melee_underwater_still_unarmed", 2)
                         anim_stopPedAnim(parent.user, "rcmfanatic1", "kneel_exit", 2)
                         anim_stopPedAnim(parent.user, "melee@small_wpn@streamed_core", "ground_attack_on_spot", 2)
@@ -141,15 +129,15 @@ Partial Public Class Superman
                                 THelper.shakePlayerCam(2, 0.2)
                             End If
                             playSound("MP_Celeb_Preload_Fade", 2000, False)
-                            addExplosion(parent.user.Position + Vector3.WorldDown * 2.0F, THelper.TExplosionType.Boat, 0.001, 0, False, True, parent.asPlayer())
+                            addExplosion(parent.user.Position + Vector3.WorldDown * 2.0F, THelper.TExplosionType.Boat, 0.001, 0, False, True, parent.BAAAA())
                         Else
                             addExplosion(parent.user.Position + Vector3.WorldDown * 2.0F, THelper.TExplosionType.Boat, 0.001, 0.1, False, True, parent.user)
                         End If
-                        THero.makeGroundDecals(parent.user, 0.25)
+                        a.groundImpact(parent.user, 0.25)
                         ' Reset pitch for the dash, and restart trigger: it is the 2 s budget for
                         ' both step 3 and step 6.
                         currPitch = 0
-                        trigger = DateAndTime.Now
+                        mh = DateAndTime.Now
                     End If
                 ElseIf attackStep = 3 Then
                     Dim rot As Vector3 = directionToRotation(flightDir, 0)
@@ -170,7 +158,7 @@ Partial Public Class Superman
                         anim_setAnimTime(parent.user, "swimming@swim", "melee_underwater_still_unarmed", 0.334)
                     End If
                     ' If there is no impact within 2 s, skip the slam and go straight to recovery.
-                    If DateAndTime.Now.Subtract(trigger).TotalMilliseconds > 2000 Then
+                    If DateAndTime.Now.Subtract(mh).TotalMilliseconds > 2000 Then
                         attackStep = 7
                     Else
                         ' The ray runs from 1 unit behind to 2 units ahead and 1 unit down,
@@ -212,9 +200,9 @@ Partial Public Class Superman
                     End If
 
                     If Not flightAttack AndAlso Not flightAttack2 Then
-                        ' The ground variant leaps along its heading at half of speedTarget with
-                        ' 25 upward. For example, speedTarget 20 gives a horizontal speed of 10.
-                        Dim tmpVelo As Vector3 = HeadingToDirection(parent.user.Heading) * speedTarget * 0.5
+                        ' The ground variant leaps along its heading at half of [me] with
+                        ' 25 upward. For example, [me] 20 gives a horizontal speed of 10.
+                        Dim tmpVelo As Vector3 = HeadingToDirection(parent.user.Heading) * [me] * 0.5
                         tmpVelo.Z = 25
                         parent.user.Velocity = tmpVelo
                     End If
@@ -245,7 +233,7 @@ Partial Public Class Superman
 
                     ' Slam if this is a flight variant, if ground is hit, if the user is more than
                     ' 1 unit below the target's height, or if 2 s have passed since trigger.
-                    If flightAttack OrElse flightAttack2 OrElse ray.DitHitAnything OrElse parent.user.Position.Z - posTarget.Z < -1 OrElse DateAndTime.Now.Subtract(trigger).TotalMilliseconds > 2000 Then
+                    If flightAttack OrElse flightAttack2 OrElse ray.DitHitAnything OrElse parent.user.Position.Z - md.Z < -1 OrElse DateAndTime.Now.Subtract(mh).TotalMilliseconds > 2000 Then
                         attackStep = 7
                         ' Retry with a longer ray that also hits entities, so landing on a vehicle
                         ' or ped still counts.
@@ -254,12 +242,12 @@ Partial Public Class Superman
                         End If
                         If ray.DitHitAnything Then
                             makeDecals(5)
-                            THero.makeGroundDecals(parent.user, 1.0)
+                            a.groundImpact(parent.user, 1.0)
                             If parent.bPlayer Then
                                 If Not Superman.disableCamShake Then
                                     THelper.shakePlayerCam(2, 0.2)
                                 End If
-                                addExplosion(parent.user.Position, THelper.TExplosionType.Boat, 0.5, 0.0, False, True, parent.asPlayer())
+                                addExplosion(parent.user.Position, THelper.TExplosionType.Boat, 0.5, 0.0, False, True, parent.BAAAA())
                             Else
                                 addExplosion(parent.user.Position, THelper.TExplosionType.Boat, 0.5, 0.5, False, True, parent.user)
                             End If
@@ -311,11 +299,11 @@ Partial Public Class Superman
                                             If tmpEnt.Handle = GTA.Game.Player.Character.Handle AndAlso tmpEnt.MaxHealth < 300 Then
                                                 applyDamageToPed(tmpEnt, CInt(30 * dist), True)
                                             Else
-                                                applyDamageToPed(tmpEnt, CInt(Math.Max(150, tmpEnt.MaxHealth * 0.1) * dist), True)
+                                                applyDamageToPed(tmpEnt, CInt(System.Math.Max(150, tmpEnt.MaxHealth * 0.1) * dist), True)
                                             End If
                                             tmpEnt.Velocity = dirTmp * 100 * dist
                                         Else
-                                            parent.hitEntity(tmpEnt)
+                                            parent.ke(tmpEnt)
                                         End If
                                         tmpEnt.ApplyForce(dirTmp * 50 * dist, Vector3.WorldEast + Vector3.WorldNorth)
                                         If tmpEnt.Model.IsHelicopter OrElse tmpEnt.Model.IsPlane Then
@@ -383,7 +371,7 @@ Partial Public Class Superman
 
         End Class
 
-        Private Class TDamagedVehicle
+        Private Class vehHitDataStruct
 
 
             Public veh As Vehicle = Nothing
@@ -488,19 +476,16 @@ Partial Public Class Superman
 
     End Class
 
-    Partial Private Class TFrozenPed
-        Public thePed As Ped
+    Partial Private Class d
         Dim intscheiben As Integer = 0
-        Dim entBelow As Entity
         Dim lPtfx As List(Of Integer)
-        Dim triggerTime As DateTime
 
         Public Sub New(pPed As Ped, pFloorEnt As Entity)
             ' The list is always created, even when the ped does not exist.
             lPtfx = New List(Of Integer)
             If Exists(pPed) Then
                 Me.thePed = pPed
-                entBelow = pFloorEnt
+                mn = pFloorEnt
                 ptfx_triggerOnEntity(thePed, "ent_ray_pro_tree_crash_snow", "des_pro_tree_crash", thePed.Position, Vector3.Zero, 0.5)
                 ' Next(1, 4) picks 1, 2 or 3.
                 play3DSound(dPath & "freeze_" & CStr(rndgen.Next(1, 4)) & ".mp3", thePed, False, 1.0, 150.0)
@@ -513,7 +498,7 @@ Partial Public Class Superman
                 lPtfx.Add(THelper.ptfx_startOnEntity(thePed, "ent_amb_dry_ice_area", "core", New Vector3(0, -0.1, -0.5), New Vector3(90, 0, 0), 1, 5))
                 lPtfx.Add(THelper.ptfx_startOnEntity(thePed, "ent_amb_dry_ice_area", "core", New Vector3(0, 0.1, -0.5), New Vector3(90, 180, 0), 1, 5))
                 lPtfx.Add(THelper.ptfx_startOnEntity(thePed, "ent_ray_pro_tree_crash_snow_slush", "des_pro_tree_crash", New Vector3(0.3, 0.3, -0.8), New Vector3(-35, 90, 90), 0.2, 2))
-                triggerTime = DateAndTime.Now
+                mp = DateAndTime.Now
             End If
         End Sub
 

@@ -12,7 +12,6 @@ Partial Public Class Superman
 
     Partial Private Class d
         Private mn As Entity
-        Private mo As List(Of Integer)
         Private mp As Date
         Public thePed As Ped
 
@@ -67,10 +66,10 @@ Partial Public Class Superman
             shatterIce()
             ' Entries of -1 are skipped. Clearing afterwards keeps handles from being stopped
             ' twice.
-            For Each fxHandle As Integer In mo
+            For Each fxHandle As Integer In lPtfx
                 If fxHandle <> -1 Then THelper.ptfx_stop(fxHandle)
             Next
-            mo.Clear()
+            lPtfx.Clear()
             ' Random.Next(1, 4) excludes the upper bound, so this picks freeze_break_1, 2 or 3.
             THelper.play3DSound(Superman.dh & "freeze_break_" & CStr(Superman.di.Next(1, 4)) & ".mp3", thePed.Position, False, 0.5, 150)
             THelper.anim_stopPedAnim(thePed, "ragdoll@human", "electrocute", 2)

@@ -8,18 +8,9 @@ Partial Public Class Superman
 
     Partial Private Class a
 
-        '--Attack--
-        Public lastAttackMode As TAttackMode
-
-        'Lift entity
-        'Grab Ped
-        Public grabPedEntAux As Vehicle
-        'Thrown entity
-        Private BCAAA As String
-
         ''' <summary>
-        ''' This draws vision-mode highlights, for the player only. hc is refilled when du is
-        ''' divisible by 200 or when hc is empty. hd records which on-screen entities have had their
+        ''' This draws vision-mode highlights, for the player only. loadedEntities is refilled when du is
+        ''' divisible by 200 or when it is empty. hd records which on-screen entities have had their
         ''' alpha changed.
         ''' </summary>
         Private Sub kl()
@@ -35,11 +26,11 @@ Partial Public Class Superman
 
             If Not bPlayer Then Exit Sub
             If Superman.du Mod 100 = 0 Then
-                If visionMode <> TVisionMode.normal Then kj()
+                If visionMode <> TVisionMode.normal Then changeVisionMode()
             End If
-            If Superman.du Mod 200 = 0 OrElse hc.Count = 0 Then kk()
+            If Superman.du Mod 200 = 0 OrElse loadedEntities.Count = 0 Then ScanWorld()
             If visionMode <> TVisionMode.normal Then
-                For Each ent As Entity In hc
+                For Each ent As Entity In loadedEntities
                     Try
                         If THelper.Exists(ent) Then
                             If ent.IsOnScreen Then
@@ -134,7 +125,7 @@ Partial Public Class Superman
             ' Lift steps 1 to 5 are still picking up, so they block an attack. Step 6 is the held
             ' state, so it passes here and the attack becomes a throw.
             If attackInProgress() OrElse bChargingSupersonic OrElse jk OrElse (liftEntityStep > 0 AndAlso liftEntityStep < 6) OrElse thrownEntStep > 0 OrElse CA0A1 > jw OrElse user.IsRagdoll Then Exit Sub
-            lo(True)
+            endsuperSpeed(True)
             he = pTarget
             If THelper.Exists(liftedEntity) OrElse THelper.Exists(grabbedPed) Then
                 thrownEntity(he)
@@ -232,7 +223,7 @@ Partial Public Class Superman
                     If grabPedStep = 1 Then
                         If Not THelper.anim_isPlayingPedAnim(user, "swimming@swim", "melee_surface_moving_unarmed", 1) Then
                             If THelper.canTaskPlayAnim(user) Then
-                                If bFlying Then lt()
+                                If bFlying Then stopFlightAnims()
                                 If Not bPlayer Then user.Task.ClearAllImmediately()
                                 THelper.anim_playPedAnim(user, "swimming@swim", "melee_surface_moving_unarmed", 10, THelper.animFlags.unk2_air, False)
                             End If
@@ -422,7 +413,7 @@ Partial Public Class Superman
                 If THelper.Exists(pTarget) Then he = pTarget
                 THelper.anim_stopPedAnim(user, hg, BCAAA, 2)
                 THelper.anim_stopPedAnim(user, "veh@aligns@bike@ds", "pickup", 2)
-                If bFlying Then lt()
+                If bFlying Then stopFlightAnims()
                 liftEntityStep = 0
                 grabPedStep = 0
                 thrownEntStep = 1
@@ -434,7 +425,7 @@ Partial Public Class Superman
                     Native.Function.Call(Hash.SET_ENTITY_MAX_SPEED, liftedEntity, 1000.0)
                     liftedEntity.ResetAlpha()
                 End If
-                THelper.getSoundID(hj)
+                THelper.getSoundID(throwSoundId)
             Else
                 leaveLiftedEntity()
                 releaseGrabbedPed()

@@ -7,41 +7,7 @@ Imports GTA.Native
 Partial Public Class Superman
     Inherits Script
 
-    Partial Private Class TSuperPed
-
-        Public visionMode As TVisionMode
-        Public grabPedStep As Int16
-        Private vehToBlow As List(Of Integer)
-        Public timerSprinting As Date
-        Private bSprinting As Boolean
-        Private bSpecialIdle, bFlightChargeStart As Boolean
-        Private flightChargeTime As Date
-        Private extraVehicleToThrowFx As Integer
-        Private flightChargeSound As T3DSoundPlayer
-        Public flightChargeAmount As Double
-        Private bChargingFlight As Boolean
-        Private flightChargeSupersonicStep As Int16
-        Public bCancelNextChargeSupersonic As Boolean
-        Private bIgnoreNextToggle As Boolean
-        Private bCancelNextLoopAnimationCheck As Boolean
-        Private standLegTimeCoef As Double
-        Private standLegTimeStep As Int16
-        Private standLegTimeTempCoef As Double
-        Private standLegSpeedStep As Int16
-        Private standLegSpeedCoef As Double
-        Private airFistTimeCoef As Double
-        Private supersonicStartSpeed As Double
-        Public flightRot, flightRotExtra As Vector3
-        Public flightVel, flightTempVel As Vector3
-        Public timerKeepFlightTempVel As Date
-        Public flightCoef As Double
-        Private flightStep, flightPrevStep As Int16
-        Private flightPrevAngle As Double
-        Private minSupersonicSpeed As Int16
-        Private bSupersonic As Boolean
-        Private supersonicStartTime As Date
-        Private bSupersonicFx As Boolean
-        Private supersonicMaxSpeedCoef As Double
+    Partial Private Class a
 
         Private Sub playSupersonicStartFx(force As Double, Optional bLowVolume As Boolean = False)
 
@@ -92,7 +58,7 @@ Partial Public Class Superman
 
                     ptfx_triggerOnEntity(user, "scr_ojdg4_water_exp", "scr_oddjobtraffickingair", New Vector3(0.0!, i + zOff, xtraOff), New Vector3(90.0!, 0.0!, 0.0!), 0.5 * force)
                     ptfx_setAlpha(-1, coef)
-                    If bSprinting Then
+                    If iy Then
                         timerSprinting = Now
                     End If
 
@@ -123,10 +89,10 @@ Partial Public Class Superman
         Private Sub stopPtfxVehThrowFx()
 
             ' An id of -1 marks an entry with no effect to stop. The list is emptied either way.
-            For Each ptfxId In vehToBlow
+            For Each ptfxId In hp
                 If Not ptfxId = -1 Then ptfx_stop(ptfxId)
             Next
-            vehToBlow.Clear()
+            hp.Clear()
 
         End Sub
 
@@ -135,11 +101,11 @@ Partial Public Class Superman
 
         Sub chargeFlight()
 
-            If isFlightBlocked() OrElse isChargeBlocked() OrElse liftEntityStep > 0 OrElse bSprinting Then Exit Sub
+            If isFlightBlocked() OrElse isChargeBlocked() OrElse liftEntityStep > 0 OrElse iy Then Exit Sub
 
             If Not bFlying Then
 
-                bChargingFlight = True
+                jk = True
                 If bFlightChargeStart Then
                     bFlightChargeStart = False
                     flightChargeTime = Now
@@ -279,7 +245,7 @@ Partial Public Class Superman
                 [lib] = "weapons@first_person@aim_rng@generic@projectile@grenade_str" : anim = "throw_h_fb_backward" : startFrame = 0.0R : animFinishedTime = 0.35 : speed = 0.06R : rotX = -55 : rotZ = -10
 
                 ' If already supersonic, the wind-up is skipped and the boost is applied again.
-                If bSupersonic Then
+                If jx Then
                     launchChargedSupersonic()
                     Exit Sub
                 End If
@@ -377,7 +343,7 @@ Partial Public Class Superman
 
             If Not isFlightBlocked() AndAlso Not user.IsRagdoll Then
 
-                bChargingFlight = False
+                jk = False
                 If Not bFlying Then
 
                     bFlying = True
@@ -397,7 +363,7 @@ Partial Public Class Superman
                     ' Roll is cleared.
                     flightRot.Y = 0.0!
                     flightRotExtra.Y = 0.0!
-                    flightPrevAngle = directionToHeading(RotationToDirection(flightRot))
+                    jv = directionToHeading(RotationToDirection(flightRot))
                     ' -1 never equals a flight step, so the next playFlyAnims call treats the step
                     ' as changed and resets the animations.
                     flightPrevStep = -1
@@ -591,11 +557,11 @@ Partial Public Class Superman
 
                 Dim animDuration As Double = 2.0R
 
-                If flightStep = 1 Then
+                If jt = 1 Then
 
                     airFistTimeCoef = 0.0R
 
-                ElseIf flightStep = 2 Then
+                ElseIf jt = 2 Then
 
                     animDuration = 4.0R
                     animDictX = "veh@van@exit_skydive" : animNameX = "van_rps_jump_out_skydive" : animX_finishAnimFrame = 0.968 : animDictIdle = "swimming@scuba" : animNameIdle = "dive_sprint" : speedX = 0.767 : forceStop = 0.015
@@ -630,8 +596,8 @@ Partial Public Class Superman
                         Exit Sub
                     End If
 
-                    animDictX = liftAnimDict
-                    animNameX = liftAnimName
+                    animDictX = hg
+                    animNameX = BCAAA
                     animX_finishAnimFrame = 0.226
 
                 ElseIf thrownEntStep > 0 Then
@@ -643,9 +609,9 @@ Partial Public Class Superman
 
                 End If
 
-                If flightStep <> flightPrevStep Then
+                If jt <> flightPrevStep Then
                     If flightPrevStep = 2 Then stopSupersonic()
-                    flightPrevStep = flightStep
+                    flightPrevStep = jt
                     anim_stopPedAnim(user, "random@car_thief@victimpoints_ig_3", "arms_waving", 2.0!)
                     anim_stopPedAnim(user, "skydive@freefall", "free_forward", 2.0!)
                     bCancelNextLoopAnimationCheck = True
@@ -660,7 +626,7 @@ Partial Public Class Superman
                     Dim startDropSpeed As Double = 8.0R
                     ' Supersonic uses a blend of 20 instead of 2 for the idle and 8 for the
                     ' upper-body layer.
-                    If bSupersonic Then animDuration = 20.0R : startDropSpeed = 20.0R
+                    If jx Then animDuration = 20.0R : startDropSpeed = 20.0R
 
                     ' Restarts only when the idle is not playing and its time is not positive.
                     If Not anim_isPlayingPedAnim(user, animDictIdle, animNameIdle, 1.0R) AndAlso anim_getAnimTime(user, animDictIdle, animNameIdle) <= 0.0R Then
@@ -753,35 +719,35 @@ Partial Public Class Superman
         Sub startSupersonicSpeed(Optional bExtraSupersonic As Boolean = False)
 
             ' With bExtraSupersonic, the boost can be reapplied while already supersonic.
-            If Not bExtraSupersonic AndAlso bSupersonic Then Exit Sub
+            If Not bExtraSupersonic AndAlso jx Then Exit Sub
 
             If Not bFlying Then toggleFlight()
 
             leaveLiftedEntity()
             releaseGrabbedPed()
 
-            supersonicStartTime = Now
+            jz = Now
             bChargingSupersonic = False
             anim_stopPedAnim(user, "weapons@first_person@aim_rng@generic@projectile@grenade_str", "throw_h_fb_backward", 2.0!)
             ' Half-strength effects are used only when the previous supersonic effects are still
             ' on. Since 0.5 is not below 0.5, these still count as a full start.
             Dim usingExtraSupersonic As Boolean = bExtraSupersonic AndAlso bSupersonicFx
-            bSupersonic = True
+            jx = True
             Dim coef As Double = 1.0!
             If usingExtraSupersonic Then coef = 0.5R
             playSupersonicStartFx(coef, False)
 
-            ' The speed is raised to at least minSupersonicSpeed times the coefficient. Otherwise,
+            ' The speed is raised to at least jw times the coefficient. Otherwise,
             ' a repeated boost doubles it: for example, 150 becomes 300.
-            If flightCoef < minSupersonicSpeed * supersonicMaxSpeedCoef Then
-                flightCoef = minSupersonicSpeed * supersonicMaxSpeedCoef
+            If flightCoef < jw * supersonicMaxSpeedCoef Then
+                flightCoef = jw * supersonicMaxSpeedCoef
             Else
                 If bExtraSupersonic Then flightCoef *= 2.0!
             End If
 
             flightVel = RotationToDirection(flightRot) * CSng(flightCoef)
             user.Velocity = flightVel
-            supersonicStartSpeed = flightVel.Length
+            CA0A1 = flightVel.Length
 
             bSupersonicFx = True
 

@@ -62,16 +62,12 @@ Partial Public Class Superman : Inherits Script
 
     Private Shared fLaserRange As Double = 5000
 
-    Private tSuitEquipped As Superman_Activated = Nothing
     Private suitClass As TSuitClass = Nothing
-    Private playerSuit As TSuitClass.TSuit = Nothing
     Private mPlayerModel As Model = Nothing
 
-    Private Shared listSuper As New List(Of Superman_Activated)
-    Private Shared pLaserProp As Prop = Nothing
-    Private Shared mBulletModel As Model
+    Private Shared listSuper As New List(Of a)
     Private Shared hashPlayerBullet As Integer
-    Private Shared listTickObjects As New List(Of sTickObject)
+    Private Shared listTickObjects As New List(Of d)
 #End Region
 
 #Region "Constructor"
@@ -173,7 +169,7 @@ Partial Public Class Superman : Inherits Script
         Script.Wait(100)
         If THelper.Exists(newPed) Then
             tSuit.equip(newPed, False, False, False)
-            Dim nSuper As New Superman_Activated(newPed, tSuit)
+            Dim nSuper As New a(newPed, tSuit)
             nSuper.AI_VIP = Game.Player.Character
             nSuper.user.CurrentBlip.Sprite = 293
             nSuper.user.CurrentBlip.Color = BlipColor.Blue
@@ -199,7 +195,7 @@ Partial Public Class Superman : Inherits Script
         Script.Wait(100)
         If THelper.Exists(newPed) Then
             tSuit.equip(newPed, False, False, False)
-            Dim nSuper As New Superman_Activated(newPed, tSuit)
+            Dim nSuper As New a(newPed, tSuit)
             nSuper.AI_Target = Game.Player.Character
             nSuper.user.CurrentBlip.Sprite = 293
             nSuper.user.CurrentBlip.Color = BlipColor.Red
@@ -370,11 +366,11 @@ Partial Public Class Superman : Inherits Script
             If mMenu.selectedItem.name = "close" Then
                 Exit Sub
             ElseIf mMenu.selectedItem.name.StartsWith("suit_") Then
-                If tSuitEquipped IsNot Nothing Then
-                    ' playerSuit is read before setPlayerSuit(Nothing) runs. Choosing the equipped
+                If su IsNot Nothing Then
+                    ' suit is read before setPlayerSuit(Nothing) runs. Choosing the equipped
                     ' suit again only unequips it, while a different suit is equipped after the
                     ' old one is removed.
-                    Dim temp As TSuitClass.TSuit = playerSuit
+                    Dim temp As TSuitClass.TSuit = suit
 
                     setPlayerSuit(Nothing)
                     If temp Is mMenu.selectedItem.obj Then Exit Sub
@@ -382,7 +378,7 @@ Partial Public Class Superman : Inherits Script
 
                 setPlayerSuit(mMenu.selectedItem.obj)
             ElseIf mMenu.selectedItem.name = "powersOff" Then
-                If tSuitEquipped IsNot Nothing Then setPlayerSuit(Nothing)
+                If su IsNot Nothing Then setPlayerSuit(Nothing)
             ElseIf mMenu.selectedItem.name = "spawnAlly" Then
                 spawnAlly(Nothing)
             ElseIf mMenu.selectedItem.name = "spawnEnemy" Then
@@ -434,10 +430,10 @@ Partial Public Class Superman : Inherits Script
         Else
             Dim tSuit As TSuitClass.TSuit = suitClass.getSuitForHotkey(kKey)
             If tSuit IsNot Nothing Then
-                If tSuitEquipped IsNot Nothing Then
+                If su IsNot Nothing Then
                     ' Same toggle as the menu: pressing the hotkey of the equipped suit only
                     ' unequips it.
-                    Dim temp As TSuitClass.TSuit = playerSuit
+                    Dim temp As TSuitClass.TSuit = suit
 
                     setPlayerSuit(Nothing)
                     If temp Is tSuit Then Exit Sub

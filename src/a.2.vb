@@ -7,22 +7,7 @@ Partial Public Class Superman
 
     Partial Private Class a
 
-        Private gq As Prop
         Private he As Entity
-
-        Public groundSmashAttack As TMelee
-        Private hu As Date
-
-        Private hw As Boolean
-        Private hx As Short
-        Private hz As Boolean
-
-        Private CEAA1 As Short
-        Private ib As Integer
-        Private ie As List(Of GTA.Entity)
-        Private jn As Boolean
-
-        Private CA0A1 As Double
 
         Private Sub kt()
             ' Only one melee attack runs at a time, and it needs a live target.
@@ -142,7 +127,7 @@ Partial Public Class Superman
         End Function
 
         Private Sub kw()
-            If kr() Then
+            If meleeAttackInProgress() Then
                 If Not ia AndAlso THelper.Exists(he) Then
                     attackDir = Vector3.Normalize(he.Position - user.Position)
 
@@ -155,7 +140,7 @@ Partial Public Class Superman
                         If bSlowMo Then
                             timeMultipiler = 3
                         End If
-                        user.Velocity = attackDir * (Math.Max(150, user.Position.DistanceTo(he.Position)) + he.Velocity.Length()) * timeMultipiler
+                        user.Velocity = attackDir * (System.Math.Max(150, user.Position.DistanceTo(he.Position)) + he.Velocity.Length()) * timeMultipiler
                     Else
                         user.Velocity = Vector3.Zero
                     End If
@@ -184,7 +169,7 @@ Partial Public Class Superman
                                 If res.HitEntity.Handle = GTA.Game.Player.Character.Handle AndAlso ((res.HitEntity.MaxHealth < 300)) Then
                                     fh(res.HitEntity, 20, True, Nothing)
                                 Else
-                                    fh(res.HitEntity, Math.Max(150, res.HitEntity.MaxHealth * 0.1), True, Nothing)
+                                    fh(res.HitEntity, System.Math.Max(150, res.HitEntity.MaxHealth * 0.1), True, Nothing)
                                 End If
 
                                 THelper.setPedToRagdoll(res.HitEntity, 1000, 1000, 0, True, True, False)
@@ -219,7 +204,7 @@ Partial Public Class Superman
                 user.Heading = THelper.directionToHeading(attackDir)
                 ' ht ramps over 150 ms and is clamped to [0.5, 1]. At 120 ms it is 0.8, and at 150
                 ' ms or more it is 1.
-                ht = Math.Max(0.5, Math.Min(1, (Now.Subtract(hu).TotalMilliseconds) / (150)))
+                ht = System.Math.Max(0.5, System.Math.Min(1, (Now.Subtract(hu).TotalMilliseconds) / (150)))
             End If
             ' An exception in one attack skips only the rest of that attack's handling for this
             ' tick.
@@ -234,16 +219,16 @@ Partial Public Class Superman
                         If ht > 0.5 Then
                             ' The woosh argument follows the charge. ht = 1 gives 0.71, and ht at
                             ' or below 0.5 gives 0.3.
-                            lp(ht - 0.29, True)
+                            playSupersonicStartFx(ht - 0.29, True)
                         Else
-                            lp(0.3, True)
+                            playSupersonicStartFx(0.3, True)
                         End If
                     End If
 
                     If CDAA1(j).meleeAttack.hitTrigered Then
                         user.Velocity = Vector3.Zero
                         CDAA1(j).meleeAttack.hitTrigered = False
-                        lx()
+                        stopBlackout()
 
                         Dim ptfx_scale As Double = 1
                         ' Effect handles are kept in hp.
@@ -258,7 +243,7 @@ Partial Public Class Superman
                         ' Hit-stop lasts 500 ms times CA0A1 / (eo * 0.01), clamped to [0.2, 1]. A
                         ' ratio of 0.5 gives 250 ms, and the floor is 100 ms. The value stays
                         ' within a Short.
-                        hx = 500 * Math.Min(1, Math.Max(0.2, CA0A1 / (eo * 0.01)))
+                        hx = 500 * System.Math.Min(1, System.Math.Max(0.2, CA0A1 / (eo * 0.01)))
                         hw = True
                         hy = Now()
                     End If
@@ -276,8 +261,8 @@ Partial Public Class Superman
 
                     If CDAA1(j).meleeAttack.endTrigered Then
                         CDAA1(j).meleeAttack.endTrigered = False
-                        lx()
-                        lq()
+                        stopBlackout()
+                        stopPtfxVehThrowFx()
                         user.Velocity = Vector3.Zero
                     End If
 
@@ -306,7 +291,7 @@ Partial Public Class Superman
 
         Private Sub C1AA1()
             If (CEAA1 > 0) Then
-                If Not bFlying AndAlso ((Not lj())) Then
+                If Not bFlying AndAlso ((Not IsPedDrivingVehicle())) Then
                     user.Heading = THelper.directionToHeading(attackDir)
                 End If
 
@@ -330,10 +315,10 @@ Partial Public Class Superman
                                 ' start.
                                 user.Task.ClearAllImmediately()
                             End If
-                            ' Flying, or when lj() holds, only the upper body is animated.
-                            If (bFlying OrElse lj()) Then
+                            ' Flying, or when IsPedDrivingVehicle() holds, only the upper body is animated.
+                            If (bFlying OrElse IsPedDrivingVehicle()) Then
                                 THelper.anim_playPedAnim(user, "rcmbarry", "bar_1_attack_intro_aln", 8, THelper.animFlags.moveBoner Or THelper.animFlags.secondaryAnim Or THelper.animFlags.upperBodyOnly, False)
-                                jn = True
+                                bCancelNextLoopAnimationCheck = True
                             Else
                                 THelper.anim_playPedAnim(user, "rcmbarry", "bar_1_attack_intro_aln", 8, THelper.animFlags.normal, False)
                             End If
@@ -427,13 +412,13 @@ Partial Public Class Superman
 
             For Each ent As Entity In hitEntities
                 Try
-                    If (THelper.Exists(ent) AndAlso ((ent.Handle <> user.Handle) AndAlso ((Not ent.IsAttachedTo(user) AndAlso ((Not ki(ent))))))) Then
+                    If (THelper.Exists(ent) AndAlso ((ent.Handle <> user.Handle) AndAlso ((Not ent.IsAttachedTo(user) AndAlso ((Not isTargetedVIP(ent))))))) Then
                         dist = ent.Position.DistanceTo(user.Position)
                         Dim dir As Vector3 = user.Position + aimDir * dist
                         ' Cone test: the point along the aim at the entity's distance must lie
                         ' within max(1, 20% of that distance). At 20 units the tolerance is 4
                         ' units.
-                        If (dir.DistanceTo(ent.Position) < Math.Max(1, (user.Position.DistanceTo(ent.Position) * 0.2))) Then
+                        If (dir.DistanceTo(ent.Position) < System.Math.Max(1, (user.Position.DistanceTo(ent.Position) * 0.2))) Then
                             Dim toEntity As Vector3 = Vector3.Normalize(ent.Position - user.Position)
                             ' Line of sight: a capsule from the head must reach this entity first.
                             hit = World.RaycastCapsule(user.GetBoneCoord(Bone.SKEL_Head) + toEntity * 0.3, ent.Position + toEntity * 0.5, 0.15, IntersectOptions.Everything, user)

@@ -5,17 +5,10 @@ Partial Public Class Superman
     Inherits GTA.Script
 
     Partial Private Class a
-        Private gs As Double
-        Private gt As Double
-        Private ih As Double
-        Private ii As Boolean
         Private ij As Date
         Private ik As Date
         Private il As Date
-        Private CFAA1 As Int16
-        Private iq As THelper.T3DSoundPlayer
         Private ir As Short
-        Private jy As Short
 
         Private Sub ky(ByVal target As GTA.Entity)
             GTA.Native.Function.Call(CType(&H7F0DD2EBBB651AFFUL, Hash), target)
@@ -121,7 +114,7 @@ Partial Public Class Superman
         End Sub
         Private Sub la()
             ' Resets CEAA1 and releases the sound ID before stopping both animations.
-            CEAA1 = 0 : lq()
+            CEAA1 = 0 : stopPtfxVehThrowFx()
             THelper.releaseSoundID(ib, True, False)
             THelper.anim_stopPedAnim(user, "rcmbarry", "bar_1_attack_intro_aln", 2)
             THelper.anim_stopPedAnim(user, "mood_elkcal_1", "facials@p_m_one@variations@elkcall", 2)
@@ -143,7 +136,7 @@ Partial Public Class Superman
                 End If
 
                 ik = Now
-                If lj() = False Then user.Heading = THelper.directionToHeading(attackDir)
+                If IsPedDrivingVehicle() = False Then user.Heading = THelper.directionToHeading(attackDir)
             End If
         End Sub
         Public Sub endLaserAttack()
@@ -170,7 +163,7 @@ Partial Public Class Superman
                 If THelper.anim_isPlayingPedAnim(user, "rcmbarry", "bar_1_attack_intro_aln", 1) = False Then
                     If THelper.canTaskPlayAnim(user) Then
                         If bPlayer = False Then user.Task.ClearAllImmediately()
-                        If bFlying OrElse lj() Then
+                        If bFlying OrElse IsPedDrivingVehicle() Then
                             THelper.anim_playPedAnim(user, "rcmbarry", "bar_1_attack_intro_aln", 8, THelper.animFlags.stopOnLastFrame Or THelper.animFlags.uppercontrol_repeat Or THelper.animFlags.enablePlCtrl, False)
                         Else
                             THelper.anim_playPedAnim(user, "rcmbarry", "bar_1_attack_intro_aln", 8, THelper.animFlags.repeat, False)
@@ -225,7 +218,7 @@ Partial Public Class Superman
                     If headingGap > 20 Then
                         Dim lookDir As GTA.Math.Vector3 = THelper.RotationToDirection(user.Rotation)
                         lookDir += (attackDir - lookDir) * 0.1F
-                        If lj() = False Then user.Heading = THelper.directionToHeading(lookDir)
+                        If IsPedDrivingVehicle() = False Then user.Heading = THelper.directionToHeading(lookDir)
                     End If
                     user.AlwaysKeepTask = False
                     user.Task.LookAt(user.Position + attackDir * 100.0F, 500)
@@ -249,7 +242,7 @@ Partial Public Class Superman
             End If
         End Sub
         Private Sub ld()
-            If lj() = False Then user.Heading = THelper.directionToHeading(attackDir)
+            If IsPedDrivingVehicle() = False Then user.Heading = THelper.directionToHeading(attackDir)
             ih = 0.1
             Dim laserScale As Double = 0.1, smokeScale As Double = 5.0, smokeFactor As Double = 1.0, laserStart As Double = 0.4, laserStep As Double = 0.6, laserEnd As Double = 40.0
             If BFAAA Then laserScale = 0.2 : smokeScale = 7.5 : smokeFactor = 2.5 : laserStart = 0.7 : laserStep = 1.3 : laserEnd = 20.0
@@ -296,10 +289,10 @@ Partial Public Class Superman
             ' ii marks the beam effects as live. le only tears down while it is set, so a second
             ' call does nothing.
             ii = True : ij = Now : ik = Now : il = Now
-            If BFAAA = False AndAlso bFlying = False AndAlso lj() = False Then
+            If BFAAA = False AndAlso bFlying = False AndAlso IsPedDrivingVehicle() = False Then
                 If user.Velocity.Length < 1.2 Then THelper.anim_playPedAnim(user, "move_stealth@generic@core", "idle", 8, THelper.animFlags.enablePlCtrl, False)
             End If
-            iv.Clear() : iw.Clear()
+            mpFistTargets.Clear() : vehHits.Clear()
         End Sub
         Private Sub le()
             ' Only io and im are emptied here. The flare cap in lf depends on io being cleared.
@@ -312,7 +305,7 @@ Partial Public Class Superman
                 For Each effect As Integer In im
                     THelper.ptfx_stop(effect)
                 Next
-                im.Clear() : lq()
+                im.Clear() : stopPtfxVehThrowFx()
                 If iq IsNot Nothing Then iq.stopPlay()
                 THelper.anim_stopPedAnim(user, "rcmbarry", "bar_1_attack_intro_aln", 2)
                 THelper.anim_stopPedAnim(user, "move_stealth@generic@core", "idle", 2)
@@ -370,7 +363,7 @@ Partial Public Class Superman
                     ElseIf hitIsVehicle Then
                         struck.ApplyForce(attackDir * 0.1F * CSng(pushForce) + GTA.Math.Vector3.WorldUp * CSng(liftForce), GTA.Math.Vector3.WorldNorth + GTA.Math.Vector3.WorldEast)
 
-                        B2AAA(CType(struck, GTA.Vehicle), user.Position, hit.HitCoords)
+                        hitVehicle(CType(struck, GTA.Vehicle), user.Position, hit.HitCoords)
                     Else
                         struck.ApplyForce(attackDir * 0.2F * CSng(pushForce) + GTA.Math.Vector3.WorldUp * CSng(liftForce), GTA.Math.Vector3.WorldNorth + GTA.Math.Vector3.WorldEast)
                         If BFAAA Then
@@ -403,7 +396,7 @@ Partial Public Class Superman
                         If flare = -1 Then Continue For
                         THelper.ptfx_setOffset(flare, Superman.es.GetOffsetFromWorldCoords(hit.HitCoords - beamDir * 0.15F), GTA.Math.Vector3.Zero)
                     Next
-                    lg(hit)
+                    doFlightLandEffect(hit)
                     ' ir is set to 3 in lb, so a player burst triggers the debris effect at most
                     ' three times.
                     If bPlayer AndAlso BFAAA AndAlso ir > 0 Then

@@ -7,30 +7,8 @@ Partial Public Class Superman
 
     Partial Private Class a
 
-        Public bPlayer As Boolean
-        Public bAlly As Boolean
-        'Target
-        Public AI_TempTarget As Entity 'nearest hostile entity
-        Public AI_VIP As Entity 'protected entity
-        Private AI_Target_Pos As Vector3
-        Private followOldPos As Vector3
-        Private LastDamageAskUser As DateTime
-        Private randomDamageDelay As Short
-        Private timerStartDriving As DateTime
-        Private bWantedExpiration As Boolean
-
-        'Vision mode
-
-        'Retain users entity data in a list
-        Private loadedEntities As List(Of Entity) 'all the entities around the user
-        Private liftedEntities As List(Of Entity) 'entities whose alpha value was changed, need to reset
-
-        'Steps
-        Public liftEntityStep, grabPedStep As Short
         Public attackDir As Vector3
-        Private laserActive As Boolean
         Public bFlying As Boolean
-        Private oldUserSpeed As Double
         Public flightRot As Vector3
         'MovingTimers 
         Public timerMovingFwd, timerMovingBwd, timerMovingUp, timerMovingDown As DateTime
@@ -209,7 +187,7 @@ Partial Public Class Superman
                 ' distance to the VIP.
                 Dim distVeh As Double = 5
                 If THelper.Exists(target) Then
-                    distVeh = Math.Max(20, target.Velocity.Length * 1.2)
+                    distVeh = System.Math.Max(20, target.Velocity.Length * 1.2)
                 ElseIf THelper.Exists(AI_VIP) Then
                     distVeh = AI_VIP.Position.DistanceTo(user.Position)
                 End If
@@ -244,7 +222,7 @@ Partial Public Class Superman
                     ' the hero's side.
                     If dist > 7 Then
                         If bFlying Then
-                            If dist2D > 10 AndAlso oldUserSpeed < distVeh Then
+                            If dist2D > 10 AndAlso CA0A1 < distVeh Then
                                 timerMovingFwd = Now
                             End If
                         ElseIf followOldPos.DistanceTo(AI_Target_Pos) > 1 OrElse (user.Velocity.Length < 0.2 AndAlso frameCounter Mod 100 = 0) Then
@@ -253,9 +231,9 @@ Partial Public Class Superman
                         End If
                     Else
                         If bFlying Then
-                            If oldUserSpeed > AI_TargetVelocity Then
+                            If CA0A1 > AI_TargetVelocity Then
                                 user.Velocity *= 0.2 'stop immediatly
-                            ElseIf oldUserSpeed - AI_TargetVelocity > 2 Then
+                            ElseIf CA0A1 - AI_TargetVelocity > 2 Then
                                 timerMovingFwd = Now
                             End If
                         End If
@@ -268,7 +246,7 @@ Partial Public Class Superman
                     End If
                 End If
                 ' The laser stops 1500 ms after the last attack decision.
-                If laserActive Then
+                If ig Then
                     Dim ts As TimeSpan = Now.Subtract(LastDamageAskUser)
                     If ts.TotalMilliseconds > 1500 Then
                         endLaserAttack()
@@ -286,10 +264,10 @@ Partial Public Class Superman
                     If dist < 25 Then
                         'Allowed to attack
                         Dim ts As TimeSpan = Now.Subtract(LastDamageAskUser)
-                        If ts.TotalMilliseconds > randomDamageDelay Then
+                        If ts.TotalMilliseconds > gz Then
                             'Anyway actualise LastDamageAsk
                             LastDamageAskUser = Now
-                            randomDamageDelay = CShort(Rand.Next(2000, 5000))
+                            gz = CShort(Rand.Next(2000, 5000))
                             ' While holding something, the attack is a throw toward a point 1.25
                             ' ahead of and 2 above the hero.
                             If liftEntityStep > 0 OrElse grabPedStep > 0 Then
@@ -445,9 +423,9 @@ Partial Public Class Superman
                     visionMode = forcedVisionMode
                 End If
 
-                'liftedEntities contains all the entities alpha value changed around the user
+                'hd contains all the entities alpha value changed around the user
                 'reset the original alpha
-                For Each ent As Entity In liftedEntities
+                For Each ent As Entity In hd
                     ' Alpha is restored before the list is cleared below, otherwise those entities
                     ' would stay faded.
                     Try
@@ -467,7 +445,7 @@ Partial Public Class Superman
                 ' Night vision, thermal vision and the old time cycle are all turned off before
                 ' the new filter is applied, so modes never stack.
                 drawScaleform("MP_Celeb_Preload_Fade", 300, False)
-                liftedEntities.Clear()
+                hd.Clear()
                 'Disable nightVision
                 Native.Function.Call(Hash.SET_NIGHTVISION, False)
                 'Disable infrared vision

@@ -16,19 +16,19 @@ Partial Public Class Superman
                     Dim timeDiff As TimeSpan = DateAndTime.Now.Subtract(Me.mh)
                     ' Aborts when the stored timestamp is over 2 s old or the user is ragdolled;
                     ' it stops the clip and unfreezes so the user is never left frozen.
-                    If timeDiff.TotalMilliseconds > 2000 OrElse B9AAA.user.IsRagdoll Then
-                        THelper.anim_stopPedAnim(B9AAA.user, Me.animSet, Me.anim, 2)
-                        Me.attackStep = 0 : B9AAA.user.FreezePosition = False
+                    If timeDiff.TotalMilliseconds > 2000 OrElse parent.user.IsRagdoll Then
+                        THelper.anim_stopPedAnim(parent.user, Me.animSet, Me.anim, 2)
+                        Me.attackStep = 0 : parent.user.FreezePosition = False
                         Exit Sub
                     End If
-                    If wasFlying AndAlso B9AAA.user.Handle = Game.Player.Character.Handle Then
+                    If wasFlying AndAlso parent.user.Handle = Game.Player.Character.Handle Then
                         Superman.eb = DateAndTime.Now
                     End If
                     ' The direction is only refreshed before the strike, so the final step keeps
                     ' the last direction toward the target.
                     If Me.attackStep < 3 AndAlso THelper.Exists(target) Then
                         Me.md = Me.target.Position
-                        Me.C9AA1 = Vector3.Normalize(md - B9AAA.user.Position)
+                        Me.C9AA1 = Vector3.Normalize(md - parent.user.Position)
                     End If
 
                     Dim ajustedRot As Vector3 = THelper.directionToRotation(Me.C9AA1, 0)
@@ -41,31 +41,31 @@ Partial Public Class Superman
 
                     ' The rotation is reapplied every tick, or the animation and physics would
                     ' turn the user away from the aim.
-                    Native.Function.Call(Hash.SET_ENTITY_ROTATION, B9AAA.user, ajustedRot.X, ajustedRot.Y, ajustedRot.Z, 0, True)
+                    Native.Function.Call(Hash.SET_ENTITY_ROTATION, parent.user, ajustedRot.X, ajustedRot.Y, ajustedRot.Z, 0, True)
                     If Me.attackStep = 1 Then
                         'Play before anim
-                        If B9AAA.bFlying Then
-                            B9AAA.ls(True)
+                        If parent.bFlying Then
+                            parent.land(True)
                             Me.wasFlying = True
                         End If
                         ' Stays in step 1 until the clip is seen playing; the user is frozen
                         ' meanwhile so it does not drift.
-                        If Not THelper.anim_isPlayingPedAnim(B9AAA.user, Me.animSet, Me.anim, 1) Then
-                            If THelper.canTaskPlayAnim(B9AAA.user) Then
-                                B9AAA.user.FreezePosition = True
-                                If Not B9AAA.bPlayer Then
-                                    B9AAA.user.Task.ClearAllImmediately()
+                        If Not THelper.anim_isPlayingPedAnim(parent.user, Me.animSet, Me.anim, 1) Then
+                            If THelper.canTaskPlayAnim(parent.user) Then
+                                parent.user.FreezePosition = True
+                                If Not parent.bPlayer Then
+                                    parent.user.Task.ClearAllImmediately()
                                 End If
-                                THelper.anim_playPedAnim(B9AAA.user, Me.animSet, Me.anim, 100, THelper.animFlags.unk2_air, False)
+                                THelper.anim_playPedAnim(parent.user, Me.animSet, Me.anim, 100, THelper.animFlags.unk2_air, False)
                             End If
                         Else
                             Me.attackStep = 2
-                            B9AAA.user.FreezePosition = False
+                            parent.user.FreezePosition = False
                             ' Restarts the clock so the 300 ms recoil window below counts from the
                             ' start of step 2.
                             Me.mh = DateAndTime.Now
                             If Me.timeStartAnim > 0 Then
-                                THelper.anim_setAnimTime(B9AAA.user, Me.animSet, Me.anim, Me.timeStartAnim)
+                                THelper.anim_setAnimTime(parent.user, Me.animSet, Me.anim, Me.timeStartAnim)
                             End If
                             Me.meleeAttack.hitTrigered = True
                         End If
@@ -74,8 +74,8 @@ Partial Public Class Superman
                         If Me.timeHoldAnim > 0 Then
                             ' Pins the clip at the hold frame during the lunge, and only then is
                             ' the lunge velocity applied.
-                            If THelper.anim_getAnimTime(B9AAA.user, Me.animSet, Me.anim) > Me.timeHoldAnim Then
-                                THelper.anim_setAnimTime(B9AAA.user, Me.animSet, Me.anim, Me.timeHoldAnim)
+                            If THelper.anim_getAnimTime(parent.user, Me.animSet, Me.anim) > Me.timeHoldAnim Then
+                                THelper.anim_setAnimTime(parent.user, Me.animSet, Me.anim, Me.timeHoldAnim)
                                 doAdjust = True
                             End If
                         End If
@@ -86,36 +86,36 @@ Partial Public Class Superman
                             If THelper.Exists(target) Then _
                                 targetSpeed = target.Velocity
                             Dim mult As Double = 1
-                            If B9AAA.bSlowMo Then mult = 5
+                            If parent.bSlowMo Then mult = 5
                             ' For the first 300 ms the user moves back 10 units along the
                             ' direction, plus the target's velocity so the gap stays the same. In
                             ' slow motion that velocity is scaled by 5.
-                            B9AAA.user.Velocity = Me.C9AA1 * -10 + targetSpeed * mult + Vector3.WorldUp * 0.2
+                            parent.user.Velocity = Me.C9AA1 * -10 + targetSpeed * mult + Vector3.WorldUp * 0.2
                             Exit Sub
                         Else
                             ' Probes a capsule of radius 0.1 from 0.5 to 2 units ahead, ignoring
                             ' the user.
-                            Dim ray As RaycastResult = World.RaycastCapsule(B9AAA.user.Position + Me.C9AA1 * 0.5,
-                                                                            B9AAA.user.Position + Me.C9AA1 * 2, 0.1,
-                                                                            IntersectOptions.Everything, B9AAA.user)
+                            Dim ray As RaycastResult = World.RaycastCapsule(parent.user.Position + Me.C9AA1 * 0.5,
+                                                                            parent.user.Position + Me.C9AA1 * 2, 0.1,
+                                                                            IntersectOptions.Everything, parent.user)
                             ' More than 300 ms have already passed here, so a lost target alone
                             ' ends the lunge.
                             If ray.DitHitAnything OrElse (Not THelper.Exists(target) AndAlso DateAndTime.Now.Subtract(Me.mh).TotalMilliseconds > 300) Then
-                                Me.attackStep = 3 : B9AAA.lp(0.5, True)
-                                THelper.anim_setAnimSpeed(B9AAA.user, Me.animSet, Me.anim, 2)
+                                Me.attackStep = 3 : parent.playSupersonicStartFx(0.5, True)
+                                THelper.anim_setAnimSpeed(parent.user, Me.animSet, Me.anim, 2)
                                 ' Jumps to 80% of the hit time at double speed so the strike lands
                                 ' quickly.
-                                THelper.anim_setAnimTime(B9AAA.user, Me.animSet, Me.anim, Me.timeHitAnim * 0.8)
+                                THelper.anim_setAnimTime(parent.user, Me.animSet, Me.anim, Me.timeHitAnim * 0.8)
                                 If ray.DitHitEntity Then
-                                    If B9AAA.user.Handle = Game.Player.Character.Handle Then
+                                    If parent.user.Handle = Game.Player.Character.Handle Then
                                         If Not Superman.ds Then
                                             THelper.shakePlayerCam(2, 0.1)
                                         End If
-                                        THelper.addExplosion(B9AAA.user.Position, THelper.TExplosionType.Boat,
-                                                         0.5, 0, False, True, B9AAA.BAAAA())
+                                        THelper.addExplosion(parent.user.Position, THelper.TExplosionType.Boat,
+                                                         0.5, 0, False, True, parent.BAAAA())
                                     Else
-                                        THelper.addExplosion(B9AAA.user.Position, THelper.TExplosionType.Boat,
-                                                         0.5, 0.5, False, True, B9AAA.user)
+                                        THelper.addExplosion(parent.user.Position, THelper.TExplosionType.Boat,
+                                                         0.5, 0.5, False, True, parent.user)
                                     End If
                                     Dim list As New List(Of Entity)
                                     list.Add(ray.HitEntity)
@@ -123,14 +123,14 @@ Partial Public Class Superman
                                         ' Any exception while affecting the hit entity is
                                         ' swallowed so the attack still finishes.
                                         Try
-                                            If THelper.Exists(ent) AndAlso Not ent.Handle = B9AAA.user.Handle Then
+                                            If THelper.Exists(ent) AndAlso Not ent.Handle = parent.user.Handle Then
                                                 Dim mult As Double = 1
                                                 ' Raises the speed cap so the knockback velocity set
                                                 ' below is not clamped.
                                                 Native.Function.Call(Hash.SET_ENTITY_MAX_SPEED, ent, 1000.0)
                                                 If THelper.isPed(ent) Then
                                                     THelper.setPedToRagdoll(ent, 1000, 1000, 0, True, True, False)
-                                                    Superman.C5AA1(ent, B9AAA.user)
+                                                    Superman.C5AA1(ent, parent.user)
                                                     ' A player with max health under 300 takes a flat
                                                     ' 25.
                                                     If ent.Handle = Game.Player.Character.Handle AndAlso ent.MaxHealth < 300 Then
@@ -138,14 +138,14 @@ Partial Public Class Superman
                                                     Else
                                                         ' Others take 10% of max health with a floor of 150,
                                                         ' e.g. 2000 gives 200 and 1000 gives 150.
-                                                        Superman.fh(ent, CInt(Math.Max(150, ent.MaxHealth * 0.1) * mult), True, Nothing)
+                                                        Superman.fh(ent, CInt(System.Math.Max(150, ent.MaxHealth * 0.1) * mult), True, Nothing)
                                                     End If
                                                     ent.Velocity = Me.C9AA1 * 100 * mult
                                                 End If
                                                 ent.ApplyForce(Me.C9AA1 * 50 * mult, Vector3.WorldEast + Vector3.WorldNorth)
-                                                B9AAA.ke(ent)
+                                                parent.ke(ent)
                                                 If THelper.isVehicle(ray.HitEntity) Then _
-                                                    B9AAA.ku(ray.HitEntity)
+                                                    parent.ku(ray.HitEntity)
                                                 If ent.Model.IsHelicopter OrElse ent.Model.IsPlane Then
                                                     Native.Function.Call(Hash.SET_VEHICLE_OUT_OF_CONTROL, ent, False, True)
                                                 End If
@@ -162,35 +162,35 @@ Partial Public Class Superman
                                 If THelper.Exists(target) Then _
                                     targetSpeed = 100 + target.Velocity.Length
                                 Dim mult As Double = 1
-                                If B9AAA.bSlowMo Then mult = 5
+                                If parent.bSlowMo Then mult = 5
                                 ' Lunge speed is 30 with no target, else 100 plus the target's
                                 ' speed, e.g. a target at 20 gives 120, times 5 in slow motion.
-                                B9AAA.user.Velocity = Me.C9AA1 * targetSpeed * mult
+                                parent.user.Velocity = Me.C9AA1 * targetSpeed * mult
                             End If
                         End If
                     ElseIf Me.attackStep = 3 Then
-                        B9AAA.user.Velocity = Vector3.Zero
+                        parent.user.Velocity = Vector3.Zero
                         ' decelerate
                         timeDiff = DateAndTime.Now.Subtract(Me.mh)
                         ' For 250 ms after the hit the clip is pinned at the hit frame at normal
                         ' speed, then runs on.
                         If timeDiff.TotalMilliseconds < 250 Then
-                            THelper.anim_setAnimTime(B9AAA.user, Me.animSet, Me.anim, Me.timeHitAnim)
-                            THelper.anim_setAnimSpeed(B9AAA.user, Me.animSet, Me.anim, 1)
+                            THelper.anim_setAnimTime(parent.user, Me.animSet, Me.anim, Me.timeHitAnim)
+                            THelper.anim_setAnimSpeed(parent.user, Me.animSet, Me.anim, 1)
                         End If
                         If Me.timeEndAnim > 0 Then
-                            If THelper.anim_getAnimTime(B9AAA.user, Me.animSet, Me.anim) > Me.timeEndAnim Then
-                                THelper.anim_stopPedAnim(B9AAA.user, Me.animSet, Me.anim, 2)
+                            If THelper.anim_getAnimTime(parent.user, Me.animSet, Me.anim) > Me.timeEndAnim Then
+                                THelper.anim_stopPedAnim(parent.user, Me.animSet, Me.anim, 2)
                             End If
                         End If
 
-                        If Not THelper.anim_isPlayingPedAnim(B9AAA.user, Me.animSet, Me.anim, 1) Then
+                        If Not THelper.anim_isPlayingPedAnim(parent.user, Me.animSet, Me.anim, 1) Then
                             ' The end flag is only set on a normal finish, not on the abort above.
                             Me.attackStep = 0 : Me.meleeAttack.endTrigered = True
                             ' Flight is resumed only if the attack began in flight and flight is
                             ' not already on.
-                            If Me.wasFlying AndAlso Not B9AAA.bFlying Then
-                                B9AAA.toggleFlight()
+                            If Me.wasFlying AndAlso Not parent.bFlying Then
+                                parent.toggleFlight()
                             End If
                             Me.wasFlying = False
                         End If

@@ -1,0 +1,307 @@
+Imports GTA
+Imports GTA.Math
+Imports GTA.Native
+
+Partial Public Class Superman
+    Inherits Script
+
+    ' Live laser shots of the cops (ᙅ), and the pool of their projectile props.
+    Private Shared B30AA As New List(Of ᙅ), C30A1 As New List(Of Prop)
+    ' Max flight speed.
+    Private Shared eo As Double = 1000
+
+    ''' <summary>
+    ''' The script's start: the first call sets up everything the ticks use. Ticks wait until the
+    ''' player's character has been in the world for 500 ms.
+    ''' </summary>
+    Private Function isScriptReady() As Boolean
+        If bFirstTick Then
+            bFirstTick = False
+            rndGen = New Random()
+            npcs = New List(Of Ped)
+            nonConsciousNpcs = New List(Of Ped)
+            nearbyEntities = New List(Of Entity)
+            soundsPath = sFilesPath
+            et = New Model("w_pi_pistol")
+            et.Request()
+            hashPlayerBullet = &H1B06D571 ' the pistol
+            iniFile = New CustomIniFile(sFilesPath & "settings.ini")
+            menuIniFile = New CustomIniFile(".\scripts\menu.ini")
+            bDontIncreaseWantedLvl = CBool(iniFile.settingsGetString("general", "bDontIncreaseWantedLvl", "False", True))
+            bDontUseScreenEffects = CBool(iniFile.settingsGetString("general", "bDontUseScreenEffects", "False", True))
+            bDontShakeCamera = CBool(iniFile.settingsGetString("general", "bDontShakeCamera", "False", True))
+            suitClass = New TSuitClass(sFilesPath)
+
+            mMenu = New TMenu(sScriptName)
+            mMenu.addItem("close", "Close")
+            For Each s As TSuit In TSuitClass.suitList
+                mMenu.addItem("suit_" & s.sName, s.sName, s)
+            Next
+            mMenu.addItem("powersOff", "Powers off")
+            mMenu.addItem("spawnAlly", "Spawn ally")
+            mMenu.addItem("spawnEnemy", "Spawn enemy")
+            mMenu.addItem("spawnKiller", "Spawn killer")
+            mMenu.addItem("removeAllies", "Remove allies")
+            mMenu.addItem("removeEnemies", "Remove enemies")
+            mMenu.addItem("removeKillers", "Remove killers")
+            mMenu.addItem("options", "Options")
+            mOptMenu = New TMenu(sScriptName & " options")
+            mOptMenu.addItem("close", "Back")
+            mOptMenu.addItem("bDontIncreaseWantedLvl", "Don't increase wanted level", Nothing, bDontIncreaseWantedLvl)
+            mOptMenu.addItem("bDontUseScreenEffects", "Don't use screen effects", Nothing, bDontUseScreenEffects)
+            mOptMenu.addItem("bDontShakeCamera", "Don't shake camera", Nothing, bDontShakeCamera)
+            mSuitsOptMenu = New TMenu(sScriptName & " suit")
+            mSuitsOptMenu.addItem("close", "Back")
+            mSuitsOptMenu.addItem("spawnAlly", "Spawn as ally")
+            mSuitsOptMenu.addItem("spawnEnemy", "Spawn as enemy")
+            mSuitsOptMenu.addItem("spawnKiller", "Spawn as killer")
+
+            initAnimDict()
+            initPtfxs()
+        End If
+
+        If bLoadedPlayerPos Then
+            If Not THelper.Exists(Game.Player.Character) Then dLoadPlayerPos = Now
+            If Now.Subtract(dLoadPlayerPos).TotalMilliseconds < 500 Then Return False
+            bLoadedPlayerPos = False
+        End If
+        Return True
+    End Function
+
+    ''' <summary>
+    ''' The player's powers, then the cops' live laser shots (each removes itself when done).
+    ''' </summary>
+    Private Sub handlePlayerPowers()
+        mainTick()
+        For i As Integer = B30AA.Count - 1 To 0 Step -1
+            Try
+                B30AA(i).tick()
+            Catch ex As Exception
+                B30AA.RemoveAt(i)
+            End Try
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' st equips st (powers must be off); Nothing takes the powers and the suit off. togglePowers
+    ''' alone (on death) keeps suit, so addSuit can give it back after the respawn.
+    ''' </summary>
+    Private Sub setPlayerSuit(ByVal st As TSuit)
+        togglePowers(st)
+        If st Is Nothing Then suit = Nothing
+    End Sub
+
+    ''' <summary>
+    ''' False takes the powers off, True gives the kept suit's powers back.
+    ''' </summary>
+    Private Sub addSuit(ByVal bAdd As Boolean)
+        If Not bAdd Then
+            If su IsNot Nothing Then togglePowers(Nothing)
+        ElseIf suit IsNot Nothing AndAlso su Is Nothing Then
+            togglePowers(suit)
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' After a respawn: the slow motion of the old life ends.
+    ''' </summary>
+    Private Sub refreshPlayer()
+        bPauseAction = False
+        bChargingAttack = False
+        Game.TimeScale = 1.0F
+    End Sub
+
+    ''' <summary>
+    ''' The cops picked into npcs are set on the player (they get the railgun once they shoot).
+    ''' </summary>
+    Private Sub updateHumanCops()
+        For Each n As Ped In npcs
+            If Not n.IsShooting Then Native.Function.Call(Hash.TASK_COMBAT_PED, n, Game.Player.Character, 0, 16)
+        Next
+    End Sub
+
+    Private MustInherit Class sDamagableObj
+        Public MustOverride Sub tick()
+    End Class
+
+#Region "Names of one state"
+    Private Shared ReadOnly Property dr As Boolean
+        Get
+            Return bDontUseScreenEffects
+        End Get
+    End Property
+    Private Shared ReadOnly Property ds As Boolean
+        Get
+            Return bDontShakeCamera
+        End Get
+    End Property
+    Private Shared ReadOnly Property disableCamShake As Boolean
+        Get
+            Return bDontShakeCamera
+        End Get
+    End Property
+    Private Shared ReadOnly Property bNoCamShake As Boolean
+        Get
+            Return bDontShakeCamera
+        End Get
+    End Property
+    Private Shared ReadOnly Property dt As Boolean
+        Get
+            Return bDontIncreaseWantedLvl
+        End Get
+    End Property
+    Private Shared ReadOnly Property bNoExplosionBlame As Boolean
+        Get
+            Return bDontIncreaseWantedLvl
+        End Get
+    End Property
+
+    Private Shared ReadOnly Property handlerTick As Short
+        Get
+            Return iTickCounter
+        End Get
+    End Property
+    Private Shared ReadOnly Property du As Short
+        Get
+            Return iTickCounter
+        End Get
+    End Property
+    Private Shared ReadOnly Property frameCount As Short
+        Get
+            Return iTickCounter
+        End Get
+    End Property
+    Private Shared ReadOnly Property frameCounter As Short
+        Get
+            Return iTickCounter
+        End Get
+    End Property
+    Private Shared ReadOnly Property gameTicks As Short
+        Get
+            Return iTickCounter
+        End Get
+    End Property
+
+    Private Shared ReadOnly Property dh As String
+        Get
+            Return soundsPath
+        End Get
+    End Property
+    Private Shared ReadOnly Property dPath As String
+        Get
+            Return soundsPath
+        End Get
+    End Property
+    Private Shared ReadOnly Property path As String
+        Get
+            Return soundsPath
+        End Get
+    End Property
+
+    Private Shared ReadOnly Property di As Random
+        Get
+            Return rndGen
+        End Get
+    End Property
+    Private Shared ReadOnly Property randomGen As Random
+        Get
+            Return rndGen
+        End Get
+    End Property
+    Private Shared ReadOnly Property Rand As Random
+        Get
+            Return rndGen
+        End Get
+    End Property
+    Private Shared ReadOnly Property rnd As Random
+        Get
+            Return rndGen
+        End Get
+    End Property
+
+    Private Shared ReadOnly Property er As List(Of a)
+        Get
+            Return listSuper
+        End Get
+    End Property
+    Private Shared ReadOnly Property ev As List(Of d)
+        Get
+            Return listTickObjects
+        End Get
+    End Property
+
+    Private Shared ReadOnly Property effectsProp As Prop
+        Get
+            Return es
+        End Get
+    End Property
+    Private Shared ReadOnly Property ptfxEntity As Prop
+        Get
+            Return es
+        End Get
+    End Property
+    Private Shared ReadOnly Property effectsEntity As Prop
+        Get
+            Return es
+        End Get
+    End Property
+
+    Private Shared Function canPlayPtfx() As Boolean
+        Return gh()
+    End Function
+    Private Shared Function useExtraEffects() As Boolean
+        Return gh()
+    End Function
+    Private Shared Function isDebrisAllowed() As Boolean
+        Return gh()
+    End Function
+
+    ' Calls with a duration start a screen effect, calls with the name only stop it.
+    Private Shared Sub PlaySoundFrontend(ByVal effectName As String, ByVal duration As Integer, ByVal looped As Boolean)
+        gf(effectName, duration, looped)
+    End Sub
+    Private Shared Sub playSound(ByVal effectName As String, ByVal duration As Integer, ByVal looped As Boolean)
+        gf(effectName, duration, looped)
+    End Sub
+    Private Shared Sub drawScaleform(ByVal effectName As String, ByVal duration As Integer, ByVal looped As Boolean)
+        gf(effectName, duration, looped)
+    End Sub
+    Private Shared Sub stopScreenEffect(ByVal effectName As String)
+        gg(effectName)
+    End Sub
+    Private Shared Sub StopSoundFrontend(ByVal effectName As String)
+        gg(effectName)
+    End Sub
+    Private Shared Sub startScreenEffect(ByVal effectName As String)
+        gg(effectName)
+    End Sub
+    Private Shared Sub playScreenEffect(ByVal effectName As String)
+        gg(effectName)
+    End Sub
+    Private Shared Sub playSound_frontend(ByVal effectName As String)
+        gg(effectName)
+    End Sub
+
+    Private Shared Sub fh(ByVal p As Ped, ByVal damage As Integer, Optional ByVal bEfx As Boolean = True, Optional ByVal impactPoint As Vector3 = Nothing)
+        punchPed(p, damage, bEfx, impactPoint)
+    End Sub
+    Private Shared Sub damagePed(ByVal p As Ped, ByVal damage As Integer, Optional ByVal bEfx As Boolean = True, Optional ByVal impactPoint As Vector3 = Nothing)
+        punchPed(p, damage, bEfx, impactPoint)
+    End Sub
+    Private Shared Sub applyDamageToPed(ByVal p As Ped, ByVal damage As Integer, Optional ByVal bEfx As Boolean = True, Optional ByVal impactPoint As Vector3 = Nothing)
+        punchPed(p, damage, bEfx, impactPoint)
+    End Sub
+
+    ' The victim is shot by the attacker (a bullet of 1), so the game sees the attack.
+    Private Shared Sub C5AA1(ByVal victim As Entity, ByVal attacker As Entity)
+        shootEntityWithBullet(victim, attacker)
+    End Sub
+    Private Shared Sub setAggressiveTo(ByVal victim As Entity, ByVal attacker As Entity)
+        shootEntityWithBullet(victim, attacker)
+    End Sub
+    Private Shared Sub setPedAsShot(ByVal victim As Entity, ByVal attacker As Entity)
+        shootEntityWithBullet(victim, attacker)
+    End Sub
+#End Region
+
+End Class

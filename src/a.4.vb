@@ -1,0 +1,151 @@
+Imports GTA
+Imports GTA.Math
+Imports GTA.Native
+
+Partial Public Class Superman
+    Inherits Script
+
+    Partial Private Class a
+
+        ''' <summary>
+        ''' Runs once per frame for every hero, the player's and NPCs' (Superman.onTick). The player's
+        ''' input is read later in the frame by mainTick, so this frame acts on the last frame's input;
+        ''' an NPC's input comes from UserAIConsole first. The movement jobs come before the holds and
+        ''' the attacks, so an attack's velocity wins over the flight or sprint velocity of the frame.
+        ''' </summary>
+        Public Sub tick()
+            ' The speed at the start of the frame; every job below reads it as the current speed.
+            CA0A1 = user.Velocity.Length()
+
+            UserAIConsole()
+
+            kd()
+            ma()
+            updateToughness()
+            kl()
+
+            processSupersonicCharge()
+            ly()
+            processFlyAnims()
+            doBoostSpeed()
+            doGroundSmashFlightHitDetection()
+
+            kn()
+            B0AAA()
+            updateThrownEntity()
+
+            lc()
+            C1AA1()
+            kw()
+            doClosestMeleeAttack()
+
+            ' Crashed trains (BBAAA is shared, as Player.handleTranformation ticked it). Walking from
+            ' the end keeps the indices valid when a listener drops itself.
+            For m As Integer = BBAAA.Count - 1 To 0 Step -1
+                Try
+                    BBAAA(m).tick()
+                Catch
+                End Try
+            Next
+
+            ' Reapplied every frame while powered; togglePowers turns them back on.
+            Native.Function.Call(Hash.SET_PED_CAN_PLAY_AMBIENT_ANIMS, user, False)
+            Native.Function.Call(Hash.SET_PED_CAN_PLAY_AMBIENT_BASE_ANIMS, user, False)
+            Native.Function.Call(Hash.SET_PED_CAN_PLAY_GESTURE_ANIMS, user, False)
+            Native.Function.Call(Hash.SET_PED_CAN_PLAY_VISEME_ANIMS, user, False)
+            Native.Function.Call(Hash.SET_PED_CAN_ARM_IK, user, False)
+            Native.Function.Call(Hash.SET_PED_CAN_LEG_IK, user, False)
+            Native.Function.Call(Hash.SET_PED_CAN_TORSO_IK, user, False)
+            Native.Function.Call(Hash.SET_PED_CAN_HEAD_IK, user, False)
+        End Sub
+
+        ''' <summary>
+        ''' Builds the melee attacks in CDAA1: three punches that THelper.TMeleeAttack plays alone (no
+        ''' TMelee anim, so ground only), two animated attacks driven by TMelee.doTick (the only ones
+        ''' kt uses in the air), and groundSmashAttack, which stays in CDAA1 so kw ticks it too. The
+        ''' first punch is the current attack until kt picks one.
+        ''' </summary>
+        Private Sub ks()
+            CDAA1.Add(New TMelee(Me, New THelper.TMeleeAttack(user, "melee@unarmed@streamed_core", "heavy_punch_a", 1.25, 0.35, Bone.SKEL_R_Hand)))
+            CDAA1.Add(New TMelee(Me, New THelper.TMeleeAttack(user, "melee@unarmed@streamed_core", "heavy_punch_b", 1.25, 0.35, Bone.SKEL_L_Hand)))
+            CDAA1.Add(New TMelee(Me, New THelper.TMeleeAttack(user, "melee@unarmed@streamed_core", "heavy_punch_c", 1.25, 0.35, Bone.SKEL_R_Hand)))
+            ' An animated attack's TMeleeAttack plays the same clip, since kw's hit-stop sets that
+            ' clip's speed.
+            For Each clip As String In {"running_punch", "walking_punch"}
+                Dim airAttack As New TMelee(Me, New THelper.TMeleeAttack(user, "melee@unarmed@streamed_core", clip))
+                airAttack.animSet = "melee@unarmed@streamed_core" : airAttack.anim = clip
+                airAttack.timeStartAnim = 0.1 : airAttack.timeHoldAnim = 0.2 : airAttack.timeHitAnim = 0.4 : airAttack.timeEndAnim = 0.8
+                CDAA1.Add(airAttack)
+            Next
+            ' No anim: kt's air queue counts only attacks with one, and never takes this one.
+            groundSmashAttack = New TMelee(Me, New THelper.TMeleeAttack(user, "melee@small_wpn@streamed_core", "ground_attack_on_spot"))
+            groundSmashAttack.bGroundSmash = True
+            CDAA1.Add(groundSmashAttack)
+            currentMeleeAttack = CDAA1(0)
+        End Sub
+
+        ''' <summary>
+        ''' A hit on something that is not a ped. Only a train needs more: one ᙃ per train, which
+        ''' registers itself in BBAAA and keeps pushing it.
+        ''' </summary>
+        Private Sub ke(ByVal ent As Entity)
+            If Not THelper.isVehicle(ent) OrElse Not ent.Model.IsTrain Then Exit Sub
+            For Each listener As ᙃ In BBAAA
+                If THelper.Exists(listener.train) AndAlso listener.train.Handle = ent.Handle Then Exit Sub
+            Next
+            Dim crash As New ᙃ(CType(ent, Vehicle))
+        End Sub
+
+        ''' <summary>
+        ''' An attack, a throw, or a lift or grab that is still picking up (lift steps 1-5, grab steps
+        ''' 1-3). Holding (lift step 6, grab step 4) is not an action.
+        ''' </summary>
+        Private Function isActionInProgress() As Boolean
+            Return attackInProgress() OrElse (liftEntityStep > 0 AndAlso liftEntityStep < 6) OrElse (grabPedStep > 0 AndAlso grabPedStep < 4)
+        End Function
+
+        ''' <summary>
+        ''' No flight from a vehicle, nor while getting into one.
+        ''' </summary>
+        Private Function isFlightBlocked() As Boolean
+            Return IsPedDrivingVehicle()
+        End Function
+
+        ''' <summary>
+        ''' No flight or supersonic charge during an action.
+        ''' </summary>
+        Private Function isChargeBlocked() As Boolean
+            Return isActionInProgress()
+        End Function
+
+        ''' <summary>
+        ''' Ends the flight effects (the trails) when landing.
+        ''' </summary>
+        Private Sub finiFxFly()
+            lz()
+        End Sub
+
+        ''' <summary>
+        ''' A ground attack is made on foot: a flying hero lands at once, so the smash alone moves it.
+        ''' </summary>
+        Private Sub setInLandingStance(ByVal bInLandingStance As Boolean)
+            If bInLandingStance AndAlso bFlying Then land(True)
+        End Sub
+
+        ''' <summary>
+        ''' Keeps the player's flight camera on as the hero leaves flight for the dash to the target.
+        ''' </summary>
+        Private Sub setWatchingFlyTarget(ByVal bWatching As Boolean)
+            If bWatching AndAlso bPlayer Then Superman.eb = Now
+        End Sub
+
+        ''' <summary>
+        ''' Stamps the throw; updateToughness lets the hero ragdoll again only 1 s after it.
+        ''' </summary>
+        Private Sub setLastTimeShot()
+            hq = Now
+        End Sub
+
+    End Class
+
+End Class

@@ -1,0 +1,535 @@
+' Part of the stand-in of the game's scripting host (not the real host): entities kept in memory.
+Imports GTA.Math
+Imports SHVDN
+
+Namespace GTA
+
+    Partial Public Class Entity
+        Private ReadOnly _handle As Integer
+        Friend Kind As String                 ' "ped", "vehicle" or "prop"
+        Friend Pos As Vector3
+        Friend Vel As Vector3
+        Friend Rot As Vector3
+        Friend HP As Integer
+        Friend MaxHP As Integer
+        Friend Deleted As Boolean
+        Friend TheBlip As Blip
+        Friend Parent As Entity
+        Friend AttachOffset As Vector3
+        Friend AttachRotation As Vector3
+        Friend AttachBone As Integer
+        Friend Collision As Boolean = True
+        Friend Gravity As Boolean = True
+        Friend Invincible As Boolean
+        Friend LastDamager As Entity
+        Friend Anims As New Dictionary(Of String, AnimState)
+        Private _model As Model
+
+        Friend Sub New(kind As String, m As Model, pos As Vector3, maxHealth As Integer)
+            _handle = Host.NewHandle()
+            Me.Kind = kind : _model = m : Me.Pos = pos : MaxHP = maxHealth : HP = maxHealth
+        End Sub
+
+        Public ReadOnly Property Handle As Integer
+            Get
+                Return _handle
+            End Get
+        End Property
+        Public Property Model As Model
+            Get
+                Return _model
+            End Get
+            Friend Set(value As Model)
+                _model = value
+            End Set
+        End Property
+        Public Function Exists() As Boolean
+            Return Not Deleted
+        End Function
+
+        Public Property Position As Vector3
+            Get
+                Return Pos
+            End Get
+            Set(value As Vector3)
+                Pos = value
+            End Set
+        End Property
+        Public Property PositionNoOffset As Vector3
+            Get
+                Return Pos
+            End Get
+            Set(value As Vector3)
+                Pos = value
+            End Set
+        End Property
+        Public Property Velocity As Vector3
+            Get
+                Return Vel
+            End Get
+            Set(value As Vector3)
+                Vel = value
+            End Set
+        End Property
+        Public Property Rotation As Vector3
+            Get
+                Return Rot
+            End Get
+            Set(value As Vector3)
+                Rot = value
+                Rot.Z = Host.Wrap360(Rot.Z)
+            End Set
+        End Property
+        Public Property Heading As Single
+            Get
+                Return Host.Wrap360(Rot.Z)
+            End Get
+            Set(value As Single)
+                Rot.Z = Host.Wrap360(value)
+            End Set
+        End Property
+        Public ReadOnly Property ForwardVector As Vector3
+            Get
+                Return Host.RotationToDirection(Rot)
+            End Get
+        End Property
+        Public ReadOnly Property RightVector As Vector3
+            Get
+                Return Host.HeadingRight(Rot.Z)
+            End Get
+        End Property
+        Public ReadOnly Property UpVector As Vector3
+            Get
+                Return Vector3.WorldUp
+            End Get
+        End Property
+        Public ReadOnly Property HeightAboveGround As Single
+            Get
+                Return Pos.Z
+            End Get
+        End Property
+        Public ReadOnly Property IsInAir As Boolean
+            Get
+                Return Pos.Z > 0.05 AndAlso Parent Is Nothing
+            End Get
+        End Property
+
+        Public Property Health As Integer
+            Get
+                Return HP
+            End Get
+            Set(value As Integer)
+                HP = value
+            End Set
+        End Property
+        Public Property MaxHealth As Integer
+            Get
+                Return MaxHP
+            End Get
+            Set(value As Integer)
+                MaxHP = value
+            End Set
+        End Property
+        Public ReadOnly Property IsDead As Boolean
+            Get
+                Return HP <= 0
+            End Get
+        End Property
+        Public ReadOnly Property IsAlive As Boolean
+            Get
+                Return HP > 0
+            End Get
+        End Property
+        Public Property IsInvincible As Boolean
+            Get
+                Return Invincible
+            End Get
+            Set(value As Boolean)
+                Invincible = value
+            End Set
+        End Property
+        Public Property IsBulletProof As Boolean
+        Public Property IsFireProof As Boolean
+        Public Property IsExplosionProof As Boolean
+        Public Property IsCollisionProof As Boolean
+        Public Property IsMeleeProof As Boolean
+        Public Property IsVisible As Boolean = True
+        Public Property Alpha As Integer = 255
+        Public Sub ResetAlpha()
+            Alpha = 255
+        End Sub
+        Public Property FreezePosition As Boolean
+        Public Property IsPersistent As Boolean
+        Public Property HasCollision As Boolean
+            Get
+                Return Collision
+            End Get
+            Set(value As Boolean)
+                Collision = value
+            End Set
+        End Property
+        Public ReadOnly Property IsOnScreen As Boolean
+            Get
+                Return Not Deleted AndAlso Pos.DistanceTo(Host.CameraPosition()) <= 150
+            End Get
+        End Property
+
+        Public Function AddBlip() As Blip
+            TheBlip = New Blip(Me)
+            Return TheBlip
+        End Function
+        Public ReadOnly Property CurrentBlip As Blip
+            Get
+                If TheBlip Is Nothing Then Return New Blip(Nothing)
+                Return TheBlip
+            End Get
+        End Property
+
+        Public Sub AttachTo(e As Entity, boneIndex As Integer)
+            AttachTo(e, boneIndex, Vector3.Zero, Vector3.Zero)
+        End Sub
+        Public Sub AttachTo(e As Entity, boneIndex As Integer, position As Vector3, rotation As Vector3)
+            If e Is Nothing OrElse e Is Me Then Exit Sub
+            Parent = e : AttachBone = boneIndex : AttachOffset = position : AttachRotation = rotation
+            Host.FollowParent(Me)
+        End Sub
+        Public Sub Detach()
+            Parent = Nothing
+        End Sub
+        Public Function IsAttached() As Boolean
+            Return Parent IsNot Nothing
+        End Function
+        Public Function IsAttachedTo(e As Entity) As Boolean
+            Return e IsNot Nothing AndAlso Parent Is e
+        End Function
+
+        Public Sub Delete()
+            Host.DeleteEntity(Me)
+        End Sub
+        Public Sub MarkAsNoLongerNeeded()
+            IsPersistent = False
+        End Sub
+
+        Public Sub ApplyForce(direction As Vector3)
+            ApplyForce(direction, Vector3.Zero)
+        End Sub
+        Public Sub ApplyForce(direction As Vector3, rotation As Vector3)
+            If FreezePosition Then Exit Sub
+            Vel += direction
+        End Sub
+        Public Sub ApplyForceRelative(direction As Vector3)
+            ApplyForce(GetOffsetInWorldCoords(direction) - Pos)
+        End Sub
+
+        Public Function GetOffsetInWorldCoords(offset As Vector3) As Vector3
+            Return Host.OffsetToWorld(Pos, Rot.Z, offset)
+        End Function
+        Public Function GetOffsetFromWorldCoords(worldCoords As Vector3) As Vector3
+            Return Host.WorldToOffset(Pos, Rot.Z, worldCoords)
+        End Function
+        Public Function IsNearEntity(e As Entity, distance As Vector3) As Boolean
+            Dim d As Vector3 = e.Pos - Pos
+            Return System.Math.Abs(d.X) <= distance.X AndAlso System.Math.Abs(d.Y) <= distance.Y AndAlso System.Math.Abs(d.Z) <= distance.Z
+        End Function
+        Public Function IsInRangeOf(p As Vector3, range As Single) As Boolean
+            Return Pos.DistanceTo(p) <= range
+        End Function
+        Public Function IsTouching(e As Entity) As Boolean
+            Return e IsNot Nothing AndAlso Host.SphereCentre(Me).DistanceTo(Host.SphereCentre(e)) <= Host.SphereRadius(Me) + Host.SphereRadius(e)
+        End Function
+
+        Public Overrides Function ToString() As String
+            Return Kind & " " & Handle
+        End Function
+        Public Overrides Function Equals(obj As Object) As Boolean
+            Return TypeOf obj Is Entity AndAlso DirectCast(obj, Entity).Handle = Handle
+        End Function
+        Public Overrides Function GetHashCode() As Integer
+            Return Handle
+        End Function
+    End Class
+
+    Partial Public Class Ped
+        Inherits Entity
+        Friend ShootTicks As Integer
+        Friend Vehicle As Vehicle
+        Friend Seat As Integer
+        Friend RagdollUntil As Long
+        Friend RunTarget As Vector3?
+        Friend LookTarget As Vector3?
+        Friend PedType As Integer = 4
+        Friend Components As New Dictionary(Of Integer, Integer())
+        Friend Clipset As String = ""
+        Friend LastImpact As Vector3
+        Private ReadOnly _task As Tasks
+        Private ReadOnly _weapons As WeaponCollection
+
+        Friend Sub New(m As Model, pos As Vector3)
+            MyBase.New("ped", m, pos, 200)
+            _task = New Tasks(Me) : _weapons = New WeaponCollection(Me)
+        End Sub
+
+        Public ReadOnly Property Task As Tasks
+            Get
+                Return _task
+            End Get
+        End Property
+        Public ReadOnly Property Weapons As WeaponCollection
+            Get
+                Return _weapons
+            End Get
+        End Property
+        Public ReadOnly Property IsShooting As Boolean
+            Get
+                Return ShootTicks > 0
+            End Get
+        End Property
+        Public ReadOnly Property IsPlayer As Boolean
+            Get
+                Return Me Is Host.PlayerPed
+            End Get
+        End Property
+        Public ReadOnly Property CurrentVehicle As Vehicle
+            Get
+                Return Vehicle
+            End Get
+        End Property
+        Public ReadOnly Property LastVehicle As Vehicle
+            Get
+                Return Vehicle
+            End Get
+        End Property
+        Public Function IsInVehicle() As Boolean
+            Return Vehicle IsNot Nothing
+        End Function
+        Public Function IsInVehicle(v As Vehicle) As Boolean
+            Return Vehicle IsNot Nothing AndAlso Vehicle Is v
+        End Function
+        Public ReadOnly Property IsOnFoot As Boolean
+            Get
+                Return Vehicle Is Nothing
+            End Get
+        End Property
+        Public ReadOnly Property IsGettingIntoAVehicle As Boolean
+            Get
+                Return False
+            End Get
+        End Property
+        Public Function GetVehicleIsTryingToEnter() As Vehicle
+            Return Nothing
+        End Function
+        Public ReadOnly Property IsRagdoll As Boolean
+            Get
+                Return RagdollUntil > Host.GameTime
+            End Get
+        End Property
+        Public Property CanRagdoll As Boolean = True
+        Public Property AlwaysKeepTask As Boolean
+        Public Property BlockPermanentEvents As Boolean
+        Public Property CanSufferCriticalHits As Boolean = True
+        Public Property IsEnemy As Boolean
+        Public Property Armor As Integer
+        Public Sub Kill()
+            Host.Damage(Me, HP + 1000, Nothing, True)
+        End Sub
+        Public Sub Resurrect()
+            HP = MaxHP
+        End Sub
+        Public Sub ClearBloodDamage()
+        End Sub
+        Public Function GetBoneIndex(b As Bone) As Integer
+            Return CInt(b)
+        End Function
+        Public Function GetBoneCoord(b As Bone) As Vector3
+            Return GetBoneCoord(b, Vector3.Zero)
+        End Function
+        Public Function GetBoneCoord(b As Bone, offset As Vector3) As Vector3
+            Return Host.BoneCoord(Me, CInt(b), offset)
+        End Function
+        Public Function GetLastWeaponImpactCoords() As Vector3
+            Return LastImpact
+        End Function
+    End Class
+
+    Partial Public Class Vehicle
+        Inherits Entity
+        Friend BrokenDoors As New HashSet(Of Integer)
+        Friend BurstTires As New HashSet(Of Integer)
+        Friend SmashedWindows As New HashSet(Of Integer)
+
+        Friend Sub New(m As Model, pos As Vector3, heading As Single)
+            MyBase.New("vehicle", m, pos, 1000)
+            Rot.Z = Host.Wrap360(heading)
+        End Sub
+
+        Public Property PrimaryColor As VehicleColor
+        Public Property SecondaryColor As VehicleColor
+        Public Property CustomPrimaryColor As System.Drawing.Color
+        Public Property CustomSecondaryColor As System.Drawing.Color
+        Public Property Livery As Integer
+        Public Property CanTiresBurst As Boolean = True
+        Public Property EngineHealth As Single = 1000
+        Public Property EngineRunning As Boolean
+        Public Property Speed As Single
+            Get
+                Return Vel.Length()
+            End Get
+            Set(value As Single)
+                Vel = ForwardVector * value
+            End Set
+        End Property
+        Public Sub BreakDoor(d As VehicleDoor)
+            BrokenDoors.Add(CInt(d))
+        End Sub
+        Public Sub SmashWindow(w As VehicleWindow)
+            SmashedWindows.Add(CInt(w))
+        End Sub
+        Public Sub BurstTire(wheel As Integer)
+            If CanTiresBurst Then BurstTires.Add(wheel)
+        End Sub
+        Public Function IsTireBurst(wheel As Integer) As Boolean
+            Return BurstTires.Contains(wheel)
+        End Function
+        Public Function GetBoneIndex(name As String) As Integer
+            Return If(String.IsNullOrEmpty(name), -1, 1)
+        End Function
+        Public Function GetBoneCoord(boneIndex As Integer) As Vector3
+            Return Pos + New Vector3(0, 0, 0.5)
+        End Function
+        Public Function GetPedOnSeat(seat As VehicleSeat) As Ped
+            Return Host.PedInSeat(Me, CInt(seat))
+        End Function
+        Public ReadOnly Property Driver As Ped
+            Get
+                Return Host.PedInSeat(Me, -1)
+            End Get
+        End Property
+        Public Sub Explode()
+            Host.Damage(Me, HP + 1000, Nothing, True)
+            Host.Explosion(Nothing, Pos, 7, 1)
+        End Sub
+    End Class
+
+    Partial Public Class Prop
+        Inherits Entity
+        Friend Sub New(m As Model, pos As Vector3)
+            MyBase.New("prop", m, pos, 1000)
+        End Sub
+    End Class
+
+    Partial Public Class Blip
+        Friend Owner As Entity
+        Friend Sub New(owner As Entity)
+            Me.Owner = owner
+        End Sub
+        Public Property Sprite As Integer = 1
+        Public Property Color As BlipColor = BlipColor.White
+        Public Property Name As String = ""
+        Public Property Scale As Single = 1
+        Public Property IsShortRange As Boolean
+        Public Property IsFriendly As Boolean
+        Public Sub Remove()
+            If Owner IsNot Nothing AndAlso Owner.TheBlip Is Me Then Owner.TheBlip = Nothing
+            Owner = Nothing
+        End Sub
+        Public Function Exists() As Boolean
+            Return Owner IsNot Nothing
+        End Function
+    End Class
+
+    Partial Public Class Tasks
+        Private ReadOnly ped As Ped
+        Friend Sub New(p As Ped)
+            ped = p
+        End Sub
+        Public Sub ClearAll()
+            ped.RunTarget = Nothing
+            ped.LookTarget = Nothing
+        End Sub
+        Public Sub ClearAllImmediately()
+            ClearAll()
+            ped.Anims.Clear()
+        End Sub
+        Public Sub ClearLookAt()
+            ped.LookTarget = Nothing
+        End Sub
+        Public Sub LookAt(position As Vector3, duration As Integer)
+            ped.LookTarget = position
+        End Sub
+        Public Sub LookAt(e As Entity, duration As Integer)
+            ped.LookTarget = e.Position
+        End Sub
+        Public Sub RunTo(position As Vector3)
+            ped.RunTarget = position
+        End Sub
+        Public Sub [GoTo](position As Vector3)
+            ped.RunTarget = position
+        End Sub
+        Public Sub StandStill(duration As Integer)
+            ClearAll()
+        End Sub
+        Public Sub FightAgainst(target As Ped)
+            ped.RunTarget = target.Position
+        End Sub
+        Public Sub FleeFrom(target As Ped)
+            ped.RunTarget = ped.Position + Vector3.Normalize(ped.Position - target.Position) * 50
+        End Sub
+        Public Sub WanderAround()
+        End Sub
+    End Class
+
+    Partial Public Class Weapon
+        Public Property Hash As WeaponHash = WeaponHash.Unarmed
+        Public Property Ammo As Integer
+        Public Property AmmoInClip As Integer
+        Public ReadOnly Property Model As Model
+            Get
+                Return New Model(Host.ToInt32(CLng(Hash)))
+            End Get
+        End Property
+        Public ReadOnly Property IsPresent As Boolean
+            Get
+                Return True
+            End Get
+        End Property
+    End Class
+
+    Partial Public Class WeaponCollection
+        Private ReadOnly ped As Ped
+        Friend Owned As New Dictionary(Of WeaponHash, Weapon)
+        Private _current As New Weapon
+        Friend Sub New(p As Ped)
+            ped = p
+            Owned(WeaponHash.Unarmed) = _current
+        End Sub
+        Public ReadOnly Property Current As Weapon
+            Get
+                Return _current
+            End Get
+        End Property
+        Public Function Give(h As WeaponHash, ammo As Integer, equipNow As Boolean, isAmmoLoaded As Boolean) As Weapon
+            Dim w As Weapon = Nothing
+            If Not Owned.TryGetValue(h, w) Then
+                w = New Weapon With {.Hash = h}
+                Owned(h) = w
+            End If
+            w.Ammo += ammo
+            If equipNow Then _current = w
+            Return w
+        End Function
+        Public Function HasWeapon(h As WeaponHash) As Boolean
+            Return Owned.ContainsKey(h)
+        End Function
+        Public Function [Select](h As WeaponHash) As Boolean
+            If Not Owned.ContainsKey(h) Then Return False
+            _current = Owned(h)
+            Return True
+        End Function
+        Public Sub RemoveAll()
+            Owned.Clear()
+            _current = New Weapon
+            Owned(WeaponHash.Unarmed) = _current
+        End Sub
+    End Class
+
+End Namespace

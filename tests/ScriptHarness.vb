@@ -1,0 +1,87 @@
+Imports System.IO
+Imports SHVDN
+
+''' <summary>
+''' Starts the script in the stand-in host, as the runner does, in a copy of the shipped data folder,
+''' and drives it with the runner's commands.
+''' </summary>
+Public MustInherit Class ScriptHarness
+    Protected dataFolder As String
+
+    <SetUp>
+    Public Sub StartScript()
+        Dim source As String = Path.Combine(TestContext.CurrentContext.TestDirectory, "..", "..", "..", "..", "src", "scripts")
+        dataFolder = Path.Combine(Path.GetTempPath(), "superman-test-" & Guid.NewGuid().ToString("N"))
+        copyFolder(source, Path.Combine(dataFolder, "scripts"))
+        Environment.CurrentDirectory = dataFolder
+        Restart()
+    End Sub
+
+    ''' <summary>A new start of the game: a new world and a new script, on the same data folder.</summary>
+    Protected Sub Restart()
+        Host.Reset()
+        Host.LoadScripts(GetType(Superman).Assembly)
+        Run("wait 700")
+    End Sub
+
+    Protected Function DataFile(relative As String) As String
+        Return Path.Combine(dataFolder, "scripts", relative)
+    End Function
+
+    <TearDown>
+    Public Sub StopScript()
+        Run("key LControlKey+N", "wait 50")
+        Environment.CurrentDirectory = Path.GetTempPath()
+        Directory.Delete(dataFolder, True)
+    End Sub
+
+    Private Shared Sub copyFolder(source As String, target As String)
+        Directory.CreateDirectory(target)
+        For Each f As String In Directory.GetFiles(source)
+            File.Copy(f, Path.Combine(target, Path.GetFileName(f)))
+        Next
+        For Each d As String In Directory.GetDirectories(source)
+            copyFolder(d, Path.Combine(target, Path.GetFileName(d)))
+        Next
+    End Sub
+
+    ''' <summary>Runs the commands and answers the lines they printed.</summary>
+    Protected Function Run(ParamArray commands As String()) As List(Of String)
+        Dim first As Integer = Host.Output.Count
+        For Each c As String In commands
+            Host.RunCommand(c)
+        Next
+        Return Host.Output.Skip(first).ToList()
+    End Function
+
+    ''' <summary>Opens the main menu the way a user does: through the shared menu file.</summary>
+    Protected Function OpenMenu() As List(Of String)
+        File.WriteAllText(Path.Combine(dataFolder, "scripts", "menu.ini"), "[menu]" & vbLf & "display=Superman" & vbLf)
+        Return Run("wait 1200")
+    End Function
+
+    ''' <summary>Moves down the open menu to the item whose text contains the words, and selects it.</summary>
+    Protected Function SelectItem(words As String) As List(Of String)
+        For i As Integer = 0 To 20
+            If LastScreen().Split("|"c).Any(Function(l) l.Contains(">") AndAlso l.Contains(words)) Then Return Run("key Return", "wait 300")
+            Run("key Down", "wait 30")
+        Next
+        Assert.Fail("no menu item " & words & " in " & LastScreen())
+        Return Nothing
+    End Function
+
+    Protected Function LastScreen() As String
+        Dim l As String = Host.Output.LastOrDefault(Function(s) s.StartsWith("screen:"))
+        Return If(l, "")
+    End Function
+
+    Protected Function AllPeds() As GTA.Ped()
+        Return GTA.World.GetNearbyPeds(GTA.Math.Vector3.Zero, 100000)
+    End Function
+
+    Protected ReadOnly Property Player As GTA.Ped
+        Get
+            Return GTA.Game.Player.Character
+        End Get
+    End Property
+End Class
