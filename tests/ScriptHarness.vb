@@ -10,7 +10,7 @@ Public MustInherit Class ScriptHarness
 
     <SetUp>
     Public Sub StartScript()
-        Dim source As String = Path.Combine(TestContext.CurrentContext.TestDirectory, "..", "..", "..", "..", "src", "scripts")
+        Dim source As String = Path.Combine(Path.GetDirectoryName(thisFile()), "..", "src", "scripts")
         dataFolder = Path.Combine(Path.GetTempPath(), "superman-test-" & Guid.NewGuid().ToString("N"))
         copyFolder(source, Path.Combine(dataFolder, "scripts"))
         Environment.CurrentDirectory = dataFolder
@@ -34,6 +34,10 @@ Public MustInherit Class ScriptHarness
         Environment.CurrentDirectory = Path.GetTempPath()
         Directory.Delete(dataFolder, True)
     End Sub
+
+    Private Shared Function thisFile(<Runtime.CompilerServices.CallerFilePath> Optional file As String = "") As String
+        Return file
+    End Function
 
     Private Shared Sub copyFolder(source As String, target As String)
         Directory.CreateDirectory(target)
