@@ -488,7 +488,7 @@ Partial Public Class Superman
             If bFlying Then
 
                 ' Runs even when the ground check below refuses the landing.
-                finiFxFly()
+                lz()
 
                 If user.IsAlive Then
 

@@ -229,17 +229,6 @@ Public Module THelper
         Return b IsNot Nothing AndAlso b.Exists()
     End Function
 
-    ' The seat the ped sits on, VehicleSeat.None when it is on foot.
-    Public Function getPedSeat(ped As Ped) As VehicleSeat
-        If Not Exists(ped) OrElse Not Exists(ped.CurrentVehicle) Then Return VehicleSeat.None
-        Dim veh As Vehicle = ped.CurrentVehicle
-        For seat As Integer = -1 To [Function].Call(Of Integer)(Hash.GET_VEHICLE_MAX_NUMBER_OF_PASSENGERS, veh) - 1
-            Dim p As Ped = veh.GetPedOnSeat(CType(seat, VehicleSeat))
-            If Exists(p) AndAlso p.Handle = ped.Handle Then Return CType(seat, VehicleSeat)
-        Next
-        Return VehicleSeat.Any
-    End Function
-
 #End Region
 
 #Region "Maths"

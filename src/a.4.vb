@@ -119,13 +119,6 @@ Partial Public Class Superman
         End Function
 
         ''' <summary>
-        ''' Ends the flight effects (the trails) when landing.
-        ''' </summary>
-        Private Sub finiFxFly()
-            lz()
-        End Sub
-
-        ''' <summary>
         ''' A ground attack is made on foot: a flying hero lands at once, so the smash alone moves it.
         ''' </summary>
         Private Sub setInLandingStance(ByVal bInLandingStance As Boolean)
