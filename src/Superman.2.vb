@@ -133,8 +133,8 @@ Partial Public Class Superman
 
                 If bMelee Then
                     ' Both branches restore time scale 1.0 when a charge was flagged, and they run
-                    ' before the melee check each tick. So a 0.2 scale set below lasts until the
-                    ' next tick unless the slow-motion block sets it again.
+                    ' before the melee check each tick. So the 0.2 scale set below lasts while the
+                    ' key is held and the attack still charges.
                     If keepLaseAttack() Then
                         su.attack(targEnt, a.TAttackMode.laser)
                         If bChargingAttack Then
@@ -149,8 +149,8 @@ Partial Public Class Superman
                             Game.TimeScale = 1.0F
                         End If
                     End If
-                    If meleeAttack() Then
-                        su.attack(targEnt, a.TAttackMode.melee)
+                    If isButtonPressed(controls.INPUT_MELEE_ATTACK_LIGHT) Then
+                        If meleeAttack() Then su.attack(targEnt, a.TAttackMode.melee)
                         If su.keepChargingMeleeAttack() Then
                             Game.TimeScale = 0.2
                             bChargingAttack = True
@@ -166,10 +166,10 @@ Partial Public Class Superman
                 End If
 
 
-                ' chargingAttackTimer is reset on every tick the jump key is up, so on a fresh
-                ' press this is about one frame's time and toggleFlight runs. The branch over 0.2
-                ' s leaves flight unchanged, so one press never both toggles flight and starts a
-                ' charge.
+                ' flyUp answers on the release of jump, and chargingAttackTimer was last reset while
+                ' the key was up, so this measures the hold. A tap (0.2 s or less) toggles flight, as
+                ' does a longer hold on the ground that charged flight; a longer hold while flying or
+                ' sprinting charged supersonic speed and leaves flight unchanged.
                 Dim chargingJumpSeconds As Double = 0
                 If flyUp() Then
                     chargingJumpSeconds = Now.Subtract(chargingAttackTimer).TotalMilliseconds / 1000
@@ -276,9 +276,9 @@ Partial Public Class Superman
                     End If
 
                     If Exists(npcDirEntity) Then
-                        Dim bVeh As Boolean = isVehicle(targEnt)
+                        Dim bVeh As Boolean = isVehicle(npcDirEntity)
 
-                        If bVeh OrElse isPed(targEnt) Then
+                        If bVeh OrElse isPed(npcDirEntity) Then
                             targEnt = npcDirEntity
 
                             Dim posDrawText As PointF = New PointF(0.425, 0.95)

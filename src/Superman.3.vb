@@ -69,8 +69,8 @@ Partial Public Class Superman
 
 
         Public Sub New(ByVal pShooter As Ped)
-            ' Shots are attached to the anchor, so none can be made without it.
-            If Not Exists(Superman.es) Then Exit Sub
+            ' Shots are attached to the anchor (made on first use), so none can be made without it.
+            If Not Superman.gh() Then Exit Sub
             gl = pShooter
             Dim près() As Prop = World.GetNearbyProps(gl.Position, 1.0F)
             For i As Integer = 0 To près.Length - 1
@@ -404,6 +404,8 @@ Partial Public Class Superman
             stopPtfxVehThrowFx()
             If Exists(gn) Then gn.Delete()
             If Exists(go) Then go.Delete()
+            If Exists(gp) Then gp.Delete()
+            If Exists(gq) Then gq.Delete()
         End Sub
 
         ''' <summary>

@@ -197,9 +197,7 @@ Partial Public Class Superman
                                 ' Exact equality holds because Min caps the amount at exactly 1.0.
                                 If flightChargeAmount = 1.0R Then
                                     takeOff()
-                                    ' The next toggleFlight call is swallowed, so the toggle that
-                                    ' follows an automatic take-off does not land immediately.
-                                    bIgnoreNextToggle = True
+                                    ' The release that follows toggles nothing (held past 0.2 s while flying).
                                 End If
 
                             End If
@@ -617,7 +615,8 @@ Partial Public Class Superman
                     bCancelNextLoopAnimationCheck = True
                 End If
 
-                If attackInProgress() OrElse bChargingSupersonic Then
+                ' The beam (ig) and the breath (CEAA1) too: restarting the idle clears an NPC's tasks, their wind-up with them.
+                If attackInProgress() OrElse bChargingSupersonic OrElse ig OrElse CEAA1 > 0 Then
 
                     bCancelNextLoopAnimationCheck = True
 

@@ -514,20 +514,33 @@ Namespace GTA
                 Owned(h) = w
             End If
             w.Ammo += ammo
-            If equipNow Then _current = w
+            If equipNow Then Hold(w)
             Return w
         End Function
+        ' As in the game, the weapon in hand is an object of the weapon's model attached to the ped: held in
+        ' the right hand at hip height (0.6 m up), its barrel (the object's right axis) along the ped's
+        ' forward. No collision; a new current weapon replaces it, unarmed removes it.
+        Friend WeaponProp As Prop
+        Private Sub Hold(w As Weapon)
+            If w Is _current Then Exit Sub
+            _current = w
+            If WeaponProp IsNot Nothing Then WeaponProp.Delete() : WeaponProp = Nothing
+            If w.Hash = WeaponHash.Unarmed Then Exit Sub
+            WeaponProp = DirectCast(Host.CreateEntity("prop", w.Model, ped.Pos, 0), Prop)
+            WeaponProp.Collision = False
+            WeaponProp.AttachTo(ped, 57005, New Vector3(0.2F, 0.3F, -0.4F), New Vector3(0, 0, 90))
+        End Sub
         Public Function HasWeapon(h As WeaponHash) As Boolean
             Return Owned.ContainsKey(h)
         End Function
         Public Function [Select](h As WeaponHash) As Boolean
             If Not Owned.ContainsKey(h) Then Return False
-            _current = Owned(h)
+            Hold(Owned(h))
             Return True
         End Function
         Public Sub RemoveAll()
             Owned.Clear()
-            _current = New Weapon
+            Hold(New Weapon)
             Owned(WeaponHash.Unarmed) = _current
         End Sub
     End Class

@@ -544,7 +544,13 @@ Namespace SHVDN
                     End If
                 End If
                 If e.Gravity AndAlso (e.Pos.Z > 0 OrElse e.Vel.Z > 0) Then e.Vel.Z -= 9.81F * dt
+                Dim was As Vector3 = e.Pos
                 e.Pos += e.Vel * dt
+                ' A ped on its feet is stopped by a vehicle's body: a step deeper into a vehicle's sphere is undone.
+                If p IsNot Nothing AndAlso Not p.IsRagdoll AndAlso all.Any(Function(v) v.Kind = "vehicle" AndAlso v.Collision AndAlso v.Parent Is Nothing AndAlso
+                        SphereCentre(v).DistanceTo(SphereCentre(e)) < SphereRadius(v) + SphereRadius(e) AndAlso v.Pos.DistanceTo(e.Pos) < v.Pos.DistanceTo(was)) Then
+                    e.Pos = was : e.Vel = Vector3.Zero
+                End If
                 If e.Pos.Z <= 0 Then
                     e.Pos.Z = 0
                     If e.Vel.Z < 0 Then e.Vel.Z = 0

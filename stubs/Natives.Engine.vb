@@ -334,6 +334,9 @@ Namespace SHVDN
                     Return ent IsNot Nothing AndAlso ent.IsOnScreen
                 Case Hash.IS_ENTITY_STATIC
                     Return ent IsNot Nothing AndAlso (ent.FreezePosition OrElse TypeOf ent Is Prop AndAlso ent.Vel.Length() = 0)
+                Case Hash.TASK_COMBAT_PED
+                    ' A ped set to fight another turns to face it.
+                    If ped IsNot Nothing AndAlso E(1) IsNot Nothing Then ped.Heading = DirectionToRotation(E(1).Pos - ped.Pos).Z
                 Case Hash.IS_PED_SHOOTING
                     Return ped IsNot Nothing AndAlso ped.IsShooting
                 Case Hash.IS_PED_ON_FOOT

@@ -19,6 +19,8 @@ Public MustInherit Class ScriptHarness
 
     ''' <summary>A new start of the game: a new world and a new script, on the same data folder.</summary>
     Protected Sub Restart()
+        ' The game loads a fresh copy of the script; here the Shared list of heroes would outlive it.
+        DirectCast(GetType(Superman).GetField("listSuper", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).GetValue(Nothing), IList).Clear()
         Host.Reset()
         Host.LoadScripts(GetType(Superman).Assembly)
         Run("wait 700")
