@@ -9,9 +9,6 @@ Public Class MeleeTests
 
     <SetUp>
     Public Sub PutOnTheSuit()
-        ' The real host reloads the script afresh; here the heroes of earlier tests stay in the
-        ' Shared list and would go on ticking.
-        CType(GetType(Superman).GetField("listSuper", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).GetValue(Nothing), IList).Clear()
         Run("key F9", "wait 300")
     End Sub
 
@@ -126,7 +123,7 @@ Public Class MeleeTests
         Const throwDict As String = "weapons@first_person@aim_rng@generic@projectile@thermal_charge@thermal_charge_str"
         Dim car As Entity = Spawn("vehicle", "adder", 0, 4)
         Dim seen As New List(Of String)
-        Dim note As Action(Of String, Boolean) = Sub(what, now) If now AndAlso Not seen.Contains(what) Then seen.Add(what)
+        Dim note As Action(Of String, Boolean) = Sub(what, yes) If yes AndAlso Not seen.Contains(what) Then seen.Add(what)
         Run("hold INPUT_REPLAY_TOOLS")
         WaitFor(Function()
                     note("pickup", Playing("veh@aligns@bike@ds", "pickup"))
