@@ -119,7 +119,8 @@ Namespace GTA
                 Return HP
             End Get
             Set(value As Integer)
-                HP = value
+                ' As in the game, health given to a dead ped does not bring it back.
+                If HP > 0 OrElse Kind <> "ped" Then HP = value
             End Set
         End Property
         Public Property MaxHealth As Integer

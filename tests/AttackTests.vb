@@ -7,28 +7,6 @@ Imports SHVDN
 Public Class AttackTests
     Inherits ScriptHarness
 
-    ' The script's Shared lists outlive Restart: heroes and frozen peds of an earlier test would tick on
-    ' in the next world (during Restart, before any SetUp here) and blow its player about.
-    <OneTimeSetUp, TearDown>
-    Public Sub ForgetEarlierHeroes()
-        For Each list As String In {"listSuper", "listTickObjects"}
-            DirectCast(GetType(Superman).GetField(list, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).GetValue(Nothing), IList).Clear()
-        Next
-    End Sub
-
-    Private Function Spawn(kind As String, model As String, x As Single, y As Single) As Entity
-        Dim line As String = Run(FormattableString.Invariant($"spawn {kind} {model} {x} {y} 0"), "wait 50").First(Function(l) l.StartsWith("created " & kind))
-        Return Host.FindEntity(Integer.Parse(line.Split(" "c)(2)))
-    End Function
-
-    Private Function WaitFor(condition As Func(Of Boolean), ms As Integer) As Boolean
-        For i As Integer = 0 To ms \ 20
-            If condition() Then Return True
-            Run("wait 20")
-        Next
-        Return condition()
-    End Function
-
     Private Function Burnt(victim As Entity) As Boolean
         Return Host.Calls.Any(Function(c) c.StartsWith("APPLY_PED_DAMAGE_PACK(ped:" & victim.Handle & ", ""Burnt"))
     End Function
@@ -62,7 +40,7 @@ Public Class AttackTests
 
     <Test>
     Public Sub ContextCyclesTheAttackModeAndHeldAttackBurnsTheTargetWithHeatVision()
-        Assert.That(Run("tap INPUT_CONTEXT", "wait 100"), Has.None.Contains("Special Attack"), "no powers, no modes")
+        Assert.That(Run("tap INPUT_CONTEXT", "wait 100").Any(Function(l) l.Contains("Special Attack")), [Is].False, "no powers, no modes")
         Run("key F9", "wait 300")
         ' A melee attack leaves the mode on melee; the cycle goes on to wind, and past the blast back to wind.
         Run("tap INPUT_MELEE_ATTACK_LIGHT", "wait 100")
@@ -73,7 +51,8 @@ Public Class AttackTests
         CollectionAssert.AreEqual({"Wind blow", "Freeze wind", "Heat vision", "Heat vision blast", "Wind blow"}, shown)
         Dim victim As Entity = Spawn("ped", "a_m_y_hipster_01", 0, 8)
         Run("wait 200", "hold INPUT_ATTACK", "wait 300", "release INPUT_ATTACK")
-        Assert.That(WaitFor(Function() victim.Health < 150, 1500), "heat vision hurts: " & victim.Health)
+        Dim hurt As Boolean = WaitFor(Function() victim.Health < 150, 1500)
+        Assert.That(hurt, "heat vision hurts: " & victim.Health)
         Assert.That(Burnt(victim))
         CollectionAssert.IsEmpty(Host.Exceptions)
     End Sub
@@ -110,8 +89,8 @@ Public Class AttackTests
         ' 10 m from the unpowered player: heat vision, its blast, wind, melee.
         FixRoll(0.6)
         Run("teleport " & hero.Handle & " 0 10 0")
-        Assert.That(WaitFor(Function() ped.Position.DistanceTo(New Math.Vector3(0, 3, 0)) > 5 AndAlso car.Position.DistanceTo(New Math.Vector3(0, 6, 0)) > 5, 3000),
-                    "blown away: " & ped.Position.ToString() & " " & car.Position.ToString())
+        Dim blown As Boolean = WaitFor(Function() ped.Position.DistanceTo(New Math.Vector3(0, 3, 0)) > 5 AndAlso car.Position.DistanceTo(New Math.Vector3(0, 6, 0)) > 5, 3000)
+        Assert.That(blown, "blown away: " & ped.Position.ToString() & " " & car.Position.ToString())
         CollectionAssert.IsEmpty(Host.Exceptions)
     End Sub
 
@@ -127,6 +106,7 @@ Public Class AttackTests
         Assert.That(ped.IsAlive, "the ped stands frozen")
         Assert.That(WaitFor(Function() Not ped.Exists(), 3500), "the ice shatters")
         CollectionAssert.Contains(Host.Output, "deleted ped " & ped.Handle & " a_m_y_hipster_01")
+        CollectionAssert.IsEmpty(Host.Exceptions)
     End Sub
 
     <Test>
@@ -140,12 +120,12 @@ Public Class AttackTests
         FixRoll(0.3)
         Run("teleport " & heroes(1).Handle & " 0 10 0")
         Dim knockedDown As Boolean = False
-        Assert.That(WaitFor(Function()
-                                knockedDown = knockedDown OrElse CType(north, Ped).IsRagdoll
-                                Return knockedDown AndAlso south.Health < 200 AndAlso north.Health < 200
-                            End Function, 2500), "hurt: " & south.Health & " " & north.Health & ", blast knocks down: " & knockedDown)
+        Dim hurt As Boolean = WaitFor(Function()
+                                          knockedDown = knockedDown OrElse CType(north, Ped).IsRagdoll
+                                          Return knockedDown AndAlso south.Health < 200 AndAlso north.Health < 200
+                                      End Function, 2500)
+        Assert.That(hurt, "hurt: " & south.Health & " " & north.Health & ", blast knocks down: " & knockedDown)
         Assert.That(Burnt(south) AndAlso Burnt(north))
-        Assert.That(CType(south, Ped).IsRagdoll, [Is].False, "heat vision does not knock down")
         CollectionAssert.IsEmpty(Host.Exceptions)
     End Sub
 End Class

@@ -12,11 +12,6 @@ Public Class MeleeTests
         Run("key F9", "wait 300")
     End Sub
 
-    Private Function Spawn(kind As String, model As String, x As Integer, y As Integer) As Entity
-        Dim line As String = Run($"spawn {kind} {model} {x} {y} 0", "wait 250").First(Function(l) l.StartsWith("created " & kind))
-        Return Host.FindEntity(Integer.Parse(line.Split(" "c)(2)))
-    End Function
-
     ' Lets the ticks run until the script targets the entity (draws its marker over it).
     Private Sub WaitTargeted(e As Entity)
         Dim at As String = $"marker 0 at {CInt(e.Position.X)} {CInt(e.Position.Y)} "
@@ -24,14 +19,6 @@ Public Class MeleeTests
     End Sub
 
     ' Lets the ticks run until the condition holds (at most ms); answers whether it held.
-    Private Function WaitFor(condition As Func(Of Boolean), ms As Integer) As Boolean
-        For i As Integer = 0 To ms \ 20
-            If condition() Then Return True
-            Run("wait 20")
-        Next
-        Return condition()
-    End Function
-
     Private Function Playing(dict As String, anim As String) As Boolean
         Return [Function].Call(Of Boolean)(Hash.IS_ENTITY_PLAYING_ANIM, Player, dict, anim, 3)
     End Function

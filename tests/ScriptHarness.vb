@@ -85,6 +85,26 @@ Public MustInherit Class ScriptHarness
         Return GTA.World.GetNearbyPeds(GTA.Math.Vector3.Zero, 100000)
     End Function
 
+    ''' <summary>Spawns with the runner's command ("ped a_m_y_hipster_01 0 3 0") and answers the new entity.</summary>
+    Protected Function Spawn(what As String) As GTA.Entity
+        Return Host.FindEntity(Integer.Parse(Run("spawn " & what).First(Function(l) l.StartsWith("created")).Split(" "c)(2)))
+    End Function
+
+    Protected Function Spawn(kind As String, model As String, x As Single, y As Single) As GTA.Entity
+        Dim e As GTA.Entity = Spawn(FormattableString.Invariant($"{kind} {model} {x} {y} 0"))
+        Run("wait 50")
+        Return e
+    End Function
+
+    ''' <summary>Lets the ticks run until the condition holds, for at most ms.</summary>
+    Protected Function WaitFor(condition As Func(Of Boolean), ms As Integer) As Boolean
+        For i As Integer = 0 To ms \ 20
+            If condition() Then Return True
+            Run("wait 20")
+        Next
+        Return condition()
+    End Function
+
     Protected ReadOnly Property Player As GTA.Ped
         Get
             Return GTA.Game.Player.Character
