@@ -70,10 +70,12 @@ Namespace SHVDN
 
         '---------------------------------------------------------------- output
 
+        ' The runner prints every line; tests read them from Output.
+        Public Echo As Boolean = False
+
         Public Sub Log(line As String)
             SyncLock Lock
-                Console.WriteLine(line)
-                Console.Out.Flush()
+                If Echo Then Console.WriteLine(line) : Console.Out.Flush()
                 Output.Add(line)
             End SyncLock
         End Sub

@@ -148,6 +148,7 @@ Namespace SHVDN
             AddHandler AppDomain.CurrentDomain.AssemblyResolve,
                 Function(s, e) If(New Reflection.AssemblyName(e.Name).Name = self.GetName().Name, self, Nothing)
             Dim asm As Reflection.Assembly = Reflection.Assembly.LoadFrom(IO.Path.GetFullPath(args(0)))
+            Host.Echo = True
             Host.LoadScripts(asm)
 
             Dim queue As New ConcurrentQueue(Of String)
