@@ -288,8 +288,8 @@ Partial Public Class Superman
     Private Shared Sub damagePed(ByVal p As Ped, ByVal damage As Integer, Optional ByVal bEfx As Boolean = True, Optional ByVal impactPoint As Vector3 = Nothing)
         punchPed(p, damage, bEfx, impactPoint)
     End Sub
-    Private Shared Sub applyDamageToPed(ByVal p As Ped, ByVal damage As Integer, Optional ByVal bEfx As Boolean = True, Optional ByVal impactPoint As Vector3 = Nothing)
-        punchPed(p, damage, bEfx, impactPoint)
+    Private Shared Sub applyDamageToPed(ByVal p As Ped, ByVal damage As Integer, ByVal bEfx As Boolean)
+        punchPed(p, damage, bEfx)
     End Sub
 
     ' The victim is shot by the attacker (a bullet of 1), so the game sees the attack.

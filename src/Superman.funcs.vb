@@ -197,7 +197,8 @@ Partial Public Class Superman
                                 ' Exact equality holds because Min caps the amount at exactly 1.0.
                                 If flightChargeAmount = 1.0R Then
                                     takeOff()
-                                    ' The release that follows toggles nothing (held past 0.2 s while flying).
+                                    ' The release that follows toggles nothing: the hold passed
+                                    ' 0.2 s and the hero flies.
                                 End If
 
                             End If
@@ -234,8 +235,8 @@ Partial Public Class Superman
 
             If bChargingSupersonic Then
 
-                ' toggleFlight can be swallowed or refused for a ragdoll, so bFlying may still be
-                ' false after this call. takeOff also sets bCancelNextChargeSupersonic.
+                ' toggleFlight is refused for a ragdoll, so bFlying may still be false after this
+                ' call. takeOff also sets bCancelNextChargeSupersonic.
                 If Not bFlying Then toggleFlight()
 
                 ' animFinishedTime is used as the playback speed and speed as the phase threshold.
@@ -615,7 +616,8 @@ Partial Public Class Superman
                     bCancelNextLoopAnimationCheck = True
                 End If
 
-                ' The beam (ig) and the breath (CEAA1) too: restarting the idle clears an NPC's tasks, their wind-up with them.
+                ' The beam (ig) and the breath (CEAA1) too: restarting the idle clears an NPC's
+                ' tasks, their wind-up with them.
                 If attackInProgress() OrElse bChargingSupersonic OrElse ig OrElse CEAA1 > 0 Then
 
                     bCancelNextLoopAnimationCheck = True

@@ -53,17 +53,11 @@ Public Module THelper
     End Enum
 
     Public Enum TExplosionType
-        Grenade = 0
-        Molotov = 3
-        Rocket = 4
-        Car = 7
         Bike = 10
         Boat = 15
-        Truck = 17
     End Enum
 
     Public Enum TDecalTypes
-        splatters_blood = 1010
         bang_concrete_bang = 3000
         bang_concrete_bang2 = 3001
         bang_glass = 3006
@@ -72,15 +66,11 @@ Public Module THelper
 
     Public Enum TRagdollType
         Normal = 0
-        StiffLegs = 1
-        NarrowLegs = 2
-        WideLegs = 3
     End Enum
 
     ' Pain ids of PLAY_PAIN.
     Public Enum TPainType
         pain_punch_1 = 27
-        pain_punch_2 = 28
         pain_punch_3 = 29
         pain_long = 7
         pain_eletric_shock = 8
@@ -780,7 +770,6 @@ Public Module THelper
         Public bPerformingMeleeAttack As Boolean = False
         Public triggerHit As Boolean = False
         Public wooshTrigered As Boolean = False, hitTrigered As Boolean = False, endTrigered As Boolean = False
-        Public target As Entity, attackDir As Vector3
         Friend bTicked As Boolean = False
         Private attackStep As Integer = 0
         Private startTime As Date
@@ -795,7 +784,6 @@ Public Module THelper
         End Function
 
         Public Sub attack(pTarget As Entity, pAttackDir As Vector3)
-            target = pTarget : attackDir = pAttackDir
             triggerHit = False
             bPerformingMeleeAttack = True
             attackStep = 1

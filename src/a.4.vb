@@ -39,9 +39,9 @@ Partial Public Class Superman
             kw()
             doClosestMeleeAttack()
 
-            ' Crashed trains (BBAAA is shared, as Player.handleTranformation ticked it). Walking from
-            ' the end keeps the indices valid when a listener drops itself.
-            For m As Integer = BBAAA.Count - 1 To 0 Step -1
+            ' Crashed trains: BBAAA is shared, so only the hero at the head of listSuper ticks it. Walking
+            ' from the end keeps the indices valid when a listener drops itself.
+            For m As Integer = If(Superman.listSuper(0) Is Me, BBAAA.Count - 1, -1) To 0 Step -1
                 Try
                     BBAAA(m).tick()
                 Catch
@@ -85,7 +85,7 @@ Partial Public Class Superman
         End Sub
 
         ''' <summary>
-        ''' A hit on something that is not a ped. Only a train needs more: one ᙃ per train, which
+        ''' A struck entity. Only a train needs more: one ᙃ per train, which
         ''' registers itself in BBAAA and keeps pushing it.
         ''' </summary>
         Private Sub ke(ByVal ent As Entity)

@@ -19,8 +19,6 @@ Namespace GTA
         Friend AttachRotation As Vector3
         Friend AttachBone As Integer
         Friend Collision As Boolean = True
-        Friend Gravity As Boolean = True
-        Friend Invincible As Boolean
         Friend LastDamager As Entity
         Friend Anims As New Dictionary(Of String, AnimState)
         Private _model As Model
@@ -48,14 +46,6 @@ Namespace GTA
         End Function
 
         Public Property Position As Vector3
-            Get
-                Return Pos
-            End Get
-            Set(value As Vector3)
-                Pos = value
-            End Set
-        End Property
-        Public Property PositionNoOffset As Vector3
             Get
                 Return Pos
             End Get
@@ -93,26 +83,6 @@ Namespace GTA
                 Return Host.RotationToDirection(Rot)
             End Get
         End Property
-        Public ReadOnly Property RightVector As Vector3
-            Get
-                Return Host.HeadingRight(Rot.Z)
-            End Get
-        End Property
-        Public ReadOnly Property UpVector As Vector3
-            Get
-                Return Vector3.WorldUp
-            End Get
-        End Property
-        Public ReadOnly Property HeightAboveGround As Single
-            Get
-                Return Pos.Z
-            End Get
-        End Property
-        Public ReadOnly Property IsInAir As Boolean
-            Get
-                Return Pos.Z > 0.05 AndAlso Parent Is Nothing
-            End Get
-        End Property
 
         Public Property Health As Integer
             Get
@@ -141,14 +111,6 @@ Namespace GTA
                 Return HP > 0
             End Get
         End Property
-        Public Property IsInvincible As Boolean
-            Get
-                Return Invincible
-            End Get
-            Set(value As Boolean)
-                Invincible = value
-            End Set
-        End Property
         Public Property IsBulletProof As Boolean
         Public Property IsFireProof As Boolean
         Public Property IsExplosionProof As Boolean
@@ -160,15 +122,6 @@ Namespace GTA
             Alpha = 255
         End Sub
         Public Property FreezePosition As Boolean
-        Public Property IsPersistent As Boolean
-        Public Property HasCollision As Boolean
-            Get
-                Return Collision
-            End Get
-            Set(value As Boolean)
-                Collision = value
-            End Set
-        End Property
         Public ReadOnly Property IsOnScreen As Boolean
             Get
                 Return Not Deleted AndAlso Pos.DistanceTo(Host.CameraPosition()) <= 150
@@ -208,7 +161,6 @@ Namespace GTA
             Host.DeleteEntity(Me)
         End Sub
         Public Sub MarkAsNoLongerNeeded()
-            IsPersistent = False
         End Sub
 
         Public Sub ApplyForce(direction As Vector3)
@@ -218,9 +170,6 @@ Namespace GTA
             If FreezePosition Then Exit Sub
             Vel += direction
         End Sub
-        Public Sub ApplyForceRelative(direction As Vector3)
-            ApplyForce(GetOffsetInWorldCoords(direction) - Pos)
-        End Sub
 
         Public Function GetOffsetInWorldCoords(offset As Vector3) As Vector3
             Return Host.OffsetToWorld(Pos, Rot.Z, offset)
@@ -228,20 +177,7 @@ Namespace GTA
         Public Function GetOffsetFromWorldCoords(worldCoords As Vector3) As Vector3
             Return Host.WorldToOffset(Pos, Rot.Z, worldCoords)
         End Function
-        Public Function IsNearEntity(e As Entity, distance As Vector3) As Boolean
-            Dim d As Vector3 = e.Pos - Pos
-            Return System.Math.Abs(d.X) <= distance.X AndAlso System.Math.Abs(d.Y) <= distance.Y AndAlso System.Math.Abs(d.Z) <= distance.Z
-        End Function
-        Public Function IsInRangeOf(p As Vector3, range As Single) As Boolean
-            Return Pos.DistanceTo(p) <= range
-        End Function
-        Public Function IsTouching(e As Entity) As Boolean
-            Return e IsNot Nothing AndAlso Host.SphereCentre(Me).DistanceTo(Host.SphereCentre(e)) <= Host.SphereRadius(Me) + Host.SphereRadius(e)
-        End Function
 
-        Public Overrides Function ToString() As String
-            Return Kind & " " & Handle
-        End Function
         Public Overrides Function Equals(obj As Object) As Boolean
             Return TypeOf obj Is Entity AndAlso DirectCast(obj, Entity).Handle = Handle
         End Function
@@ -257,10 +193,8 @@ Namespace GTA
         Friend Seat As Integer
         Friend RagdollUntil As Long
         Friend RunTarget As Vector3?
-        Friend LookTarget As Vector3?
         Friend PedType As Integer = 4
         Friend Components As New Dictionary(Of Integer, Integer())
-        Friend Clipset As String = ""
         Friend LastImpact As Vector3
         Private ReadOnly _task As Tasks
         Private ReadOnly _weapons As WeaponCollection
@@ -285,30 +219,9 @@ Namespace GTA
                 Return ShootTicks > 0
             End Get
         End Property
-        Public ReadOnly Property IsPlayer As Boolean
-            Get
-                Return Me Is Host.PlayerPed
-            End Get
-        End Property
         Public ReadOnly Property CurrentVehicle As Vehicle
             Get
                 Return Vehicle
-            End Get
-        End Property
-        Public ReadOnly Property LastVehicle As Vehicle
-            Get
-                Return Vehicle
-            End Get
-        End Property
-        Public Function IsInVehicle() As Boolean
-            Return Vehicle IsNot Nothing
-        End Function
-        Public Function IsInVehicle(v As Vehicle) As Boolean
-            Return Vehicle IsNot Nothing AndAlso Vehicle Is v
-        End Function
-        Public ReadOnly Property IsOnFoot As Boolean
-            Get
-                Return Vehicle Is Nothing
             End Get
         End Property
         Public ReadOnly Property IsGettingIntoAVehicle As Boolean
@@ -328,13 +241,8 @@ Namespace GTA
         Public Property AlwaysKeepTask As Boolean
         Public Property BlockPermanentEvents As Boolean
         Public Property CanSufferCriticalHits As Boolean = True
-        Public Property IsEnemy As Boolean
-        Public Property Armor As Integer
         Public Sub Kill()
             Host.Damage(Me, HP + 1000, Nothing, True)
-        End Sub
-        Public Sub Resurrect()
-            HP = MaxHP
         End Sub
         Public Sub ClearBloodDamage()
         End Sub
@@ -354,23 +262,14 @@ Namespace GTA
 
     Partial Public Class Vehicle
         Inherits Entity
-        Friend BrokenDoors As New HashSet(Of Integer)
         Friend BurstTires As New HashSet(Of Integer)
-        Friend SmashedWindows As New HashSet(Of Integer)
 
         Friend Sub New(m As Model, pos As Vector3, heading As Single)
             MyBase.New("vehicle", m, pos, 1000)
             Rot.Z = Host.Wrap360(heading)
         End Sub
 
-        Public Property PrimaryColor As VehicleColor
-        Public Property SecondaryColor As VehicleColor
-        Public Property CustomPrimaryColor As System.Drawing.Color
-        Public Property CustomSecondaryColor As System.Drawing.Color
-        Public Property Livery As Integer
         Public Property CanTiresBurst As Boolean = True
-        Public Property EngineHealth As Single = 1000
-        Public Property EngineRunning As Boolean
         Public Property Speed As Single
             Get
                 Return Vel.Length()
@@ -380,10 +279,8 @@ Namespace GTA
             End Set
         End Property
         Public Sub BreakDoor(d As VehicleDoor)
-            BrokenDoors.Add(CInt(d))
         End Sub
         Public Sub SmashWindow(w As VehicleWindow)
-            SmashedWindows.Add(CInt(w))
         End Sub
         Public Sub BurstTire(wheel As Integer)
             If CanTiresBurst Then BurstTires.Add(wheel)
@@ -400,15 +297,6 @@ Namespace GTA
         Public Function GetPedOnSeat(seat As VehicleSeat) As Ped
             Return Host.PedInSeat(Me, CInt(seat))
         End Function
-        Public ReadOnly Property Driver As Ped
-            Get
-                Return Host.PedInSeat(Me, -1)
-            End Get
-        End Property
-        Public Sub Explode()
-            Host.Damage(Me, HP + 1000, Nothing, True)
-            Host.Explosion(Nothing, Pos, 7, 1)
-        End Sub
     End Class
 
     Partial Public Class Prop
@@ -427,8 +315,6 @@ Namespace GTA
         Public Property Color As BlipColor = BlipColor.White
         Public Property Name As String = ""
         Public Property Scale As Single = 1
-        Public Property IsShortRange As Boolean
-        Public Property IsFriendly As Boolean
         Public Sub Remove()
             If Owner IsNot Nothing AndAlso Owner.TheBlip Is Me Then Owner.TheBlip = Nothing
             Owner = Nothing
@@ -445,52 +331,24 @@ Namespace GTA
         End Sub
         Public Sub ClearAll()
             ped.RunTarget = Nothing
-            ped.LookTarget = Nothing
         End Sub
         Public Sub ClearAllImmediately()
             ClearAll()
             ped.Anims.Clear()
         End Sub
-        Public Sub ClearLookAt()
-            ped.LookTarget = Nothing
-        End Sub
         Public Sub LookAt(position As Vector3, duration As Integer)
-            ped.LookTarget = position
-        End Sub
-        Public Sub LookAt(e As Entity, duration As Integer)
-            ped.LookTarget = e.Position
         End Sub
         Public Sub RunTo(position As Vector3)
             ped.RunTarget = position
-        End Sub
-        Public Sub [GoTo](position As Vector3)
-            ped.RunTarget = position
-        End Sub
-        Public Sub StandStill(duration As Integer)
-            ClearAll()
-        End Sub
-        Public Sub FightAgainst(target As Ped)
-            ped.RunTarget = target.Position
-        End Sub
-        Public Sub FleeFrom(target As Ped)
-            ped.RunTarget = ped.Position + Vector3.Normalize(ped.Position - target.Position) * 50
-        End Sub
-        Public Sub WanderAround()
         End Sub
     End Class
 
     Partial Public Class Weapon
         Public Property Hash As WeaponHash = WeaponHash.Unarmed
         Public Property Ammo As Integer
-        Public Property AmmoInClip As Integer
         Public ReadOnly Property Model As Model
             Get
                 Return New Model(Host.ToInt32(CLng(Hash)))
-            End Get
-        End Property
-        Public ReadOnly Property IsPresent As Boolean
-            Get
-                Return True
             End Get
         End Property
     End Class
@@ -530,19 +388,6 @@ Namespace GTA
             WeaponProp = DirectCast(Host.CreateEntity("prop", w.Model, ped.Pos, 0), Prop)
             WeaponProp.Collision = False
             WeaponProp.AttachTo(ped, 57005, New Vector3(0.2F, 0.3F, -0.4F), New Vector3(0, 0, 90))
-        End Sub
-        Public Function HasWeapon(h As WeaponHash) As Boolean
-            Return Owned.ContainsKey(h)
-        End Function
-        Public Function [Select](h As WeaponHash) As Boolean
-            If Not Owned.ContainsKey(h) Then Return False
-            Hold(Owned(h))
-            Return True
-        End Function
-        Public Sub RemoveAll()
-            Owned.Clear()
-            Hold(New Weapon)
-            Owned(WeaponHash.Unarmed) = _current
         End Sub
     End Class
 

@@ -30,12 +30,9 @@ Namespace SHVDN
         Public Wanted As Integer
         Public TimeScale As Single = 1
         Public GameTime As Long
-        Public FrameSeconds As Single
         Public ReadOnly Scripts As New List(Of Script)
         Friend ModelNames As New Dictionary(Of Integer, String)
         Friend RenderCam As Camera
-        Friend Cameras As New List(Of Camera)
-        Friend GameplayShake As String
 
         ' Input state: keys held by the runner, controls held/tapped, controls disabled this frame.
         Friend HeldKeys As New HashSet(Of Keys)
@@ -46,13 +43,11 @@ Namespace SHVDN
         Friend DisabledControls As New HashSet(Of Integer)
         Public Controller As Boolean
 
-        ' Screen: text drawn this frame, effects, sounds, particle effects.
+        ' Screen: text drawn this frame, the timecycle modifier, sounds.
         Friend Drawn As New List(Of String)
         Private lastDrawn As String = ""
         Private pendingText As String = ""
-        Friend ScreenEffects As New HashSet(Of String)
         Public TimecycleModifier As String = ""
-        Friend LoopedFx As New HashSet(Of Integer)
         Private nextId As Integer
         Friend GameSounds As New Dictionary(Of Integer, Boolean)   ' id -> finished
         Private ReadOnly fileSounds As New Dictionary(Of Integer, Tuple(Of String, Boolean, DateTime))
@@ -113,15 +108,15 @@ Namespace SHVDN
             SyncLock Lock
                 ' Entities of an earlier world are gone for good, and their handles are not given again.
                 For Each e As Entity In Entities : e.Deleted = True : Next
-                Entities.Clear() : Scripts.Clear() : Cameras.Clear()
+                Entities.Clear() : Scripts.Clear()
                 Output.Clear() : Calls.Clear() : Exceptions.Clear()
                 nextId = 0
-                Wanted = 0 : TimeScale = 1 : GameTime = 0 : FrameSeconds = 0
-                RenderCam = Nothing : GameplayShake = Nothing
+                Wanted = 0 : TimeScale = 1 : GameTime = 0
+                RenderCam = Nothing
                 HeldKeys.Clear() : HeldControls.Clear() : TappedControls.Clear()
                 CurControls.Clear() : PrevControls.Clear() : DisabledControls.Clear()
                 Controller = False : Drawn.Clear() : lastDrawn = "" : pendingText = ""
-                ScreenEffects.Clear() : TimecycleModifier = "" : LoopedFx.Clear()
+                TimecycleModifier = ""
                 GameSounds.Clear() : fileSounds.Clear() : deadShown.Clear()
                 deadSince = -1 : lastFrameMs = -1 : lastException = Nothing
                 GameplayCamera.RelativeHeading = 0 : GameplayCamera.RelativePitch = 0
@@ -275,11 +270,11 @@ Namespace SHVDN
         ' Height of a ped's bone above the ped's position (feet at the position).
         Friend Function BoneHeight(boneId As Integer) As Single
             Select Case boneId
-                Case 31086, 39317, 12844, 24816, 24817, 24818, 64729, 45509, 61163, 18905, 10706, 40269, 28252, 57005, 36029, 6286
+                Case 31086, 39317, 24818, 45509, 61163, 18905, 40269, 28252, 57005
                     Return 1.0F
-                Case 0, 11816, 57597, 23553, 58271, 51826
+                Case 0, 11816, 23553, 58271, 51826
                     Return 0.6F
-                Case 63931, 36864, 46078, 16335
+                Case 63931, 36864, 16335
                     Return 0.3F
                 Case Else
                     Return 0
@@ -325,7 +320,6 @@ Namespace SHVDN
         Friend Sub Damage(e As Entity, amount As Integer, source As Entity, force As Boolean, Optional kind As String = "")
             If e Is Nothing OrElse e.Deleted OrElse e.HP <= 0 Then Exit Sub
             If Not force Then
-                If e.Invincible Then Exit Sub
                 If kind = "bullet" AndAlso e.IsBulletProof Then Exit Sub
                 If kind = "explosion" AndAlso e.IsExplosionProof Then Exit Sub
                 If kind = "melee" AndAlso e.IsMeleeProof Then Exit Sub
@@ -344,7 +338,7 @@ Namespace SHVDN
                 If d > 5 Then Continue For
                 Dim f As Single = 1 - d / 5
                 Damage(e, CInt(If(e.Kind = "ped", 400, 1000) * f * scale), owner, False, "explosion")
-                If e.IsExplosionProof OrElse e.Invincible OrElse e.Parent IsNot Nothing OrElse e.FreezePosition Then Continue For
+                If e.IsExplosionProof OrElse e.Parent IsNot Nothing OrElse e.FreezePosition Then Continue For
                 e.Vel += Vector3.Normalize(SphereCentre(e) - pos + New Vector3(0, 0, 0.5F)) * (15 * f)
                 If TypeOf e Is Ped AndAlso DirectCast(e, Ped).CanRagdoll Then DirectCast(e, Ped).RagdollUntil = GameTime + 2000
             Next
@@ -369,7 +363,7 @@ Namespace SHVDN
             Dim opts As Integer = CInt(options)
             If (opts And 1) <> 0 AndAlso dir.Z < 0 AndAlso source.Z >= radius Then
                 Dim t As Single = (source.Z - radius) / -dir.Z
-                If t <= len Then best = t : r.DitHitAnything = True : r.SurfaceNormal = Vector3.WorldUp
+                If t <= len Then best = t : r.DitHitAnything = True
             End If
             If opts <> 1 Then
                 For Each e As Entity In Live()
@@ -386,7 +380,6 @@ Namespace SHVDN
                     If t < 0 Then t = If(cc <= 0, 0, -1)
                     If t < 0 OrElse t > len OrElse t >= best Then Continue For
                     best = t : r.DitHitAnything = True : r.DitHitEntity = True : r.HitEntity = e
-                    r.SurfaceNormal = Vector3.Normalize(source + dir * t - c)
                 Next
             End If
             If r.DitHitAnything Then r.HitCoords = source + dir * best
@@ -465,7 +458,6 @@ Namespace SHVDN
             Dim dtMs As Long = If(lastFrameMs < 0, 0, nowMs - lastFrameMs)
             lastFrameMs = nowMs
             GameTime += dtMs
-            FrameSeconds = dtMs / 1000.0F
 
             Dim due As List(Of Script) = Scripts.Where(Function(s) nowMs >= s.HostNextTick).ToList()
             If due.Count > 0 Then
@@ -545,7 +537,7 @@ Namespace SHVDN
                         p.Rot.Z = DirectionToRotation(d).Z
                     End If
                 End If
-                If e.Gravity AndAlso (e.Pos.Z > 0 OrElse e.Vel.Z > 0) Then e.Vel.Z -= 9.81F * dt
+                If e.Pos.Z > 0 OrElse e.Vel.Z > 0 Then e.Vel.Z -= 9.81F * dt
                 Dim was As Vector3 = e.Pos
                 e.Pos += e.Vel * dt
                 ' A ped on its feet is stopped by a vehicle's body: a step deeper into a vehicle's sphere is undone.

@@ -30,19 +30,9 @@ Namespace GTA.Math
                 Return New Vector3(0, 1, 0)
             End Get
         End Property
-        Public Shared ReadOnly Property WorldSouth As Vector3
-            Get
-                Return New Vector3(0, -1, 0)
-            End Get
-        End Property
         Public Shared ReadOnly Property WorldEast As Vector3
             Get
                 Return New Vector3(1, 0, 0)
-            End Get
-        End Property
-        Public Shared ReadOnly Property WorldWest As Vector3
-            Get
-                Return New Vector3(-1, 0, 0)
             End Get
         End Property
         Public Shared ReadOnly Property RelativeFront As Vector3
@@ -79,40 +69,19 @@ Namespace GTA.Math
         Public Function Length() As Single
             Return CSng(System.Math.Sqrt(X * X + Y * Y + Z * Z))
         End Function
-        Public Function LengthSquared() As Single
-            Return X * X + Y * Y + Z * Z
-        End Function
         Public Function DistanceTo(p As Vector3) As Single
             Return (p - Me).Length()
         End Function
         Public Function DistanceTo2D(p As Vector3) As Single
             Return CSng(System.Math.Sqrt((p.X - X) ^ 2 + (p.Y - Y) ^ 2))
         End Function
-        Public ReadOnly Property Normalized As Vector3
-            Get
-                Return Normalize(Me)
-            End Get
-        End Property
-        Public Sub Normalize()
-            Dim n As Vector3 = Normalize(Me)
-            X = n.X : Y = n.Y : Z = n.Z
-        End Sub
         Public Shared Function Normalize(v As Vector3) As Vector3
             Dim l As Single = v.Length()
             If l = 0 Then Return Zero
             Return New Vector3(v.X / l, v.Y / l, v.Z / l)
         End Function
-        Public Shared Function Distance(a As Vector3, b As Vector3) As Single
-            Return (a - b).Length()
-        End Function
         Public Shared Function Dot(a As Vector3, b As Vector3) As Single
             Return a.X * b.X + a.Y * b.Y + a.Z * b.Z
-        End Function
-        Public Shared Function Cross(a As Vector3, b As Vector3) As Vector3
-            Return New Vector3(a.Y * b.Z - a.Z * b.Y, a.Z * b.X - a.X * b.Z, a.X * b.Y - a.Y * b.X)
-        End Function
-        Public Shared Function Lerp(a As Vector3, b As Vector3, t As Single) As Vector3
-            Return a + (b - a) * t
         End Function
 
         ' A point at the given distance from this one, in a random direction on the flat plane.
@@ -127,9 +96,6 @@ Namespace GTA.Math
         Public Shared Operator -(a As Vector3, b As Vector3) As Vector3
             Return New Vector3(a.X - b.X, a.Y - b.Y, a.Z - b.Z)
         End Operator
-        Public Shared Operator -(a As Vector3) As Vector3
-            Return New Vector3(-a.X, -a.Y, -a.Z)
-        End Operator
         Public Shared Operator *(a As Vector3, s As Single) As Vector3
             Return New Vector3(a.X * s, a.Y * s, a.Z * s)
         End Operator
@@ -139,14 +105,8 @@ Namespace GTA.Math
         Public Shared Operator *(a As Vector3, s As Double) As Vector3
             Return a * CSng(s)
         End Operator
-        Public Shared Operator *(s As Double, a As Vector3) As Vector3
-            Return a * CSng(s)
-        End Operator
         Public Shared Operator /(a As Vector3, s As Single) As Vector3
             Return New Vector3(a.X / s, a.Y / s, a.Z / s)
-        End Operator
-        Public Shared Operator /(a As Vector3, s As Double) As Vector3
-            Return a / CSng(s)
         End Operator
         Public Shared Operator =(a As Vector3, b As Vector3) As Boolean
             Return a.X = b.X AndAlso a.Y = b.Y AndAlso a.Z = b.Z
@@ -155,12 +115,6 @@ Namespace GTA.Math
             Return Not a = b
         End Operator
 
-        Public Overrides Function Equals(obj As Object) As Boolean
-            Return TypeOf obj Is Vector3 AndAlso DirectCast(obj, Vector3) = Me
-        End Function
-        Public Overrides Function GetHashCode() As Integer
-            Return X.GetHashCode() Xor (Y.GetHashCode() << 2) Xor (Z.GetHashCode() >> 2)
-        End Function
         Public Overrides Function ToString() As String
             Return String.Format(Globalization.CultureInfo.InvariantCulture, "X:{0:0.###} Y:{1:0.###} Z:{2:0.###}", X, Y, Z)
         End Function

@@ -1,5 +1,4 @@
 ' Part of the stand-in of the game's scripting host (not the real host): native calls by hash.
-Imports GTA.Math
 
 Namespace GTA.Native
 
@@ -8,9 +7,6 @@ Namespace GTA.Native
         Public Sub New(value As Object)
             Me.Value = value
         End Sub
-        Public Overrides Function ToString() As String
-            Return SHVDN.Host.Show(Value)
-        End Function
         Public Shared Widening Operator CType(v As Entity) As InputArgument
             Return New InputArgument(v)
         End Operator
@@ -20,25 +16,10 @@ Namespace GTA.Native
         Public Shared Widening Operator CType(v As Vehicle) As InputArgument
             Return New InputArgument(v)
         End Operator
-        Public Shared Widening Operator CType(v As Prop) As InputArgument
-            Return New InputArgument(v)
-        End Operator
         Public Shared Widening Operator CType(v As Player) As InputArgument
             Return New InputArgument(v)
         End Operator
-        Public Shared Widening Operator CType(v As Camera) As InputArgument
-            Return New InputArgument(v)
-        End Operator
         Public Shared Widening Operator CType(v As Integer) As InputArgument
-            Return New InputArgument(v)
-        End Operator
-        Public Shared Widening Operator CType(v As UInteger) As InputArgument
-            Return New InputArgument(v)
-        End Operator
-        Public Shared Widening Operator CType(v As Long) As InputArgument
-            Return New InputArgument(v)
-        End Operator
-        Public Shared Widening Operator CType(v As ULong) As InputArgument
             Return New InputArgument(v)
         End Operator
         Public Shared Widening Operator CType(v As Single) As InputArgument
@@ -53,17 +34,8 @@ Namespace GTA.Native
         Public Shared Widening Operator CType(v As String) As InputArgument
             Return New InputArgument(v)
         End Operator
-        Public Shared Widening Operator CType(v As Vector3) As InputArgument
-            Return New InputArgument(v)
-        End Operator
         Public Shared Widening Operator CType(v As OutputArgument) As InputArgument
             Return New InputArgument(v)
-        End Operator
-        Public Shared Widening Operator CType(v As Hash) As InputArgument
-            Return New InputArgument(CULng(v))
-        End Operator
-        Public Shared Widening Operator CType(v As Model) As InputArgument
-            Return New InputArgument(If(v Is Nothing, 0, v.Hash))
         End Operator
     End Class
 

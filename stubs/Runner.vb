@@ -112,13 +112,6 @@ Namespace SHVDN
                     ReportException("keydown", ex)
                 End Try
             Next
-            For Each s As Script In Scripts.ToList()
-                Try
-                    s.HostRaiseKeyUp(New KeyEventArgs(data))
-                Catch ex As Exception
-                    ReportException("keyup", ex)
-                End Try
-            Next
             For Each k As Keys In added
                 HeldKeys.Remove(k)
             Next
