@@ -176,6 +176,8 @@ Namespace SHVDN
                     If ped IsNot Nothing Then ped.Components.Clear()
                 Case Hash.SET_PLAYER_MODEL
                     PlayerPed.Model = If(TypeOf arg(1) Is String, New Model(S(1)), New Model(N(1)))
+                    ' The game gives the player a fresh ped of that model: its health is the default again.
+                    PlayerPed.HP = 200 : PlayerPed.MaxHP = 200
                 Case Hash.IS_PED_IN_ANY_VEHICLE
                     Return ped IsNot Nothing AndAlso ped.Vehicle IsNot Nothing
                 Case Hash.GET_PED_TYPE
