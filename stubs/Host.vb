@@ -171,8 +171,8 @@ Namespace SHVDN
             Log("deleted " & Describe(e))
         End Sub
 
-        Friend Function Nearby(Of T As Entity)(pos As Vector3, radius As Single, exclude As Entity) As T()
-            Return Live().OfType(Of T)().Where(Function(e) e IsNot exclude AndAlso e.Pos.DistanceTo(pos) <= radius).
+        Friend Function Nearby(Of T As Entity)(pos As Vector3, radius As Single) As T()
+            Return Live().OfType(Of T)().Where(Function(e) e.Pos.DistanceTo(pos) <= radius).
                 OrderBy(Function(e) e.Pos.DistanceTo(pos)).ToArray()
         End Function
 

@@ -236,16 +236,16 @@ Namespace GTA
         End Function
 
         Public Shared Function GetNearbyEntities(pos As Vector3, radius As Single) As Entity()
-            Return Host.Nearby(Of Entity)(pos, radius, Nothing)
+            Return Host.Nearby(Of Entity)(pos, radius)
         End Function
         Public Shared Function GetNearbyPeds(pos As Vector3, radius As Single) As Ped()
-            Return Host.Nearby(Of Ped)(pos, radius, Nothing)
+            Return Host.Nearby(Of Ped)(pos, radius)
         End Function
         Public Shared Function GetNearbyVehicles(pos As Vector3, radius As Single) As Vehicle()
-            Return Host.Nearby(Of Vehicle)(pos, radius, Nothing)
+            Return Host.Nearby(Of Vehicle)(pos, radius)
         End Function
         Public Shared Function GetNearbyProps(pos As Vector3, radius As Single) As Prop()
-            Return Host.Nearby(Of Prop)(pos, radius, Nothing)
+            Return Host.Nearby(Of Prop)(pos, radius)
         End Function
 
         Public Shared Function Raycast(source As Vector3, target As Vector3, options As IntersectOptions, ignore As Entity) As RaycastResult
