@@ -136,7 +136,7 @@ Partial Public Class Superman
                     ' before the melee check each tick. So the 0.2 scale set below lasts while the
                     ' key is held and the attack still charges.
                     If keepLaseAttack() Then
-                        su.attack(targEnt, a.TAttackMode.laser)
+                        su.attack(targEnt)
                         If bChargingAttack Then
                             bChargingAttack = False
                             Game.TimeScale = 1.0F

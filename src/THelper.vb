@@ -589,7 +589,7 @@ Public Module THelper
     End Function
 
     Public Function _iskeyPressed(k As Keys) As Boolean
-        Return SHVDN.Host.IsKeyDown(k)
+        Return Game.IsKeyPressed(k)
     End Function
 
 #End Region

@@ -54,6 +54,9 @@ Namespace GTA
                 Host.TimeScale = value
             End Set
         End Property
+        Public Shared Function IsKeyPressed(key As Keys) As Boolean
+            Return Host.IsKeyDown(key)
+        End Function
     End Class
 
     Partial Public Class Model

@@ -39,7 +39,7 @@ Public Class AttackTests
     End Function
 
     <Test>
-    Public Sub ContextCyclesTheAttackModeAndHeldAttackBurnsTheTargetWithHeatVision()
+    Public Sub ContextCyclesTheAttackModeAndHeldAttackFiresTheSelectedOne()
         Assert.That(Run("tap INPUT_CONTEXT", "wait 100").Any(Function(l) l.Contains("Special Attack")), [Is].False, "no powers, no modes")
         Run("key F9", "wait 300")
         ' A melee attack leaves the mode on melee; the cycle goes on to wind, and past the blast back to wind.
@@ -49,11 +49,13 @@ Public Class AttackTests
             shown.AddRange(Run("tap INPUT_CONTEXT", "wait 50").Where(Function(l) l.StartsWith("subtitle: Special Attack mode: ")).Select(Function(l) l.Substring(31)))
         Next
         CollectionAssert.AreEqual({"Wind blow", "Freeze wind", "Heat vision", "Heat vision blast", "Wind blow"}, shown)
+        ' Wind blow is selected: the held attack blows the ped away instead of burning it.
         Dim victim As Entity = Spawn("ped", "a_m_y_hipster_01", 0, 8)
         Run("wait 200", "hold INPUT_ATTACK", "wait 300", "release INPUT_ATTACK")
-        Dim hurt As Boolean = WaitFor(Function() victim.Health < 150, 1500)
-        Assert.That(hurt, "heat vision hurts: " & victim.Health)
-        Assert.That(Burnt(victim))
+        Dim blown As Boolean = WaitFor(Function() victim.Position.Y > 20, 1500)
+        Assert.That(blown, "wind blows the ped away: " & victim.Position.ToString())
+        Assert.That(Burnt(victim), [Is].False)
+        Assert.That(Run("tap INPUT_CONTEXT", "wait 50"), Has.Member("subtitle: Special Attack mode: Freeze wind"))
         CollectionAssert.IsEmpty(Host.Exceptions)
     End Sub
 
