@@ -64,9 +64,9 @@ Partial Public Class Superman
             End If
 
             If Not su Is Nothing Then
-                ' When handlerTick is a multiple of 1000, a wanted level of 1 is raised to 2
+                ' When iTickCounter is a multiple of 1000, a wanted level of 1 is raised to 2
                 ' unless the stars are about to drop.
-                If handlerTick Mod 1000 = 0 AndAlso Game.Player.WantedLevel = 1 AndAlso Not Native.Function.Call(Of Boolean)(Hash.ARE_PLAYER_FLASHING_STARS_ABOUT_TO_DROP, Game.Player) Then
+                If iTickCounter Mod 1000 = 0 AndAlso Game.Player.WantedLevel = 1 AndAlso Not Native.Function.Call(Of Boolean)(Hash.ARE_PLAYER_FLASHING_STARS_ABOUT_TO_DROP, Game.Player) Then
                     Game.Player.WantedLevel = 2
                 End If
 
@@ -90,7 +90,7 @@ Partial Public Class Superman
                 End If
 
                 handlerNearbyNpcs()
-                If handlerTick Mod 500 = 0 Then
+                If iTickCounter Mod 500 = 0 Then
                     bRunCamTick = True
                 End If
 
@@ -350,13 +350,13 @@ Partial Public Class Superman
 
     ''' <summary>
     ''' Cop handling runs only at wanted level 3 or more. Lists refresh when npcs is empty or when
-    ''' handlerTick is a multiple of 1000.
+    ''' iTickCounter is a multiple of 1000.
     ''' </summary>
     Private Sub handleFriendAI()
         If Not Game.Player.WantedLevel >= 3 Then
             Return
         End If
-        If npcs.Count = 0 OrElse handlerTick Mod 1000 = 0 Then
+        If npcs.Count = 0 OrElse iTickCounter Mod 1000 = 0 Then
             ' Only one oldest entry is dropped per refresh, so a list can stay above 50 for
             ' several refreshes.
             If npcs.Count > 50 Then
@@ -541,12 +541,12 @@ Partial Public Class Superman
     End Function
 
     ''' <summary>
-    ''' Candidates are rebuilt when handlerTick is a multiple of 500. They are peds within 50 m in
+    ''' Candidates are rebuilt when iTickCounter is a multiple of 500. They are peds within 50 m in
     ''' the player's room, excluding the player, dead peds and the lifted entity, plus vehicles
     ''' within 50 m of a point 25 m ahead along the look direction.
     ''' </summary>
     Private Sub handlerNearbyNpcs()
-        If handlerTick Mod 500 = 0 Then
+        If iTickCounter Mod 500 = 0 Then
 
             nearbyEntities.Clear()
             Dim arr As Ped() = World.GetNearbyPeds(Game.Player.Character.Position, 50)
@@ -583,9 +583,9 @@ Partial Public Class Superman
 
         End If
 
-        ' Retargeting runs when handlerTick is a multiple of 100. It uses the auxiliary camera
+        ' Retargeting runs when iTickCounter is a multiple of 100. It uses the auxiliary camera
         ' when active, otherwise the gameplay camera.
-        If handlerTick Mod 100 = 0 Then
+        If iTickCounter Mod 100 = 0 Then
 
 
             Dim origCam As Vector3 = GameplayCamera.Position
@@ -745,9 +745,9 @@ Partial Public Class Superman
             Native.Function.Call(Hash.SET_PED_CAN_LEG_IK, Game.Player.Character, True)
             Native.Function.Call(Hash.SET_PED_CAN_TORSO_IK, Game.Player.Character, True)
             Native.Function.Call(Hash.SET_PED_CAN_HEAD_IK, Game.Player.Character, True)
-            stopScreenEffect("RaceTurbo")
-            stopScreenEffect("MP_Celeb_Preload_Fade")
-            stopScreenEffect("FocusIn")
+            gg("RaceTurbo")
+            gg("MP_Celeb_Preload_Fade")
+            gg("FocusIn")
         End If
     End Sub
 

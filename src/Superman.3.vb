@@ -9,11 +9,11 @@ Partial Public Class Superman
 
 #Region "FLASH enemies"
     ''' <summary>
-    ''' True only when the entity is the ped of a registered ally. Entities not in er, or whose ped
+    ''' True only when the entity is the ped of a registered ally. Entities not in listSuper, or whose ped
     ''' no longer exists, give False.
     ''' </summary>
     Private Shared Function ge(ByVal ent As Entity) As Boolean
-        For Each c As a In er
+        For Each c As a In listSuper
             If c.bAlly AndAlso Exists(c.user) AndAlso c.user.Handle = ent.Handle Then Return True
         Next
         Return False
@@ -21,18 +21,18 @@ Partial Public Class Superman
 
 
     ''' <summary>
-    ''' While dr is set, screen effects are never started.
+    ''' While bDontUseScreenEffects is set, screen effects are never started.
     ''' </summary>
     Private Shared Sub gf(ByVal effectName As String, ByVal duration As Integer, ByVal looped As Boolean)
-        If Not dr Then Native.Function.Call(Hash._START_SCREEN_EFFECT, effectName, duration, looped)
+        If Not bDontUseScreenEffects Then Native.Function.Call(Hash._START_SCREEN_EFFECT, effectName, duration, looped)
     End Sub
 
 
     ''' <summary>
-    ''' Mirrors gf: while dr is set, nothing is stopped either.
+    ''' Mirrors gf: while bDontUseScreenEffects is set, nothing is stopped either.
     ''' </summary>
     Private Shared Sub gg(ByVal effectName As String)
-        If Not dr Then Native.Function.Call(Hash._STOP_SCREEN_EFFECT, effectName)
+        If Not bDontUseScreenEffects Then Native.Function.Call(Hash._STOP_SCREEN_EFFECT, effectName)
     End Sub
 
     ''' <summary>
@@ -149,14 +149,14 @@ Partial Public Class Superman
                         ' A weapon impact recorded for the shooter also counts as a hit when it
                         ' lands within 1 unit of a target.
                         If rRay.DitHitAnything OrElse v3Impact <> Vector3.Zero Then
-                            For Each target As a In Superman.er
+                            For Each target As a In Superman.listSuper
                                 If Exists(target.user) AndAlso CBool(Exists(rRay.HitEntity) AndAlso target.user.Handle = rRay.HitEntity.Handle OrElse v3Impact.DistanceTo(target.user.Position) < 1.0F) Then
                                     ' Each hit takes 10% of max health. At the default 5000, that
                                     ' is 500.
                                     Dim currentHealth As Integer = CInt(target.user.MaxHealth * 0.1)
-                                    Superman.fh(target.user, currentHealth, True, gl.Position)
+                                    Superman.punchPed(target.user, currentHealth, True, gl.Position)
 
-                                    Superman.C5AA1(target.user, gl)
+                                    Superman.shootEntityWithBullet(target.user, gl)
                                     target.user.ApplyForce(gj * 15.0F, Vector3.WorldNorth)
                                     ' Ends the shot after the first target hit. One shot never
                                     ' damages two targets.
@@ -346,8 +346,8 @@ Partial Public Class Superman
 #End Region
 #Region "methods"
         Private Function BAAAA() As Entity
-            ' While Superman.dt is set, no entity is reported.
-            If Superman.dt Then Return Nothing
+            ' While Superman.bDontIncreaseWantedLvl is set, no entity is reported.
+            If Superman.bDontIncreaseWantedLvl Then Return Nothing
             Return user
         End Function
 

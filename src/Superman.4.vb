@@ -42,8 +42,8 @@ Partial Public Class Superman
                                 Dim forceMult As Double = 1
                                 If (isPed(hitResult.HitEntity)) Then
                                     setPedToRagdoll(hitResult.HitEntity, 1000, 1000, TRagdollType.Normal, True, True, False)
-                                    Superman.damagePed(CType(hitResult.HitEntity, Ped), 20, True, Nothing)
-                                    Superman.damagePed(CType(flungPed, Ped), 20, True, Nothing)
+                                    Superman.punchPed(CType(hitResult.HitEntity, Ped), 20, True, Nothing)
+                                    Superman.punchPed(CType(flungPed, Ped), 20, True, Nothing)
                                     playSoundFromEntity(-1, "Architect_Fall", hitResult.HitEntity, "FBI_HEIST_SOUNDSET")
                                 Else
                                     playSoundFromEntity(-1, "FAMILY1_CAR_CRASH_BIG", hitResult.HitEntity, "")
@@ -143,14 +143,14 @@ Partial Public Class Superman
                             thrownEntStep = 5
                             If (isPed(ENTToMove)) Then
                                 setLastTimeShot()
-                                Superman.setAggressiveTo(ENTToMove, user)
+                                Superman.shootEntityWithBullet(ENTToMove, user)
                                 If (ENTToMove.Handle = Game.Player.Character.Handle AndAlso ENTToMove.MaxHealth < 300) Then
                                     ' Thrown ped damage is the greater of 50 and 5% of MaxHealth,
                                     ' e.g. 2000 gives 100 and 200 gives 50. The player with
                                     ' MaxHealth under 300 takes half, so 25.
-                                    Superman.damagePed(CType(ENTToMove, Ped), CType(System.Math.Max(50, ENTToMove.MaxHealth * 0.05) * 0.5, Integer), True, Nothing)
+                                    Superman.punchPed(CType(ENTToMove, Ped), CType(System.Math.Max(50, ENTToMove.MaxHealth * 0.05) * 0.5, Integer), True, Nothing)
                                 Else
-                                    Superman.damagePed(CType(ENTToMove, Ped), CType(System.Math.Max(50, ENTToMove.MaxHealth * 0.05), Integer), True, Nothing)
+                                    Superman.punchPed(CType(ENTToMove, Ped), CType(System.Math.Max(50, ENTToMove.MaxHealth * 0.05), Integer), True, Nothing)
                                 End If
                             Else
                                 playSoundFromEntity(-1, "CAR_DROP_WRAP", ENTToMove, "")
@@ -161,7 +161,7 @@ Partial Public Class Superman
                             ENTToMove.IsVisible = True
 
                             If (user.Handle = Game.Player.Character.Handle) Then
-                                If (Not (Superman.bNoCamShake)) Then
+                                If (Not (Superman.bDontShakeCamera)) Then
                                     shakePlayerCam(2, 0.1)
                                 End If
                                 ' The blast is blamed on BAAAA() for the player and on
@@ -343,7 +343,7 @@ Partial Public Class Superman
             ' Every 100 frames heals 10 only if at least 11 below max, so health never exceeds
             ' MaxHealth. With max 1000, 990 stays and 989 goes to 999. The rate follows frame
             ' rate.
-            If (Superman.frameCount Mod 100 = 0) Then
+            If (Superman.iTickCounter Mod 100 = 0) Then
                 If (user.Health < user.MaxHealth - 10) Then
                     user.Health += 10
                 End If
@@ -351,7 +351,7 @@ Partial Public Class Superman
 
             user.ClearBloodDamage()
 
-            If (Superman.frameCount Mod 500 = 0) Then
+            If (Superman.iTickCounter Mod 500 = 0) Then
                 ' Every 500 frames ragdoll is re-enabled once more than 1 s has passed since
                 ' hq.
                 If ((Now.Subtract(hq)).TotalMilliseconds > 1000) Then
@@ -367,13 +367,13 @@ Partial Public Class Superman
 
                 Dim hitBone As Bone = CType(r.GetResult(Of Integer), Bone)
 
-                If (Superman.randomGen.NextDouble < 0.5) Then
+                If (Superman.rndGen.NextDouble < 0.5) Then
                     ptfx_triggerOnEntity(user, "ent_dst_concrete_large", "core", Vector3.Zero, Vector3.Zero, 0.0001)
                 Else
                     ptfx_triggerOnEntity(user, "ent_brk_concrete", "core", Vector3.Zero, Vector3.Zero, 0.0001)
                 End If
 
-                ptfx_triggerOnPedBone(user, hitBone, "cs_trev1_lighter_sparks", "cut_jh_trev", Vector3.Zero, New Vector3(Superman.randomGen.Next(0, 90), 0, Superman.randomGen.Next(0, 90)), 1.5 + (Superman.randomGen.NextDouble * 0.5), 1)
+                ptfx_triggerOnPedBone(user, hitBone, "cs_trev1_lighter_sparks", "cut_jh_trev", Vector3.Zero, New Vector3(Superman.rndGen.Next(0, 90), 0, Superman.rndGen.Next(0, 90)), 1.5 + (Superman.rndGen.NextDouble * 0.5), 1)
 
                 [Function].Call(Hash.CLEAR_ENTITY_LAST_WEAPON_DAMAGE, user)
             End If
@@ -383,11 +383,11 @@ Partial Public Class Superman
             playSoundFromEntity(-1, "Explosion_02", pPed, "FBI_HEIST_ELEVATOR_SHAFT_DEBRIS_SOUNDS")
             play3DSound(Superman.soundsPath & "flightCharge2.mp3", pPed.Position, False, 0.15, 150)
 
-            If (Superman.useExtraEffects()) Then
+            If (Superman.gh()) Then
                 For i As Short = 1 To 5
                     ' Five rock bursts fall within 3 × strength × a random fraction of the ped,
                     ' half a unit below it.
-                    ptfx_triggerOnEntity(Superman.effectsProp, "ent_dst_rocks", "core", Superman.effectsProp.GetOffsetFromWorldCoords(pPed.Position.Around(pStrength * 3 * Superman.randomGen.NextDouble) + (Vector3.WorldDown * 0.5)), Vector3.Zero, System.Math.Max(0.5, 1.25 * pStrength))
+                    ptfx_triggerOnEntity(Superman.es, "ent_dst_rocks", "core", Superman.es.GetOffsetFromWorldCoords(pPed.Position.Around(pStrength * 3 * Superman.rndGen.NextDouble) + (Vector3.WorldDown * 0.5)), Vector3.Zero, System.Math.Max(0.5, 1.25 * pStrength))
                 Next
             End If
 
@@ -421,9 +421,9 @@ Partial Public Class Superman
                                     If (pStrength >= 0.5) Then
                                         setPedToRagdoll(CType(l, Ped), 1000, 1000, TRagdollType.Normal, True, True, False)
                                         If (l.Handle = Game.Player.Character.Handle AndAlso l.MaxHealth < 300) Then
-                                            Superman.damagePed(CType(l, Ped), CType(10 * pStrength, Integer), True, Nothing)
+                                            Superman.punchPed(CType(l, Ped), CType(10 * pStrength, Integer), True, Nothing)
                                         Else
-                                            Superman.damagePed(CType(l, Ped), CType(150 * pStrength, Integer), True, Nothing)
+                                            Superman.punchPed(CType(l, Ped), CType(150 * pStrength, Integer), True, Nothing)
                                         End If
                                     Else
                                         setPedToRagdoll(CType(l, Ped), 500, 500, TRagdollType.Normal, True, True, False)
@@ -443,9 +443,9 @@ Partial Public Class Superman
                                     End While
                                 Else
                                     If ([Function].Call(Of Boolean)(Hash.IS_ENTITY_STATIC, l) AndAlso Not (l.IsAttached)) Then
-                                        ' The explosion is unblamed only when bNoExplosionBlame is
+                                        ' The explosion is unblamed only when bDontIncreaseWantedLvl is
                                         ' set and the impact is the player's.
-                                        If (Superman.bNoExplosionBlame AndAlso pPed.Handle = Game.Player.Character.Handle) Then
+                                        If (Superman.bDontIncreaseWantedLvl AndAlso pPed.Handle = Game.Player.Character.Handle) Then
                                             addExplosion(l.Position, TExplosionType.Bike, 0.5, 0, False, False, Nothing)
                                         Else
                                             addExplosion(l.Position, TExplosionType.Bike, 0.5, 0, False, False, pPed)

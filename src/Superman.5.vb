@@ -54,11 +54,11 @@ Partial Public Class Superman
                     mpFistTargets.Add(hit.HitCoords)
                     If hit.DitHitEntity Then
                         vehHits.Add(hit.HitEntity.Handle)
-                        THelper.ptfx_triggerOnEntity(hit.HitEntity, "ent_sht_petrol_fire", "core", hit.HitEntity.GetOffsetFromWorldCoords(hit.HitCoords), Vector3.Zero, 0.1 * fIntensity + rnd.NextDouble * 0.2)
+                        THelper.ptfx_triggerOnEntity(hit.HitEntity, "ent_sht_petrol_fire", "core", hit.HitEntity.GetOffsetFromWorldCoords(hit.HitCoords), Vector3.Zero, 0.1 * fIntensity + rndGen.NextDouble * 0.2)
                     Else
-                        ' map hits have no entity, so the effect is anchored to effectsEntity at
+                        ' map hits have no entity, so the effect is anchored to es at
                         ' the matching local offset.
-                        THelper.ptfx_triggerOnEntity(effectsEntity, "ent_sht_petrol_fire", "core", effectsEntity.GetOffsetFromWorldCoords(hit.HitCoords), Vector3.Zero, 0.1 * fIntensity + rnd.NextDouble * 0.2)
+                        THelper.ptfx_triggerOnEntity(es, "ent_sht_petrol_fire", "core", es.GetOffsetFromWorldCoords(hit.HitCoords), Vector3.Zero, 0.1 * fIntensity + rndGen.NextDouble * 0.2)
                     End If
                     THelper.ptfx_setAlpha(-1, 0.15)
                 End If
@@ -175,10 +175,10 @@ Partial Public Class Superman
                         ' peds at 200 health or less take 25 damage and ragdoll for 1000 ms;
                         ' others take 5% of their max health.
                         If ped.Health < 201 Then
-                            If Not ped.IsRagdoll Then damagePed(ped, 25, True, Nothing)
+                            If Not ped.IsRagdoll Then punchPed(ped, 25, True, Nothing)
                             THelper.setPedToRagdoll(ped, 1000, 1000, 0, True, True, False)
                         Else
-                            damagePed(ped, CInt(ped.MaxHealth * 0.05), True, Nothing)
+                            punchPed(ped, CInt(ped.MaxHealth * 0.05), True, Nothing)
                         End If
                     End If
                     ' the push away from the user scales with the ped's own speed and is applied
@@ -236,8 +236,8 @@ Partial Public Class Superman
 
             ' rock debris appears only when flying faster than 10 and hitting the map, not an
             ' entity.
-            If bFlying AndAlso CA0A1 > 10 AndAlso hitResult.DitHitAnything AndAlso Not hitResult.DitHitEntity AndAlso isDebrisAllowed() Then
-                THelper.ptfx_triggerOnEntity(effectsEntity, "ent_dst_rocks", "core", effectsEntity.GetOffsetFromWorldCoords(hitResult.HitCoords), Vector3.Zero, 0.75)
+            If bFlying AndAlso CA0A1 > 10 AndAlso hitResult.DitHitAnything AndAlso Not hitResult.DitHitEntity AndAlso gh() Then
+                THelper.ptfx_triggerOnEntity(es, "ent_dst_rocks", "core", es.GetOffsetFromWorldCoords(hitResult.HitCoords), Vector3.Zero, 0.75)
             End If
         End Sub
         Private Function isUserVehicle(ByVal ent As Entity) As Boolean
@@ -419,8 +419,8 @@ Partial Public Class Superman
             End If
             bTrailsEnding = True
             If bPlayer Then
-                startScreenEffect("RaceTurbo")
-                startScreenEffect("FocusIn")
+                gg("RaceTurbo")
+                gg("FocusIn")
             End If
             timerEndSpeedBoost = Date.Now
         End Sub

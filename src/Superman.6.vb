@@ -19,8 +19,8 @@ Partial Public Class Superman
                     Return
                 End If
 
-                ' Runs only when du is a multiple of 1000, zero included.
-                If du Mod 1000 = 0 Then
+                ' Runs only when iTickCounter is a multiple of 1000, zero included.
+                If iTickCounter Mod 1000 = 0 Then
                     Native.Function.Call(CType(&HE46A3FCBDE2A1B1L, Native.Hash), {Me.user, eo * 1.1})
                 End If
 
@@ -82,7 +82,7 @@ Partial Public Class Superman
                 If (Me.CA0A1 > jw OrElse Now.Subtract(jz).TotalMilliseconds < 500) Then
                     jt = 2
 
-                    If Not ds Then
+                    If Not bDontShakeCamera Then
                         If Me.bPlayer AndAlso THelper.camAux IsNot Nothing AndAlso Not THelper.camAux.IsShaking Then
                             ' Shake is started only when none is running, so it is not restarted
                             ' every tick. Amplitude is 5 * CA0A1 / eo with a floor of 0.5, so

@@ -125,10 +125,10 @@ Partial Public Class Superman
                             makeDecals(1)
                         End If
                         If parent.bPlayer Then
-                            If Not Superman.disableCamShake Then
+                            If Not Superman.bDontShakeCamera Then
                                 THelper.shakePlayerCam(2, 0.2)
                             End If
-                            playSound("MP_Celeb_Preload_Fade", 2000, False)
+                            gf("MP_Celeb_Preload_Fade", 2000, False)
                             addExplosion(parent.user.Position + Vector3.WorldDown * 2.0F, THelper.TExplosionType.Boat, 0.001, 0, False, True, parent.BAAAA())
                         Else
                             addExplosion(parent.user.Position + Vector3.WorldDown * 2.0F, THelper.TExplosionType.Boat, 0.001, 0.1, False, True, parent.user)
@@ -189,7 +189,7 @@ Partial Public Class Superman
                         attackStep = 5
                         tsLastStep = DateAndTime.Now
                         If parent.bPlayer Then
-                            playSound("RaceTurbo", 2000, False)
+                            gf("RaceTurbo", 2000, False)
                         End If
                     End If
                 ElseIf attackStep = 5 Then
@@ -244,7 +244,7 @@ Partial Public Class Superman
                             makeDecals(5)
                             a.groundImpact(parent.user, 1.0)
                             If parent.bPlayer Then
-                                If Not Superman.disableCamShake Then
+                                If Not Superman.bDontShakeCamera Then
                                     THelper.shakePlayerCam(2, 0.2)
                                 End If
                                 addExplosion(parent.user.Position, THelper.TExplosionType.Boat, 0.5, 0.0, False, True, parent.BAAAA())
@@ -290,16 +290,16 @@ Partial Public Class Superman
                                         Dim dirTmp As Vector3 = Vector3.Normalize(tmpEnt.Position - parent.user.Position)
                                         If isPed(tmpEnt) Then
                                             setPedToRagdoll(tmpEnt, 1000, 1000, 0, True, True, False)
-                                            setPedAsShot(tmpEnt, parent.user)
+                                            shootEntityWithBullet(tmpEnt, parent.user)
                                             ' The player character with MaxHealth under 300 takes
                                             ' 30 × factor, e.g. 15 at factor 0.5. Everyone else
                                             ' takes max(150, 10% of MaxHealth) × factor, e.g. 75
                                             ' for MaxHealth 200 or 100 for MaxHealth 2000 at
                                             ' factor 0.5.
                                             If tmpEnt.Handle = GTA.Game.Player.Character.Handle AndAlso tmpEnt.MaxHealth < 300 Then
-                                                applyDamageToPed(tmpEnt, CInt(30 * dist), True)
+                                                punchPed(tmpEnt, CInt(30 * dist), True)
                                             Else
-                                                applyDamageToPed(tmpEnt, CInt(System.Math.Max(150, tmpEnt.MaxHealth * 0.1) * dist), True)
+                                                punchPed(tmpEnt, CInt(System.Math.Max(150, tmpEnt.MaxHealth * 0.1) * dist), True)
                                             End If
                                             tmpEnt.Velocity = dirTmp * 100 * dist
                                         Else
@@ -320,8 +320,8 @@ Partial Public Class Superman
                         ' recovery ends on the next tick.
                         tsLastStep = DateAndTime.Now
                         If parent.bPlayer Then
-                            playSound_frontend("MP_Celeb_Preload_Fade")
-                            playSound_frontend("RaceTurbo")
+                            gg("MP_Celeb_Preload_Fade")
+                            gg("RaceTurbo")
                         End If
                         ' A small downward velocity replaces the fast drop after impact.
                         parent.user.Velocity = Vector3.WorldDown
@@ -488,7 +488,7 @@ Partial Public Class Superman
                 mn = pFloorEnt
                 ptfx_triggerOnEntity(thePed, "ent_ray_pro_tree_crash_snow", "des_pro_tree_crash", thePed.Position, Vector3.Zero, 0.5)
                 ' Next(1, 4) picks 1, 2 or 3.
-                play3DSound(dPath & "freeze_" & CStr(rndgen.Next(1, 4)) & ".mp3", thePed, False, 1.0, 150.0)
+                play3DSound(soundsPath & "freeze_" & CStr(rndgen.Next(1, 4)) & ".mp3", thePed, False, 1.0, 150.0)
                 playPainSound(thePed, THelper.TPainType.pain_eletric_shock)
                 ' Clearing tasks and blocking events keeps the ped in the electrocute animation
                 ' instead of reacting.

@@ -71,7 +71,7 @@ Partial Public Class Superman
             Next
             lPtfx.Clear()
             ' Random.Next(1, 4) excludes the upper bound, so this picks freeze_break_1, 2 or 3.
-            THelper.play3DSound(Superman.dh & "freeze_break_" & CStr(Superman.di.Next(1, 4)) & ".mp3", thePed.Position, False, 0.5, 150)
+            THelper.play3DSound(Superman.soundsPath & "freeze_break_" & CStr(Superman.rndGen.Next(1, 4)) & ".mp3", thePed.Position, False, 0.5, 150)
             THelper.anim_stopPedAnim(thePed, "ragdoll@human", "electrocute", 2)
             ' Only the player's character is killed, and every other ped is deleted.
             If thePed.Handle <> Game.Player.Character.Handle Then

@@ -9,7 +9,7 @@ Partial Public Class Superman
     Partial Private Class a
 
         ''' <summary>
-        ''' This draws vision-mode highlights, for the player only. loadedEntities is refilled when du is
+        ''' This draws vision-mode highlights, for the player only. loadedEntities is refilled when iTickCounter is
         ''' divisible by 200 or when it is empty. hd records which on-screen entities have had their
         ''' alpha changed.
         ''' </summary>
@@ -25,10 +25,10 @@ Partial Public Class Superman
             Dim targetPed As Ped
 
             If Not bPlayer Then Exit Sub
-            If Superman.du Mod 100 = 0 Then
+            If Superman.iTickCounter Mod 100 = 0 Then
                 If visionMode <> TVisionMode.normal Then changeVisionMode()
             End If
-            If Superman.du Mod 200 = 0 OrElse loadedEntities.Count = 0 Then ScanWorld()
+            If Superman.iTickCounter Mod 200 = 0 OrElse loadedEntities.Count = 0 Then ScanWorld()
             If visionMode <> TVisionMode.normal Then
                 For Each ent As Entity In loadedEntities
                     Try
@@ -42,9 +42,9 @@ Partial Public Class Superman
                                     isNew = True
                                 End If
                                 If THelper.isPed(ent) Then
-                                    ' Otherwise the alpha is reapplied only when du is divisible
+                                    ' Otherwise the alpha is reapplied only when iTickCounter is divisible
                                     ' by 100.
-                                    If isNew OrElse Superman.du Mod 100 = 0 Then ent.Alpha = 200
+                                    If isNew OrElse Superman.iTickCounter Mod 100 = 0 Then ent.Alpha = 200
                                     targetPed = CType(ent, Ped)
                                     ' Distance over 150 is clamped to 0.3..1, so farther peds get
                                     ' brighter, wider lights. At 30 m the factor is 0.3, giving
@@ -89,9 +89,9 @@ Partial Public Class Superman
                                     lightDistance = 0.7
                                     World.DrawSpotLight(bonePos - camDir * 0.5F, Vector3.Normalize(bonePos - GameplayCamera.Position), Color.FromArgb(intensity, lightColor.R, lightColor.G, lightColor.B), lightDistance, 1 + radiusFactor * distFactor, 1.0F, 40.0F, 0.0F)
                                 ElseIf THelper.isVehicle(ent) Then
-                                    If isNew OrElse Superman.du Mod 100 = 0 Then ent.Alpha = 150
+                                    If isNew OrElse Superman.iTickCounter Mod 100 = 0 Then ent.Alpha = 150
                                 Else
-                                    If isNew OrElse Superman.du Mod 100 = 0 Then ent.Alpha = 175
+                                    If isNew OrElse Superman.iTickCounter Mod 100 = 0 Then ent.Alpha = 175
                                 End If
                             Else
                                 ' Alpha is reset only for entities in hd, so each one is reset

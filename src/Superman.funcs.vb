@@ -22,7 +22,7 @@ Partial Public Class Superman
             If bPlayer Then
 
                 If visionMode = TVisionMode.normal Then
-                    PlaySoundFrontend("MP_Celeb_Preload_Fade", 2000, False)
+                    gf("MP_Celeb_Preload_Fade", 2000, False)
                 End If
 
                 If Not bManualStop AndAlso bFlying Then
@@ -71,8 +71,8 @@ Partial Public Class Superman
             If bPlayer Then
 
                 If visionMode = TVisionMode.normal Then
-                    If force >= 0.5 Then PlaySoundFrontend("RaceTurbo", -1, True)
-                    PlaySoundFrontend("FocusIn", -1, False)
+                    If force >= 0.5 Then gf("RaceTurbo", -1, True)
+                    gf("FocusIn", -1, False)
                 End If
 
                 If Not bManualStop AndAlso bFlying Then
@@ -163,13 +163,13 @@ Partial Public Class Superman
                             ' Ground effects, the explosion and the automatic take-off check run
                             ' only on ticks divisible by 300. A full charge therefore launches on
                             ' the next such tick, not at exactly 1500 ms.
-                            If gameTicks Mod 300 = 0 Then
+                            If iTickCounter Mod 300 = 0 Then
 
                                 Dim location As Vector3 = getGroundPos(user.Position.Around(0.3!) + 2.0! * Vector3.WorldUp)
-                                If canPlayPtfx() Then
+                                If gh() Then
                                     Dim ptfx As New List(Of String)
                                     ptfx.Add("ent_dst_ceramics")
-                                    ptfx_triggerOnEntity(ptfxEntity, ptfx(rndGen.Next(0, ptfx.Count)), "core", ptfxEntity.GetOffsetFromWorldCoords(location), Vector3.Zero, 0.35R + rndGen.NextDouble * 0.25R)
+                                    ptfx_triggerOnEntity(es, ptfx(rndGen.Next(0, ptfx.Count)), "core", es.GetOffsetFromWorldCoords(location), Vector3.Zero, 0.35R + rndGen.NextDouble * 0.25R)
                                 End If
 
                                 ' Decal size ranges from 1 to 2.5.
@@ -185,7 +185,7 @@ Partial Public Class Superman
                                 ' that branch shakes the camera.
                                 If user.Handle = Game.Player.Character.Handle Then
 
-                                    If Not bNoCamShake Then shakePlayerCam(8, flightChargeAmount * 2.5R)
+                                    If Not bDontShakeCamera Then shakePlayerCam(8, flightChargeAmount * 2.5R)
                                     addExplosion(user.Position + 5.0! * Vector3.WorldDown, TExplosionType.Bike, 0.0R, 0.0R, False, False, Nothing)
 
                                 Else
@@ -376,12 +376,12 @@ Partial Public Class Superman
                         playSoundFromEntity(-1, "Explosion_02", user, "FBI_HEIST_ELEVATOR_SHAFT_DEBRIS_SOUNDS")
                         play3DSound(soundsPath & "flightCharge2.mp3", user.Position, False, 0.5, 150.0R)
 
-                        If canPlayPtfx() Then
+                        If gh() Then
 
                             ' Effect scale never drops below 0.2.
                             Dim coef As Double = Max(0.2R, flightChargeAmount)
-                            ptfx_triggerOnEntity(ptfxEntity, "scr_ojdg4_water_exp", "scr_oddjobtraffickingair", ptfxEntity.GetOffsetFromWorldCoords(user.Position + 0.9! * Vector3.WorldDown), Vector3.Zero, 0.75R * coef)
-                            ptfx_triggerOnEntity(ptfxEntity, "ent_dst_rocks", "core", ptfxEntity.GetOffsetFromWorldCoords(user.Position + 0.9! * Vector3.WorldDown), Vector3.Zero, 2.0R * coef)
+                            ptfx_triggerOnEntity(es, "scr_ojdg4_water_exp", "scr_oddjobtraffickingair", es.GetOffsetFromWorldCoords(user.Position + 0.9! * Vector3.WorldDown), Vector3.Zero, 0.75R * coef)
+                            ptfx_triggerOnEntity(es, "ent_dst_rocks", "core", es.GetOffsetFromWorldCoords(user.Position + 0.9! * Vector3.WorldDown), Vector3.Zero, 2.0R * coef)
 
                             If bPlayer Then
                                 Game.TimeScale = 0.5!
@@ -418,7 +418,7 @@ Partial Public Class Superman
                                             ' damage.
                                             If Not Exists(DirectCast(ent, Ped).CurrentVehicle) Then
                                                 setPedToRagdoll(DirectCast(ent, Ped), 1000, 1000, 0, True, True, False)
-                                                damagePed(DirectCast(ent, Ped), CInt(25.0R * flightChargeAmount), True, Nothing)
+                                                punchPed(DirectCast(ent, Ped), CInt(25.0R * flightChargeAmount), True, Nothing)
                                             End If
 
                                         ElseIf isVehicle(ent) Then
@@ -771,11 +771,11 @@ Partial Public Class Superman
 
             If bPlayer Then
 
-                StopSoundFrontend("RaceTurbo")
-                StopSoundFrontend("FocusIn")
+                gg("RaceTurbo")
+                gg("FocusIn")
 
-                PlaySoundFrontend("FocusOut", 2000, False)
-                PlaySoundFrontend("MinigameTransitionOut", 2000, False)
+                gf("FocusOut", 2000, False)
+                gf("MinigameTransitionOut", 2000, False)
 
             End If
 

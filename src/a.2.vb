@@ -32,7 +32,7 @@ Partial Public Class Superman
                 ' animation, never groundSmashAttack. The loop ends only once CDAA1 holds
                 ' iniMeleeAmount such attacks.
                 While hs.Count < iniMeleeAmount
-                    Dim i As Short = di.Next(0, CDAA1.Count)
+                    Dim i As Short = rndGen.Next(0, CDAA1.Count)
                     If Not (CDAA1(i) Is groundSmashAttack OrElse hs.Contains(CDAA1(i)) OrElse CDAA1(i).anim = "") Then
                         hs.Add(CDAA1(i))
                     End If
@@ -42,7 +42,7 @@ Partial Public Class Superman
                 ' ends only once CDAA1 holds Count - 1 distinct attacks other than
                 ' groundSmashAttack.
                 While hr.Count < CDAA1.Count - 1
-                    Dim i As Short = di.Next(0, CDAA1.Count)
+                    Dim i As Short = rndGen.Next(0, CDAA1.Count)
                     If Not (CDAA1(i) Is groundSmashAttack OrElse hr.Contains(CDAA1(i))) Then
                         hr.Add(CDAA1(i))
                     End If
@@ -86,7 +86,7 @@ Partial Public Class Superman
 
         Private Sub ku(vehicle As Vehicle)
             For i As Short = 0 To 7 Step 1
-                If di.NextDouble() < 0.5 Then
+                If rndGen.NextDouble() < 0.5 Then
                     vehicle.BreakDoor(i)
                 End If
             Next
@@ -151,7 +151,7 @@ Partial Public Class Superman
                     If (res.DitHitAnything AndAlso ((user.Velocity.Length() > 4))) Then
                         If res.DitHitEntity Then
                             If user.Handle = GTA.Game.Player.Character.Handle Then
-                                If Not ds Then
+                                If Not bDontShakeCamera Then
                                     THelper.shakePlayerCam(2, 0.1)
                                 End If
                                 THelper.addExplosion(user.Position, THelper.TExplosionType.Boat, 0.25, 0, False, True, BAAAA())
@@ -160,16 +160,16 @@ Partial Public Class Superman
                             End If
 
                             If THelper.isPed(res.HitEntity) Then
-                                C5AA1(res.HitEntity, user)
+                                shootEntityWithBullet(res.HitEntity, user)
 
 
                                 ' A player target with MaxHealth under 300 takes a flat 20. Others
                                 ' take max(150, 10% of MaxHealth): 2000 gives 200, and 500 gives
                                 ' 150.
                                 If res.HitEntity.Handle = GTA.Game.Player.Character.Handle AndAlso ((res.HitEntity.MaxHealth < 300)) Then
-                                    fh(res.HitEntity, 20, True, Nothing)
+                                    punchPed(res.HitEntity, 20, True, Nothing)
                                 Else
-                                    fh(res.HitEntity, System.Math.Max(150, res.HitEntity.MaxHealth * 0.1), True, Nothing)
+                                    punchPed(res.HitEntity, System.Math.Max(150, res.HitEntity.MaxHealth * 0.1), True, Nothing)
                                 End If
 
                                 THelper.setPedToRagdoll(res.HitEntity, 1000, 1000, 0, True, True, False)
@@ -328,10 +328,10 @@ Partial Public Class Superman
                         Native.Function.Call(Hash.PLAY_FACIAL_ANIM, New InputArgument() {user, "mood_elkcal_1", "facials@p_m_one@variations@elkcall"})
                         If (ic) Then
                             THelper.playSoundFromEntity(ib, "Woosh_04", gp, "FBI_HEIST_ELEVATOR_SHAFT_DEBRIS_SOUNDS")
-                            THelper.play3DSound(dh & "freeze_attack_" & di.Next(1, 4) & ".mp3", gp, False, 0.5, 150)
+                            THelper.play3DSound(soundsPath & "freeze_attack_" & rndGen.Next(1, 4) & ".mp3", gp, False, 0.5, 150)
                         Else
                             THelper.playSoundFromEntity(ib, "Woosh_04", gp, "FBI_HEIST_ELEVATOR_SHAFT_DEBRIS_SOUNDS")
-                            THelper.play3DSound(dh & "wind_attack_" & di.Next(1, 4) & ".mp3", gp, False, 0.35, 150)
+                            THelper.play3DSound(soundsPath & "wind_attack_" & rndGen.Next(1, 4) & ".mp3", gp, False, 0.35, 150)
                         End If
                     End If
                 ElseIf (CEAA1 = 2) Then
@@ -437,8 +437,8 @@ Partial Public Class Superman
                 ky(hit.HitEntity)
             End If
 
-            ' Runs only when du is a multiple of 500.
-            If (du Mod (1000 \ 2) = 0) Then
+            ' Runs only when iTickCounter is a multiple of 500.
+            If (iTickCounter Mod (1000 \ 2) = 0) Then
                 Dim ahead As Vector3 = user.GetOffsetInWorldCoords(Vector3.RelativeFront * 10)
                 Native.Function.Call(CType(&H56A8A219B8E829FUL, Hash), New InputArgument() {ahead.X, ahead.Y, ahead.Z, 20.0})
             End If

@@ -23,11 +23,11 @@ Partial Public Class Superman
                     ' 2000 gives 100.
                     If km(target) Then
                         If target.Handle = GTA.Game.Player.Character.Handle AndAlso target.MaxHealth < 300 Then
-                            Superman.fh(CType(target, GTA.Ped), 10, False, Nothing)
+                            Superman.punchPed(CType(target, GTA.Ped), 10, False, Nothing)
                         Else
-                            Superman.fh(CType(target, GTA.Ped), CInt(System.Math.Max(50.0, target.MaxHealth * 0.05#)), False, Nothing)
+                            Superman.punchPed(CType(target, GTA.Ped), CInt(System.Math.Max(50.0, target.MaxHealth * 0.05#)), False, Nothing)
                         End If
-                        Superman.C5AA1(target, user)
+                        Superman.shootEntityWithBullet(target, user)
                     End If
                 ElseIf THelper.isVehicle(target) Then
                     With CType(target, GTA.Vehicle)
@@ -49,18 +49,18 @@ Partial Public Class Superman
                         THelper.setPedToRagdoll(CType(target, Ped), 1000, 1000, 0, True, True, False)
                     End If
                     If km(target) Then
-                        Superman.C5AA1(target, user)
+                        Superman.shootEntityWithBullet(target, user)
                         ' Light punch: under 200 health costs 5% of MaxHealth, or a flat 5 for a
                         ' low-health player. Above that it costs 0.2%, so MaxHealth 200 gives
                         ' CInt(0.4) = 0.
                         If target.Health < 200 Then
                             If target.Handle = GTA.Game.Player.Character.Handle AndAlso target.MaxHealth < 300 Then
-                                Superman.fh(CType(target, GTA.Ped), 5, False, Nothing)
+                                Superman.punchPed(CType(target, GTA.Ped), 5, False, Nothing)
                             Else
-                                Superman.fh(CType(target, GTA.Ped), CInt(target.MaxHealth * 0.05#), False, Nothing)
+                                Superman.punchPed(CType(target, GTA.Ped), CInt(target.MaxHealth * 0.05#), False, Nothing)
                             End If
                         Else
-                            Superman.fh(CType(target, GTA.Ped), CInt(target.MaxHealth * 0.002#), False, Nothing)
+                            Superman.punchPed(CType(target, GTA.Ped), CInt(target.MaxHealth * 0.002#), False, Nothing)
                         End If
                     End If
                 ElseIf THelper.isVehicle(target) Then
@@ -99,8 +99,8 @@ Partial Public Class Superman
             If Not THelper.Exists(victim) Then Exit Sub
             Dim found As Superman.d = Nothing
             ' An existing record for this ped is reused so the same ped never gets two entries in
-            ' ev. Entries whose ped no longer exists are skipped.
-            For Each item As Superman.d In Superman.ev
+            ' listTickObjects. Entries whose ped no longer exists are skipped.
+            For Each item As Superman.d In Superman.listTickObjects
                 If THelper.Exists(item.thePed) AndAlso item.thePed.Handle = victim.Handle Then
                     found = item : Exit For
                 End If
@@ -108,7 +108,7 @@ Partial Public Class Superman
 
             If found Is Nothing Then
                 found = New Superman.d(victim, Superman.es)
-                Superman.ev.Add(found)
+                Superman.listTickObjects.Add(found)
             End If
             found.freeze()
         End Sub
@@ -272,13 +272,13 @@ Partial Public Class Superman
                 distance += laserStep
             End While
 
-            ih = 2.5 : iq = THelper.play3DSound(Superman.dh & "laser_1.mp3", user, False, 0.5, 150.0)
+            ih = 2.5 : iq = THelper.play3DSound(Superman.soundsPath & "laser_1.mp3", user, False, 0.5, 150.0)
 
             If bPlayer Then
                 Dim shakeAmount As Double = 0.1
                 If BFAAA = False Then shakeAmount = 0.015
 
-                If Superman.ds = False Then
+                If Superman.bDontShakeCamera = False Then
                     If bFlying AndAlso THelper.camAux IsNot Nothing Then
                         THelper.camAux.Shake(CameraShake.SmallExplosion, CSng(shakeAmount))
                     Else
@@ -338,17 +338,17 @@ Partial Public Class Superman
                         If victim.Health < 201 Then
                             THelper.setEntityProofs(victim, victim.IsBulletProof, False, victim.IsExplosionProof, victim.IsCollisionProof, victim.IsMeleeProof, False, False, False)
                             If BFAAA Then THelper.setPedToRagdoll(victim, 1000, 1000, 0, True, True, False)
-                            Superman.C5AA1(victim, user)
+                            Superman.shootEntityWithBullet(victim, user)
                             If victim.Handle = GTA.Game.Player.Character.Handle AndAlso victim.MaxHealth < 300 Then
-                                Superman.fh(victim, 1, False, Nothing)
+                                Superman.punchPed(victim, 1, False, Nothing)
                             Else
-                                Superman.fh(victim, CInt(victim.MaxHealth * 0.002 * heavyDamage), False, Nothing)
+                                Superman.punchPed(victim, CInt(victim.MaxHealth * 0.002 * heavyDamage), False, Nothing)
                             End If
                         Else
                             If BFAAA Then THelper.setPedToRagdoll(victim, 1000, 1000, 0, True, True, False)
                             ' A healthier ped loses 0.05% of MaxHealth times lightDamage. With a
                             ' burst, that is 0.25%, so MaxHealth 400 loses 1.
-                            Superman.C5AA1(victim, user) : Superman.fh(victim, CInt(victim.MaxHealth * 0.0005 * lightDamage), False, Nothing)
+                            Superman.shootEntityWithBullet(victim, user) : Superman.punchPed(victim, CInt(victim.MaxHealth * 0.0005 * lightDamage), False, Nothing)
                         End If
                         If victim.GetBoneCoord(GTA.Bone.SKEL_Head).DistanceTo(hit.HitCoords) < 0.1 Then
                             THelper.applyPedBloogDamage(victim, "Burnt_Ped_Head_Torso", 1, 1)
@@ -401,7 +401,7 @@ Partial Public Class Superman
                     ' three times.
                     If bPlayer AndAlso BFAAA AndAlso ir > 0 Then
                         ir -= 1S
-                        THelper.ptfx_triggerOnEntity(Superman.es, "ent_ray_shipwreck_exp", "des_shipwreck", Superman.es.GetOffsetFromWorldCoords(hit.HitCoords), GTA.Math.Vector3.Zero, 0.15 + Superman.di.NextDouble * 0.1)
+                        THelper.ptfx_triggerOnEntity(Superman.es, "ent_ray_shipwreck_exp", "des_shipwreck", Superman.es.GetOffsetFromWorldCoords(hit.HitCoords), GTA.Math.Vector3.Zero, 0.15 + Superman.rndGen.NextDouble * 0.1)
                     End If
                 End If
             End If

@@ -15,14 +15,14 @@ Partial Public Class Superman
 
         ''' <summary>
         ''' Runs the AI for a hero that is not the player; player-controlled heroes skip it
-        ''' entirely. Periodic work is spread across frames by checking frameCounter modulo 100, 500
+        ''' entirely. Periodic work is spread across frames by checking iTickCounter modulo 100, 500
         ''' or 1000.
         ''' </summary>
         Private Sub UserAIConsole()
 
             If Not bPlayer Then
                 'AI protection against glitched missions
-                If frameCounter Mod 500 = 0 Then
+                If iTickCounter Mod 500 = 0 Then
                     ' These flags are reapplied every 500 frames, so anything else that resets
                     ' them on this ped is overridden again within that many frames.
                     user.BlockPermanentEvents = True
@@ -80,9 +80,9 @@ Partial Public Class Superman
                 End If
                 ' Every 100 frames this looks for damage. Every 1000 frames it rescans even if
                 ' nothing was damaged.
-                If frameCounter Mod 100 = 0 Then
+                If iTickCounter Mod 100 = 0 Then
                     'Has the VIP or the user been damaged?
-                    If (frameCounter Mod 1000 = 0) OrElse Native.Function.Call(Of Boolean)(Hash.HAS_ENTITY_BEEN_DAMAGED_BY_ANY_PED, vip) OrElse Native.Function.Call(Of Boolean)(Hash.HAS_ENTITY_BEEN_DAMAGED_BY_ANY_VEHICLE, vip) OrElse
+                    If (iTickCounter Mod 1000 = 0) OrElse Native.Function.Call(Of Boolean)(Hash.HAS_ENTITY_BEEN_DAMAGED_BY_ANY_PED, vip) OrElse Native.Function.Call(Of Boolean)(Hash.HAS_ENTITY_BEEN_DAMAGED_BY_ANY_VEHICLE, vip) OrElse
                        Native.Function.Call(Of Boolean)(Hash.HAS_ENTITY_BEEN_DAMAGED_BY_ANY_PED, user) OrElse Native.Function.Call(Of Boolean)(Hash.HAS_ENTITY_BEEN_DAMAGED_BY_ANY_VEHICLE, user) Then
                         Dim ts As TimeSpan = Now.Subtract(timerStartDriving)
                         ' Rescans at most once a second. ScanWorld resets timerStartDriving itself
@@ -142,7 +142,7 @@ Partial Public Class Superman
                             AI_TempTarget = tmpEntityList(0)
                         End If
                         'Re-activate detectors
-                        If frameCounter Mod 1000 = 0 Then
+                        If iTickCounter Mod 1000 = 0 Then
                             ' The last-damage record is cleared only every 1000 frames, so one hit
                             ' can keep the damage check above true on each 100-frame pass until
                             ' then.
@@ -225,7 +225,7 @@ Partial Public Class Superman
                             If dist2D > 10 AndAlso CA0A1 < distVeh Then
                                 timerMovingFwd = Now
                             End If
-                        ElseIf followOldPos.DistanceTo(AI_Target_Pos) > 1 OrElse (user.Velocity.Length < 0.2 AndAlso frameCounter Mod 100 = 0) Then
+                        ElseIf followOldPos.DistanceTo(AI_Target_Pos) > 1 OrElse (user.Velocity.Length < 0.2 AndAlso iTickCounter Mod 100 = 0) Then
                             followOldPos = AI_Target_Pos
                             user.Task.RunTo(AI_Target_Pos + Vector3.Normalize(user.Position - AI_Target_Pos) * 4)
                         End If
@@ -267,7 +267,7 @@ Partial Public Class Superman
                         If ts.TotalMilliseconds > gz Then
                             'Anyway actualise LastDamageAsk
                             LastDamageAskUser = Now
-                            gz = CShort(Rand.Next(2000, 5000))
+                            gz = CShort(rndGen.Next(2000, 5000))
                             ' While holding something, the attack is a throw toward a point 1.25
                             ' ahead of and 2 above the hero.
                             If liftEntityStep > 0 OrElse grabPedStep > 0 Then
@@ -289,7 +289,7 @@ Partial Public Class Superman
                                 If THelper.Exists(AI_VIP) Then
                                     maxAttackDist = AI_Target_Pos.DistanceTo(AI_VIP.Position)
                                     If maxAttackDist < 10 Then
-                                        If THelper.isVehicle(target) OrElse (Rand.NextDouble < 0.2 AndAlso target.Health < 200) Then
+                                        If THelper.isVehicle(target) OrElse (rndGen.NextDouble < 0.2 AndAlso target.Health < 200) Then
                                             ' Velocity and flightCoef are zeroed before every
                                             ' special action so the hero does not drift through
                                             ' it.
@@ -311,7 +311,7 @@ Partial Public Class Superman
                                         End If
                                         attackList.Add(TAttackMode.melee)
                                         If maxAttackDist > 20 Then
-                                            If Rand.NextDouble < 0.2 Then
+                                            If rndGen.NextDouble < 0.2 Then
                                                 user.Velocity = Vector3.Zero
                                                 flightCoef = 0
                                                 groundAttack(Nothing, False, bFlying)
@@ -330,7 +330,7 @@ Partial Public Class Superman
                                         attackList.Add(TAttackMode.wind)
                                     End If
                                     attackList.Add(TAttackMode.melee)
-                                    If dist < 5 AndAlso Rand.NextDouble < 0.2 AndAlso target.Health < 200 Then
+                                    If dist < 5 AndAlso rndGen.NextDouble < 0.2 AndAlso target.Health < 200 Then
                                         user.Velocity = Vector3.Zero
                                         flightCoef = 0
                                         liftEntity(target)
@@ -343,7 +343,7 @@ Partial Public Class Superman
                                     flightCoef = 0
                                     ' Picks uniformly among the allowed modes, since the upper
                                     ' bound is exclusive.
-                                    attack(target, attackList(Rand.Next(0, attackList.Count)))
+                                    attack(target, attackList(rndGen.Next(0, attackList.Count)))
                                 End If
                             End If
                         End If
@@ -438,13 +438,13 @@ Partial Public Class Superman
 
                 ' The start sound only plays when the new mode is the default mode.
                 If visionMode = TVisionMode.normal Then
-                    THelper.play3DSound(path & "xvision_end.mp3", user, False, 1, 150)
+                    THelper.play3DSound(soundsPath & "xvision_end.mp3", user, False, 1, 150)
                 ElseIf visionMode = defaultXVisionmode Then
-                    THelper.play3DSound(path & "xvision_start.mp3", user, False, 1, 150)
+                    THelper.play3DSound(soundsPath & "xvision_start.mp3", user, False, 1, 150)
                 End If
                 ' Night vision, thermal vision and the old time cycle are all turned off before
                 ' the new filter is applied, so modes never stack.
-                drawScaleform("MP_Celeb_Preload_Fade", 300, False)
+                gf("MP_Celeb_Preload_Fade", 300, False)
                 hd.Clear()
                 'Disable nightVision
                 Native.Function.Call(Hash.SET_NIGHTVISION, False)
@@ -456,7 +456,7 @@ Partial Public Class Superman
                 loadedEntities.Clear()
                 ' Always true here, since the whole block runs only for the player.
                 If bPlayer Then
-                    playScreenEffect("RaceTurbo")
+                    gg("RaceTurbo")
                 End If
                 'Normal visionmode or cinematic mode?
                 If visionMode <> TVisionMode.normal Then

@@ -108,7 +108,7 @@ Partial Public Class Superman
                                 THelper.anim_setAnimTime(parent.user, Me.animSet, Me.anim, Me.timeHitAnim * 0.8)
                                 If ray.DitHitEntity Then
                                     If parent.user.Handle = Game.Player.Character.Handle Then
-                                        If Not Superman.ds Then
+                                        If Not Superman.bDontShakeCamera Then
                                             THelper.shakePlayerCam(2, 0.1)
                                         End If
                                         THelper.addExplosion(parent.user.Position, THelper.TExplosionType.Boat,
@@ -130,15 +130,15 @@ Partial Public Class Superman
                                                 Native.Function.Call(Hash.SET_ENTITY_MAX_SPEED, ent, 1000.0)
                                                 If THelper.isPed(ent) Then
                                                     THelper.setPedToRagdoll(ent, 1000, 1000, 0, True, True, False)
-                                                    Superman.C5AA1(ent, parent.user)
+                                                    Superman.shootEntityWithBullet(ent, parent.user)
                                                     ' A player with max health under 300 takes a flat
                                                     ' 25.
                                                     If ent.Handle = Game.Player.Character.Handle AndAlso ent.MaxHealth < 300 Then
-                                                        Superman.fh(ent, CInt(25 * mult), True, Nothing)
+                                                        Superman.punchPed(ent, CInt(25 * mult), True, Nothing)
                                                     Else
                                                         ' Others take 10% of max health with a floor of 150,
                                                         ' e.g. 2000 gives 200 and 1000 gives 150.
-                                                        Superman.fh(ent, CInt(System.Math.Max(150, ent.MaxHealth * 0.1) * mult), True, Nothing)
+                                                        Superman.punchPed(ent, CInt(System.Math.Max(150, ent.MaxHealth * 0.1) * mult), True, Nothing)
                                                     End If
                                                     ent.Velocity = Me.C9AA1 * 100 * mult
                                                 End If
