@@ -768,7 +768,9 @@ Public Module THelper
         Public hitTime As Double = 0.5
         Public fxBone As Integer = Bone.SKEL_R_Hand
         Public bPerformingMeleeAttack As Boolean = False
-        Public triggerHit As Boolean = False
+        ' Set until attack is called: an animated attack's TMelee plays the clip and makes the hit
+        ' itself, so the owner's own dash and hit (which wait for triggerHit) stay out of it.
+        Public triggerHit As Boolean = True
         Public wooshTrigered As Boolean = False, hitTrigered As Boolean = False, endTrigered As Boolean = False
         Friend bTicked As Boolean = False
         Private attackStep As Integer = 0
@@ -794,9 +796,11 @@ Public Module THelper
             End If
         End Sub
 
-        ' Charging (slow motion after the attack press) lasts until the hit.
+        ' Charging (slow motion after the attack press) lasts until the hit. When a TMelee plays the
+        ' clip instead of attack, the hit is where the clip passes hitTime.
         Public Function keepCharging() As Boolean
-            Return bPerformingMeleeAttack AndAlso Not triggerHit
+            If bPerformingMeleeAttack Then Return Not triggerHit
+            Return anim_isPlayingPedAnim(user, animSet, anim, 1) AndAlso anim_getAnimTime(user, animSet, anim) < hitTime
         End Function
 
         Public Sub tick()

@@ -69,10 +69,11 @@ Partial Public Class Superman
             CDAA1.Add(New TMelee(Me, New THelper.TMeleeAttack(user, "melee@unarmed@streamed_core", "heavy_punch_a", 1.25, 0.35, Bone.SKEL_R_Hand)))
             CDAA1.Add(New TMelee(Me, New THelper.TMeleeAttack(user, "melee@unarmed@streamed_core", "heavy_punch_b", 1.25, 0.35, Bone.SKEL_L_Hand)))
             CDAA1.Add(New TMelee(Me, New THelper.TMeleeAttack(user, "melee@unarmed@streamed_core", "heavy_punch_c", 1.25, 0.35, Bone.SKEL_R_Hand)))
-            ' An animated attack's TMeleeAttack plays the same clip, since kw's hit-stop sets that
-            ' clip's speed.
+            ' An animated attack's TMeleeAttack names the same clip, since kw's hit-stop sets that
+            ' clip's speed. TMelee.doTick holds the clip at 0.2 until it hits, then jumps it to
+            ' 0.32: the hit time 0.3 between them ends the charge at the hit.
             For Each clip As String In {"running_punch", "walking_punch"}
-                Dim airAttack As New TMelee(Me, New THelper.TMeleeAttack(user, "melee@unarmed@streamed_core", clip))
+                Dim airAttack As New TMelee(Me, New THelper.TMeleeAttack(user, "melee@unarmed@streamed_core", clip, 1.0, 0.3))
                 airAttack.animSet = "melee@unarmed@streamed_core" : airAttack.anim = clip
                 airAttack.timeStartAnim = 0.1 : airAttack.timeHoldAnim = 0.2 : airAttack.timeHitAnim = 0.4 : airAttack.timeEndAnim = 0.8
                 CDAA1.Add(airAttack)

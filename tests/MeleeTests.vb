@@ -44,19 +44,16 @@ Public Class MeleeTests
         Run("tap INPUT_MELEE_ATTACK_LIGHT", "wait 300")
         Assert.That(Player.Position.Length(), [Is].LessThan(0.5))
         Assert.That(Game.TimeScale, [Is].EqualTo(1))
-        ' The three punches charge, the two animated attacks don't; each plays once a round, so one
-        ' of the first three attacks is a punch.
-        Dim slow As Boolean = False
-        For i As Integer = 1 To 3
+        ' Each of the five attacks (three punches, two animated) plays once a round: every one charges
+        ' while the key is held and hits once.
+        For i As Integer = 1 To 5
             WaitTargeted(Spawn("ped", "a_m_y_hipster_01", 0, CInt(Player.Position.Y) + 3))
-            Run("hold INPUT_MELEE_ATTACK_LIGHT", "wait 40")
-            slow = Game.TimeScale < 0.5
-            If slow Then Exit For
-            Run("release INPUT_MELEE_ATTACK_LIGHT", "wait 1500")
+            Dim lines As List(Of String) = Run("hold INPUT_MELEE_ATTACK_LIGHT", "wait 40")
+            Assert.That(Game.TimeScale, [Is].LessThan(0.5F), "slow motion while attack " & i & " charges with the key held")
+            lines.AddRange(Run("release INPUT_MELEE_ATTACK_LIGHT", "wait 1500"))
+            Assert.That(Game.TimeScale, [Is].EqualTo(1))
+            Assert.That(lines.Where(Function(l) l.StartsWith("explosion ")).Count(), [Is].EqualTo(1), "attack " & i & " hits once")
         Next
-        Assert.That(slow, "slow motion while the punch charges with the key held")
-        Run("release INPUT_MELEE_ATTACK_LIGHT", "wait 50")
-        Assert.That(Game.TimeScale, [Is].EqualTo(1))
     End Sub
 
     <Test>
