@@ -48,8 +48,10 @@ Public Class MeleeTests
         ' while the key is held and hits once.
         For i As Integer = 1 To 5
             WaitTargeted(Spawn("ped", "a_m_y_hipster_01", 0, CInt(Player.Position.Y) + 3))
-            Dim lines As List(Of String) = Run("hold INPUT_MELEE_ATTACK_LIGHT", "wait 40")
-            Assert.That(Game.TimeScale, [Is].LessThan(0.5F), "slow motion while attack " & i & " charges with the key held")
+            Dim first As Integer = Host.Output.Count
+            Run("hold INPUT_MELEE_ATTACK_LIGHT")
+            Assert.That(WaitFor(Function() Game.TimeScale < 0.5F, 100), "slow motion while attack " & i & " charges with the key held")
+            Dim lines As List(Of String) = Host.Output.Skip(first).ToList()
             lines.AddRange(Run("release INPUT_MELEE_ATTACK_LIGHT", "wait 1500"))
             Assert.That(Game.TimeScale, [Is].EqualTo(1))
             Assert.That(lines.Where(Function(l) l.StartsWith("explosion ")).Count(), [Is].EqualTo(1), "attack " & i & " hits once")
