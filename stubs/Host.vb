@@ -33,6 +33,7 @@ Namespace SHVDN
         Public ReadOnly Scripts As New List(Of Script)
         Friend ModelNames As New Dictionary(Of Integer, String)
         Friend RenderCam As Camera
+        Friend CamHeading As Single           ' the gameplay camera's world heading
 
         ' Input state: keys held by the runner, controls held/tapped, controls disabled this frame.
         Friend HeldKeys As New HashSet(Of Keys)
@@ -119,7 +120,7 @@ Namespace SHVDN
                 TimecycleModifier = ""
                 GameSounds.Clear() : fileSounds.Clear() : deadShown.Clear()
                 deadSince = -1 : lastFrameMs = -1 : lastException = Nothing
-                GameplayCamera.RelativeHeading = 0 : GameplayCamera.RelativePitch = 0
+                CamHeading = 0 : GameplayCamera.RelativePitch = 0
                 Random = New Random(1)
                 PlayerPed = New Ped(New Model("player_zero"), Vector3.Zero) With {.PedType = 0}
                 Entities.Add(PlayerPed)
@@ -304,7 +305,7 @@ Namespace SHVDN
         '---------------------------------------------------------------- cameras
 
         Friend Function GameplayCamRotation() As Vector3
-            Return New Vector3(GameplayCamera.RelativePitch, 0, Wrap360(PlayerPed.Heading + GameplayCamera.RelativeHeading))
+            Return New Vector3(GameplayCamera.RelativePitch, 0, CamHeading)
         End Function
         Friend Function GameplayCamPosition() As Vector3
             Return PlayerPed.Pos + New Vector3(0, 0, 1.5F) - RotationToDirection(GameplayCamRotation()) * 4

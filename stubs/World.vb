@@ -219,7 +219,16 @@ Namespace GTA
         End Property
         Public Shared Sub StopShaking()
         End Sub
+        ' As in the game, the camera keeps its own world heading: the relative heading is read and set
+        ' against the player's heading at that moment.
         Public Shared Property RelativeHeading As Single
+            Get
+                Return Host.Wrap360(Host.CamHeading - Host.PlayerPed.Heading)
+            End Get
+            Set(value As Single)
+                Host.CamHeading = Host.Wrap360(Host.PlayerPed.Heading + value)
+            End Set
+        End Property
         Public Shared Property RelativePitch As Single
     End Class
 
