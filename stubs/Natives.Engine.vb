@@ -30,8 +30,14 @@ Namespace SHVDN
             End Try
         End Function
 
+        ' The game's hashes of the natives that the code calls by a raw hash: answered as by their names.
+        Private ReadOnly gameHashes As New Dictionary(Of ULong, Hash) From {
+            {&H8524A8B0171D5E07UL, Hash.SET_ENTITY_ROTATION}, {&HE46A3FCBDE2A1B1UL, Hash.SET_ENTITY_MAX_SPEED},
+            {&HA9A41C1E940FB0E8UL, Hash.DISABLE_PED_PAIN_AUDIO}}
+
         ' Native call: arguments are recorded; the listed natives are answered.
         Friend Function CallNative(hash As Hash, args As InputArgument()) As Object
+            If gameHashes.ContainsKey(hash) Then hash = gameHashes(hash)
             Dim a As New List(Of Object)
             For Each x As InputArgument In If(args, New InputArgument() {})
                 Dim o As Object = If(x Is Nothing, Nothing, x.Value)
