@@ -147,8 +147,10 @@ Namespace GTA
             Parent = e : AttachBone = boneIndex : AttachOffset = position : AttachRotation = rotation
             Host.FollowParent(Me)
         End Sub
+        ' As in the game, a detached entity has its collision back.
         Public Sub Detach()
             Parent = Nothing
+            Collision = True
         End Sub
         Public Function IsAttached() As Boolean
             Return Parent IsNot Nothing
