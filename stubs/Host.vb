@@ -122,7 +122,7 @@ Namespace SHVDN
                 deadSince = -1 : lastFrameMs = -1 : lastException = Nothing
                 CamHeading = 0 : GameplayCamera.RelativePitch = 0
                 Random = New Random(1)
-                PlayerPed = New Ped(New Model("player_zero"), Vector3.Zero) With {.PedType = 0}
+                PlayerPed = New Ped(New Model("player_zero"), New Vector3(0, 0, PedRoot)) With {.PedType = 0}
                 Entities.Add(PlayerPed)
             End SyncLock
         End Sub
@@ -268,7 +268,13 @@ Namespace SHVDN
             Return New Vector3(Vector3.Dot(d, HeadingRight(heading)), Vector3.Dot(d, HeadingForward(heading)), d.Z)
         End Function
 
-        ' Height of a ped's bone above the ped's position (feet at the position).
+        ' A ped's position is its root, as in the game: PedRoot above the ground it stands on.
+        Friend Const PedRoot As Single = 1.0F
+        Friend Function GroundZ(e As Entity) As Single
+            Return If(e.Kind = "ped", PedRoot, 0)
+        End Function
+
+        ' Height of a ped's bone above the ped's feet (PedRoot below its position).
         Friend Function BoneHeight(boneId As Integer) As Single
             Select Case boneId
                 Case 31086, 39317, 24818, 45509, 61163, 18905, 40269, 28252, 57005
@@ -282,7 +288,7 @@ Namespace SHVDN
             End Select
         End Function
         Friend Function BoneCoord(e As Entity, boneId As Integer, offset As Vector3) As Vector3
-            Dim h As Single = If(TypeOf e Is Ped, BoneHeight(boneId), 0)
+            Dim h As Single = If(TypeOf e Is Ped, BoneHeight(boneId) - PedRoot, 0)
             Return e.GetOffsetInWorldCoords(offset) + New Vector3(0, 0, h)
         End Function
 
@@ -290,14 +296,14 @@ Namespace SHVDN
             Return If(e.Kind = "vehicle", 2.0F, If(e.Kind = "ped", 0.8F, 0.5F))
         End Function
         Friend Function SphereCentre(e As Entity) As Vector3
-            Return e.Pos + New Vector3(0, 0, If(e.Kind = "ped", 0.5F, If(e.Kind = "vehicle", 0.5F, 0.25F)))
+            Return e.Pos + New Vector3(0, 0, If(e.Kind = "ped", 0.5F - PedRoot, If(e.Kind = "vehicle", 0.5F, 0.25F)))
         End Function
 
         Friend Sub FollowParent(e As Entity)
             Dim p As Entity = e.Parent
             If p Is Nothing Then Exit Sub
             If p.Deleted Then e.Parent = Nothing : Exit Sub
-            e.Pos = p.GetOffsetInWorldCoords(e.AttachOffset) + New Vector3(0, 0, If(TypeOf p Is Ped, BoneHeight(e.AttachBone), 0))
+            e.Pos = p.GetOffsetInWorldCoords(e.AttachOffset) + New Vector3(0, 0, If(TypeOf p Is Ped, BoneHeight(e.AttachBone) - PedRoot, 0))
             e.Rot = New Vector3(p.Rot.X + e.AttachRotation.X, p.Rot.Y + e.AttachRotation.Y, Wrap360(p.Rot.Z + e.AttachRotation.Z))
             e.Vel = p.Vel
         End Sub
@@ -308,7 +314,7 @@ Namespace SHVDN
             Return New Vector3(GameplayCamera.RelativePitch, 0, CamHeading)
         End Function
         Friend Function GameplayCamPosition() As Vector3
-            Return PlayerPed.Pos + New Vector3(0, 0, 1.5F) - RotationToDirection(GameplayCamRotation()) * 4
+            Return PlayerPed.Pos + New Vector3(0, 0, 1.5F - PedRoot) - RotationToDirection(GameplayCamRotation()) * 4
         End Function
         Friend Function CameraPosition() As Vector3
             If RenderCam IsNot Nothing Then Return RenderCam.Position
@@ -389,7 +395,7 @@ Namespace SHVDN
         End Function
 
         Friend Function CollidedWithAnything(e As Entity) As Boolean
-            If e.Pos.Z <= 0.05 AndAlso e.Vel.Z <= 0 Then Return True
+            If e.Pos.Z <= GroundZ(e) + 0.05 AndAlso e.Vel.Z <= 0 Then Return True
             For Each o As Entity In Live()
                 If o Is e OrElse o.Parent Is e OrElse e.Parent Is o OrElse Not o.Collision Then Continue For
                 If SphereCentre(o).DistanceTo(SphereCentre(e)) <= SphereRadius(o) + SphereRadius(e) Then Return True
@@ -538,7 +544,7 @@ Namespace SHVDN
                         p.Rot.Z = DirectionToRotation(d).Z
                     End If
                 End If
-                If e.Pos.Z > 0 OrElse e.Vel.Z > 0 Then e.Vel.Z -= 9.81F * dt
+                If e.Pos.Z > GroundZ(e) OrElse e.Vel.Z > 0 Then e.Vel.Z -= 9.81F * dt
                 Dim was As Vector3 = e.Pos
                 e.Pos += e.Vel * dt
                 ' A ped on its feet is stopped by a vehicle's body: a step deeper into a vehicle's sphere is undone.
@@ -546,8 +552,8 @@ Namespace SHVDN
                         SphereCentre(v).DistanceTo(SphereCentre(e)) < SphereRadius(v) + SphereRadius(e) AndAlso v.Pos.DistanceTo(e.Pos) < v.Pos.DistanceTo(was)) Then
                     e.Pos = was : e.Vel = Vector3.Zero
                 End If
-                If e.Pos.Z <= 0 Then
-                    e.Pos.Z = 0
+                If e.Pos.Z <= GroundZ(e) Then
+                    e.Pos.Z = GroundZ(e)
                     If e.Vel.Z < 0 Then e.Vel.Z = 0
                     Dim keep As Single = System.Math.Max(0, 1 - If(e.Kind = "vehicle", 1.5F, 6) * dt)
                     If p Is Nothing OrElse Not p.RunTarget.HasValue Then e.Vel = New Vector3(e.Vel.X * keep, e.Vel.Y * keep, e.Vel.Z)

@@ -73,7 +73,7 @@ Public Class AttackTests
         Run("release INPUT_AIM", "wait 100")
         Assert.That(Game.TimeScale, [Is].EqualTo(1.0F))
         Spawn("ped", "a_m_y_hipster_01", 0, 8)
-        Assert.That(WaitFor(Function() LastScreen().Contains("marker 0 at 0 8 1"), 1500), "marked: " & LastScreen())
+        Assert.That(WaitFor(Function() LastScreen().Contains("marker 0 at 0 8 2"), 1500), "marked: " & LastScreen())
         ' While a vehicle is being picked up, aiming does not slow time; once it is held, it does.
         Spawn("vehicle", "adder", 0, 4)
         Run("wait 200", "hold INPUT_REPLAY_TOOLS", "wait 50", "hold INPUT_AIM", "wait 50")
@@ -89,7 +89,7 @@ Public Class AttackTests
         ' 10 m from the unpowered player: heat vision, its blast, wind, melee.
         FixRoll(0.6)
         Run("teleport " & hero.Handle & " 0 10 0")
-        Dim blown As Boolean = WaitFor(Function() ped.Position.DistanceTo(New Math.Vector3(0, 3, 0)) > 5 AndAlso car.Position.DistanceTo(New Math.Vector3(0, 6, 0)) > 5, 3000)
+        Dim blown As Boolean = WaitFor(Function() ped.Position.DistanceTo(New Math.Vector3(0, 3, 1)) > 5 AndAlso car.Position.DistanceTo(New Math.Vector3(0, 6, 0)) > 5, 3000)
         Assert.That(blown, "blown away: " & ped.Position.ToString() & " " & car.Position.ToString())
         CollectionAssert.IsEmpty(Host.Exceptions)
     End Sub

@@ -13,9 +13,9 @@ Public Class FlightTests
 
     <Test>
     Public Sub FlightKeysMoveTheFlyingPlayerAndATapLands()
-        Run("key F9", "wait 100", "tap INPUT_JUMP", "wait 400")
-        Assert.That(Pos.Z, [Is].GreaterThan(0.5), "a tap takes off")
-        Run("hold INPUT_MOVE_UP_ONLY", "wait 400", "release INPUT_MOVE_UP_ONLY")
+        Run("key F9", "wait 100", "cam -10", "tap INPUT_JUMP", "wait 400")
+        Assert.That(Pos.Z, [Is].GreaterThan(1.5), "a tap takes off, the camera pitched down")
+        Run("cam 0", "hold INPUT_MOVE_UP_ONLY", "wait 400", "release INPUT_MOVE_UP_ONLY")
         Assert.That(Player.Velocity.Y, [Is].GreaterThan(3), "forward")
         Run("hold INPUT_MOVE_LEFT_ONLY", "wait 400", "release INPUT_MOVE_LEFT_ONLY")
         Assert.That(Player.Velocity.X, [Is].LessThan(-1), "left")
@@ -31,10 +31,10 @@ Public Class FlightTests
         Run("teleport player 0 0 20", "tap INPUT_JUMP", "wait 400")
         Assert.That(Pos.Z, [Is].GreaterThan(19.5), "still flying")
         ' Near the ground a tap lands: the player drops to the ground and forward no longer flies.
-        Run("teleport player 0 0 1", "tap INPUT_JUMP", "wait 600")
+        Run("teleport player 0 0 2", "tap INPUT_JUMP", "wait 600")
         Dim p As GTA.Math.Vector3 = Pos
         Run("hold INPUT_MOVE_UP_ONLY", "wait 300", "release INPUT_MOVE_UP_ONLY")
-        Assert.That(p.Z, [Is].EqualTo(0))
+        Assert.That(p.Z, [Is].EqualTo(1))
         Assert.That(Pos.DistanceTo(p), [Is].LessThan(1))
         CollectionAssert.IsEmpty(Host.Exceptions)
     End Sub
@@ -49,14 +49,14 @@ Public Class FlightTests
         Next
         Assert.That(shown.Any(Function(l) l.Contains("flightCharge2.mp3")), "the charged take-off")
         Run("release INPUT_JUMP", "wait 300")
-        Assert.That(Pos.Z, [Is].GreaterThan(5), "a charged take-off launches fast (a tap rises 2 m/s)")
+        Assert.That(Pos.Z, [Is].GreaterThan(6), "a charged take-off launches fast (a tap rises 2 m/s)")
         ' Held past 0.2 s while flying: supersonic speed, and the release does not toggle.
         shown = Run("hold INPUT_JUMP", "wait 600", "release INPUT_JUMP", "wait 100")
         Assert.That(shown.Any(Function(l) l.Contains("supersonicStart.mp3")), "supersonic start")
         Assert.That(Player.Velocity.Length(), [Is].GreaterThan(150))
         ' The first tap near the ground lands (the full-charge take-off must not swallow it).
-        Run("teleport player 0 0 1", "tap INPUT_JUMP", "wait 600")
-        Assert.That(Pos.Z, [Is].EqualTo(0))
+        Run("teleport player 0 0 2", "tap INPUT_JUMP", "wait 600")
+        Assert.That(Pos.Z, [Is].EqualTo(1))
         Assert.That(Player.Velocity.Length(), [Is].LessThan(20))
     End Sub
 
@@ -90,6 +90,6 @@ Public Class FlightTests
         Run("wait 100")
         Assert.That(Player.Model.Hash, [Is].EqualTo(suitModel), "suit back once alive")
         Run("tap INPUT_JUMP", "wait 400")
-        Assert.That(Pos.Z, [Is].GreaterThan(0.5), "and the powers: a tap flies")
+        Assert.That(Pos.Z, [Is].GreaterThan(1.5), "and the powers: a tap flies")
     End Sub
 End Class

@@ -47,10 +47,10 @@ Public Class HelperRulesTests
             Run("spawn " & spot & " 0")
         Next
         ' Ahead: the ped farther off but nearer the line, before the nearer ped and the car on the line.
-        Assert.That(Marked("marker 0 at 0 25 1"), LastScreen())
+        Assert.That(Marked("marker 0 at 0 25 2"), LastScreen())
         ' Behind the player until the camera turns round.
         Run("cam 0 180")
-        Assert.That(Marked("marker 0 at 0 -12 1"), LastScreen())
+        Assert.That(Marked("marker 0 at 0 -12 2"), LastScreen())
         ' A vehicle when no ped is on the line.
         Run("cam 0 90")
         Assert.That(Marked("marker 0 at -15 0 "), LastScreen())

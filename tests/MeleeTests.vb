@@ -42,7 +42,7 @@ Public Class MeleeTests
     Public Sub HoldingMeleeChargesInSlowMotion()
         ' With nothing targeted the key does nothing.
         Run("tap INPUT_MELEE_ATTACK_LIGHT", "wait 300")
-        Assert.That(Player.Position.Length(), [Is].LessThan(0.5))
+        Assert.That(Player.Position.DistanceTo(New Math.Vector3(0, 0, 1)), [Is].LessThan(0.5))
         Assert.That(Game.TimeScale, [Is].EqualTo(1))
         ' The three punches charge, the two animated attacks don't; each plays once a round, so one
         ' of the first three attacks is a punch.
@@ -82,7 +82,7 @@ Public Class MeleeTests
         Run("cam -30", "wait 200", "tap INPUT_COVER")
         Assert.That(WaitFor(Function() car.Position.X < -8, 2000), "car thrown: " & car.Position.ToString())
         Assert.That(Player.Position.Y, [Is].GreaterThan(12), "the hero dashed down to the smash")
-        Assert.That(Player.Position.Z, [Is].LessThan(1))
+        Assert.That(Player.Position.Z, [Is].LessThan(2))
     End Sub
 
     <Test>

@@ -40,13 +40,13 @@ Public Class NpcTests
         OpenMenu()
         SelectItem("Spawn killer")
         Run("teleport " & Hero("Super Enemy").Handle & " 0 12 0")
-        Assert.That(WaitFor(Function() Player.Health < 200 OrElse Player.Position.Length() > 2, 3000), "the killer attacks the player")
+        Assert.That(WaitFor(Function() Player.Health < 200 OrElse Player.Position.DistanceTo(New Math.Vector3(0, 0, 1)) > 2, 3000), "the killer attacks the player")
         SelectItem("Remove killers")
         ' An enemy goes for the nearest ped that is not the player.
         Dim bystander As Ped = CType(Spawn("ped a_m_y_skater_01 102 0 0"), Ped)
         SelectItem("Spawn enemy")
         Run("teleport " & Hero("Super Enemy").Handle & " 100 0 0")
-        Assert.That(WaitFor(Function() bystander.Health < 200 OrElse bystander.Position.DistanceTo(New Math.Vector3(102, 0, 0)) > 2, 5000), "the enemy attacks the bystander")
+        Assert.That(WaitFor(Function() bystander.Health < 200 OrElse bystander.Position.DistanceTo(New Math.Vector3(102, 0, 1)) > 2, 5000), "the enemy attacks the bystander")
         CollectionAssert.IsEmpty(Host.Exceptions)
     End Sub
 
