@@ -383,8 +383,9 @@ Namespace SHVDN
                     Dim cc As Single = Vector3.Dot(m, m) - rr * rr
                     Dim disc As Single = b * b - cc
                     If disc < 0 Then Continue For
+                    ' As in the game, a ray or capsule that starts inside a shape does not hit it.
+                    If cc <= 0 Then Continue For
                     Dim t As Single = CSng(-b - System.Math.Sqrt(disc))
-                    If t < 0 Then t = If(cc <= 0, 0, -1)
                     If t < 0 OrElse t > len OrElse t >= best Then Continue For
                     best = t : r.DitHitAnything = True : r.DitHitEntity = True : r.HitEntity = e
                 Next

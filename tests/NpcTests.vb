@@ -14,7 +14,7 @@ Public Class NpcTests
     <Test>
     Public Sub CopsLaserHurtsThePlayerAndTheAllyComesToFightTheCop()
         Run("key F9", "wait 300")
-        Dim cop As Ped = CType(Spawn("ped s_m_y_cop_01 3 -10 0"), Ped)
+        Dim cop As Ped = CType(Spawn("ped s_m_y_cop_01 3 -11 0"), Ped)
         ' Below three stars a cop's shots stay ordinary.
         Run("wanted 2", "wait 300", "shoot " & cop.Handle, "wait 100")
         Assert.That(cop.Weapons.Current.Hash, [Is].EqualTo(WeaponHash.Unarmed))
