@@ -42,7 +42,7 @@ Public Class MeleeTests
     Public Sub HoldingMeleeChargesInSlowMotion()
         ' With nothing targeted the key does nothing.
         Run("tap INPUT_MELEE_ATTACK_LIGHT", "wait 300")
-        Assert.That(Player.Position.Length(), [Is].LessThan(0.5))
+        Assert.That(Player.Position.DistanceTo(New Math.Vector3(0, 0, 1)), [Is].LessThan(0.5))
         Assert.That(Game.TimeScale, [Is].EqualTo(1))
         ' Each of the five attacks (three punches, two animated) plays once a round: every one charges
         ' while the key is held and hits once.
@@ -81,7 +81,7 @@ Public Class MeleeTests
         Run("cam -30", "wait 200", "tap INPUT_COVER")
         Assert.That(WaitFor(Function() car.Position.X < -8, 2000), "car thrown: " & car.Position.ToString())
         Assert.That(Player.Position.Y, [Is].GreaterThan(12), "the hero dashed down to the smash")
-        Assert.That(Player.Position.Z, [Is].LessThan(1))
+        Assert.That(Player.Position.Z, [Is].LessThan(2))
     End Sub
 
     <Test>

@@ -14,7 +14,7 @@ Public Class NpcTests
     <Test>
     Public Sub CopsLaserHurtsThePlayerAndTheAllyComesToFightTheCop()
         Run("key F9", "wait 300")
-        Dim cop As Ped = CType(Spawn("ped s_m_y_cop_01 3 -10 0"), Ped)
+        Dim cop As Ped = CType(Spawn("ped s_m_y_cop_01 3 -11 0"), Ped)
         ' Below three stars a cop's shots stay ordinary.
         Run("wanted 2", "wait 300", "shoot " & cop.Handle, "wait 100")
         Assert.That(cop.Weapons.Current.Hash, [Is].EqualTo(WeaponHash.Unarmed))
@@ -40,13 +40,13 @@ Public Class NpcTests
         OpenMenu()
         SelectItem("Spawn killer")
         Run("teleport " & Hero("Super Enemy").Handle & " 0 12 0")
-        Assert.That(WaitFor(Function() Player.Health < 200 OrElse Player.Position.Length() > 2, 3000), "the killer attacks the player")
+        Assert.That(WaitFor(Function() Player.Health < 200 OrElse Player.Position.DistanceTo(New Math.Vector3(0, 0, 1)) > 2, 3000), "the killer attacks the player")
         SelectItem("Remove killers")
         ' An enemy goes for the nearest ped that is not the player.
         Dim bystander As Ped = CType(Spawn("ped a_m_y_skater_01 102 0 0"), Ped)
         SelectItem("Spawn enemy")
         Run("teleport " & Hero("Super Enemy").Handle & " 100 0 0")
-        Assert.That(WaitFor(Function() bystander.Health < 200 OrElse bystander.Position.DistanceTo(New Math.Vector3(102, 0, 0)) > 2, 5000), "the enemy attacks the bystander")
+        Assert.That(WaitFor(Function() bystander.Health < 200 OrElse bystander.Position.DistanceTo(New Math.Vector3(102, 0, 1)) > 2, 5000), "the enemy attacks the bystander")
         CollectionAssert.IsEmpty(Host.Exceptions)
     End Sub
 
