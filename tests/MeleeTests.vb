@@ -12,10 +12,14 @@ Public Class MeleeTests
         Run("key F9", "wait 300")
     End Sub
 
-    ' Lets the ticks run until the script targets the entity (draws its marker over it).
+    ' Lets the ticks run until the script targets the entity (draws its marker over it) and lists it
+    ' among the candidates it refreshes every 500 ticks: until then each retarget drops the target,
+    ' and a press in the tick after one finds none.
     Private Sub WaitTargeted(e As Entity)
         Dim at As String = $"marker 0 at {CInt(e.Position.X)} {CInt(e.Position.Y)} "
-        Assert.That(WaitFor(Function() LastScreen().Contains(at), 1500), "targeted")
+        Dim script As Superman = Host.Scripts.OfType(Of Superman)().Single()
+        Dim candidates As List(Of Entity) = DirectCast(GetType(Superman).GetField("nearbyEntities", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(script), List(Of Entity))
+        Assert.That(WaitFor(Function() LastScreen().Contains(at) AndAlso candidates.Any(Function(c) c.Handle = e.Handle), 3000), "targeted")
     End Sub
 
     ' Lets the ticks run until the condition holds (at most ms); answers whether it held.
