@@ -361,9 +361,9 @@ Partial Public Class Superman
 
             Dim r As OutputArgument = New OutputArgument
             If ([Function].Call(Of Boolean)(Hash.GET_PED_LAST_DAMAGE_BONE, user, r)) Then
-                ' The last-damage records are cleared after reading so the same hit does not spawn
+                ' The last-damage bone is cleared after reading so the same hit does not spawn
                 ' the effects again next frame.
-                [Function].Call(Hash.CLEAR_ENTITY_LAST_DAMAGE_ENTITY, user)
+                [Function].Call(Hash.CLEAR_PED_LAST_DAMAGE_BONE, user)
 
                 Dim hitBone As Bone = CType(r.GetResult(Of Integer), Bone)
 

@@ -20,6 +20,7 @@ Namespace GTA
         Friend AttachBone As Integer
         Friend Collision As Boolean = True
         Friend LastDamager As Entity
+        Friend HasDamageBone As Boolean   ' the stand-in knows no hit bones: every hit is on the pelvis
         Friend Anims As New Dictionary(Of String, AnimState)
         Private _model As Model
 

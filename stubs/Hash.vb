@@ -124,6 +124,7 @@ Namespace GTA.Native
         APPLY_DAMAGE_TO_PED
         IS_PED_IN_COMBAT
         GET_RELATIONSHIP_BETWEEN_PEDS
+        CLEAR_PED_LAST_DAMAGE_BONE
     End Enum
 
 End Namespace

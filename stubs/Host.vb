@@ -335,6 +335,7 @@ Namespace SHVDN
             End If
             e.HP = System.Math.Max(0, e.HP - amount)
             If source IsNot Nothing Then e.LastDamager = source
+            e.HasDamageBone = True
         End Sub
 
         Friend Sub Explosion(owner As Entity, pos As Vector3, type As Integer, scale As Single)

@@ -224,6 +224,12 @@ Namespace SHVDN
                     Return ent IsNot Nothing AndAlso TypeOf ent.LastDamager Is Vehicle
                 Case Hash.CLEAR_ENTITY_LAST_DAMAGE_ENTITY
                     If ent IsNot Nothing Then ent.LastDamager = Nothing
+                Case Hash.GET_PED_LAST_DAMAGE_BONE
+                    If ped Is Nothing OrElse Not ped.HasDamageBone Then Return False
+                    DirectCast(arg(1), OutputArgument).Value = CInt(Bone.SKEL_Pelvis)
+                    Return True
+                Case Hash.CLEAR_PED_LAST_DAMAGE_BONE
+                    If ped IsNot Nothing Then ped.HasDamageBone = False
 
                 ' ---- cameras
                 Case Hash.GET_FOLLOW_PED_CAM_VIEW_MODE

@@ -22,8 +22,12 @@ Public Class NpcTests
         Run("wanted 3", "wait 300", "shoot " & cop.Handle, "wait 100")
         Assert.That(cop.Weapons.Current.Hash, [Is].EqualTo(WeaponHash.Railgun))
         Assert.That(Player.Health, [Is].EqualTo(5000))
-        Run("shoot " & cop.Handle)
+        Dim seen As Integer = Host.Output.Count
+        Run("verbose on", "shoot " & cop.Handle)
         Assert.That(WaitFor(Function() Player.Health <= 4600, 500), "the laser hurts the player: " & Player.Health)
+        ' The hit's impact effect plays once, not again every frame after it.
+        Run("wait 1000", "verbose off")
+        Assert.That(Host.Output.Skip(seen).Count(Function(l) l.Contains("_concrete") AndAlso l.Contains(", ped:" & Player.Handle & ",")), [Is].EqualTo(1))
         ' An ally spawned far off comes to the player and turns on the one who hurt him.
         OpenMenu()
         SelectItem("Spawn ally")
