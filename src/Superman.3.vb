@@ -144,7 +144,7 @@ Partial Public Class Superman
                     ' Three parallel rays, left, centre and right, cover the widened beam. The
                     ' weapon prop gk is ignored.
                     For i As Short = -1 To 1
-                        Dim rRay As RaycastResult = World.Raycast(gi + (v3Dir * CSng(fSpentPerc) * CSng(i2 * i)), gi + gj + (v3Dir * CSng(fSpentPerc) * CSng(i)), IntersectOptions.Everything, gk)
+                        Dim rRay As RaycastResult = World.Raycast(gi + (v3Dir * CSng(fSpentPerc) * CSng(i2 * i)), gi + gj + (v3Dir * CSng(fSpentPerc) * CSng(i2 * i)), IntersectOptions.Everything, gk)
                         Dim v3Impact As Vector3 = gl.getLastWeaponImpactCoords()
                         ' A weapon impact recorded for the shooter also counts as a hit when it
                         ' lands within 1 unit of a target.
@@ -331,7 +331,7 @@ Partial Public Class Superman
                 gt = suit.loadCustomCFG("eye_offset_x", "general", 0, TSuitClass.TSuit.TConfigType.tpFloat)
                 gr = suit.loadCustomCFG("eye_offset_y", "general", -0.008, TSuitClass.TSuit.TConfigType.tpFloat)
                 gs = suit.loadCustomCFG("eye_offset_z", "general", 0, TSuitClass.TSuit.TConfigType.tpFloat)
-                gq.AttachTo(user, user.GetBoneIndex(Bone.SKEL_Head), New Vector3(CSng(0.115 + gs), CSng(0.1 + gr), CSng(0)), New Vector3(CSng(65), CSng(0), CSng(45)))
+                gq.AttachTo(user, user.GetBoneIndex(Bone.SKEL_Head), New Vector3(CSng(0.115 + gt), CSng(0.1 + gr), CSng(gs)), New Vector3(CSng(65), CSng(0), CSng(45)))
                 ' Gives the head attachment time to settle before gp is physically attached to gq.
                 Script.Wait(10)
                 setCollision(gp, False, True)

@@ -117,7 +117,7 @@ Partial Public Class Superman
             CEAA1 = 0 : stopPtfxVehThrowFx()
             THelper.releaseSoundID(ib, True, False)
             THelper.anim_stopPedAnim(user, "rcmbarry", "bar_1_attack_intro_aln", 2)
-            THelper.anim_stopPedAnim(user, "mood_elkcal_1", "facials@p_m_one@variations@elkcall", 2)
+            THelper.anim_stopPedAnim(user, "facials@p_m_one@variations@elkcall", "mood_elkcal_1", 2)
         End Sub
         ''' <summary>
         ''' A burst starts at stage 1 and waits for the wind-up animation, with three debris bursts

@@ -233,7 +233,7 @@ Partial Public Class Superman
                         If bFlying Then
                             If CA0A1 > AI_TargetVelocity Then
                                 user.Velocity *= 0.2 'stop immediatly
-                            ElseIf CA0A1 - AI_TargetVelocity > 2 Then
+                            ElseIf AI_TargetVelocity - CA0A1 > 2 Then
                                 timerMovingFwd = Now
                             End If
                         End If
