@@ -314,7 +314,8 @@ Public Class BaseScriptProject
                         msg("Superman powers OFF...", 2000)
 
 
-                        ' Switching powers off also drops the look.
+                        ' Switching powers off also ends the flight and drops the look.
+                        If bFlying Then switchFlight()
                         If bSuperManLook Then
                             switchPlayerModel()
                         End If
@@ -400,7 +401,7 @@ Public Class BaseScriptProject
             Exit Sub
         End If
 
-        ' bFlying flips before the checks below, so an early exit leaves it flipped.
+        ' bFlying flips before the checks below; an early exit flips it back.
         bFlying = Not bFlying
 
         ' Nearby entities are kept for 500 ms while the player is moved into and out of the flight
@@ -410,6 +411,7 @@ Public Class BaseScriptProject
         If bFlying Then
             ' Already in a real vehicle without a flight clip playing: flight isn't started.
             If Exists(Player.Character.CurrentVehicle) AndAlso Not (Player.Character.Animation.isPlaying(animSetFlight, animFlightIdle) OrElse Player.Character.Animation.isPlaying(animSetFlight, animFlightMediumSpeed) OrElse Player.Character.Animation.isPlaying(animSetFlight, animFlightHighSpeed)) Then
+                bFlying = False
                 Exit Sub
             End If
 
@@ -616,7 +618,7 @@ Public Class BaseScriptProject
 
                     myNatives.securePlayAnim(Player.Character, animSetFlight2, "land_safe", 8, AnimationFlags.Unknown01)
 
-                    myNatives.setAnimSpeed(Player.Character, animSetFlight.Name, "land_safe", 0.5)
+                    myNatives.setAnimSpeed(Player.Character, animSetFlight2.Name, "land_safe", 0.5)
 
                     bLanding = False
 
@@ -1291,6 +1293,8 @@ Public Class BaseScriptProject
                 ' Yaw gap between facing and camera; the boost only applies within 10 degrees of
                 ' it.
                 tmpAngle = Helper.DirectionToRotation(Player.Character.Direction, 0).Z - game_camera.Rotation.Z
+                If tmpAngle > 180 Then tmpAngle -= 360
+                If tmpAngle < -180 Then tmpAngle += 360
 
                 'applyForce
                 Dim tmpDir As Vector3
@@ -1418,8 +1422,8 @@ Public Class BaseScriptProject
                 End If
 
 
-                ' Ends at 90% of the clip, or after 50 passes while holding a car.
-                While (Exists(liftedCar)) OrElse (Player.Character.Animation.GetCurrentAnimationTime(animationSet, animationName) < 0.9)
+                ' Ends at 90% of the clip or when the clip stops, or after 50 passes while holding a car.
+                While (Exists(liftedCar)) OrElse (Player.Character.Animation.isPlaying(animationSet, animationName) AndAlso (Player.Character.Animation.GetCurrentAnimationTime(animationSet, animationName) < 0.9))
                     If Not bFlying Then
                         tmpDir = game_camera.Direction
 
@@ -1879,7 +1883,7 @@ Public Class BaseScriptProject
                                 myNatives.playSoundFromPed("molotov_woof_near1", Player.Character, -1)
                                 myNatives.setAnimSpeed(Player.Character, animSetFight2.Name, animF2StunPunch, 2)
 
-                                While Player.Character.Animation.GetCurrentAnimationTime(animSetFight2, animF2StunPunch) < animTime
+                                While Player.Character.Animation.isPlaying(animSetFight2, animF2StunPunch) AndAlso (Player.Character.Animation.GetCurrentAnimationTime(animSetFight2, animF2StunPunch) < animTime)
                                     Wait(10)
                                 End While
 
@@ -1943,7 +1947,7 @@ Public Class BaseScriptProject
                                     myNatives.playSoundFromPed("molotov_woof_near1", Player.Character, -1)
                                     myNatives.setAnimSpeed(Player.Character, animSetFight.Name, animLowKick, 3)
 
-                                    While Player.Character.Animation.GetCurrentAnimationTime(animSetFight, animLowKick) < animTime
+                                    While Player.Character.Animation.isPlaying(animSetFight, animLowKick) AndAlso (Player.Character.Animation.GetCurrentAnimationTime(animSetFight, animLowKick) < animTime)
                                         Wait(10)
                                     End While
 
@@ -1972,7 +1976,7 @@ Public Class BaseScriptProject
                                 myNatives.playSoundFromPed("molotov_woof_near1", Player.Character, -1)
                                 myNatives.setAnimSpeed(Player.Character, animSetFight.Name, tmpAnim, 4)
 
-                                While Player.Character.Animation.GetCurrentAnimationTime(animSetFight, tmpAnim) < animTime
+                                While Player.Character.Animation.isPlaying(animSetFight, tmpAnim) AndAlso (Player.Character.Animation.GetCurrentAnimationTime(animSetFight, tmpAnim) < animTime)
                                     Wait(10)
                                 End While
 
@@ -2783,6 +2787,7 @@ Public Class BaseScriptProject
             ' is touched.
             If (Player.Character.isRagdoll) OrElse (Player.Character.Health <= 0) Then
                 GTA.Native.Function.Call("detach_car", liftedCar)
+                myNatives.setCarCollision(liftedCar, True)
 
                 liftedCar = Nothing
 
@@ -2835,7 +2840,7 @@ Public Class BaseScriptProject
 
 
         ' Grab uses edge detection: bGrabButtonUp must be true before a press can grab or drop,
-        ' and it is only restored at the end of the tick while something is held.
+        ' and it is only restored at the end of the tick while something is held or the key is up.
         Dim bGrabDown As Boolean = (Game.isKeyPressed(hkGrab)) OrElse (XControl.isButtonDown(XControl.BUTTON_B, 0))
 
         If bGrabButtonUp Then
@@ -3119,6 +3124,7 @@ Public Class BaseScriptProject
                     ' into the throw clip.
                     If Exists(liftedCar) Then
                         GTA.Native.Function.Call("detach_car", liftedCar)
+                        myNatives.setCarCollision(liftedCar, True)
                         liftedCar.ApplyForce(Vector3.WorldUp + Player.Character.Direction)
 
                         myNatives.securePlayAnim(Player.Character, animSetLiftCars_throw, animLiftCar_throw, 8, AnimationFlags.Unknown01)
@@ -3154,14 +3160,15 @@ Public Class BaseScriptProject
                     End If
 
                     OH.hideObject(liftCar_AttachPoint)
+                    bGrabButtonUp = False
                 End If
             End If
         End If
 
 
-        ' While holding, bGrabButtonUp becomes true only after the key is released, so one press
-        ' grabs and a later press drops.
-        If Exists(liftedCar) OrElse Exists(grabbedPole) Then
+        ' While holding, and after a drop, bGrabButtonUp becomes true only after the key is
+        ' released, so one press grabs and a later press drops.
+        If Exists(liftedCar) OrElse Exists(grabbedPole) OrElse Not bGrabDown Then
             bGrabButtonUp = Not bGrabDown
         End If
     End Sub

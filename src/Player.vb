@@ -202,7 +202,8 @@ Partial Public Class Superman
                             lastModel = vehicle.Model
                             lastVelocity = vehicle.Velocity
                             lastLivery = vehicle.Livery
-                            lastPrimary = vehicle.SecondaryColor
+                            lastPrimary = vehicle.PrimaryColor
+                            lastSecondary = vehicle.SecondaryColor
                             lastCustomPrimary = vehicle.CustomPrimaryColor
                             lastCustomSecondary = vehicle.CustomSecondaryColor
                             pedList.Clear()
@@ -267,7 +268,7 @@ Partial Public Class Superman
                                 playSoundFromEntity(-1, "CAR_DROP_WRAP", newTrain)
                                 playSoundFromEntity(-1, "CRASH", newTrain, "PAPARAZZO_03A")
                                 attachedPropsHandle.Add(newTrain.Handle)
-                                Dim listener As New TrainListener(train)
+                                Dim listener As New TrainListener(newTrain)
 
                             End If
                         End If
@@ -284,7 +285,8 @@ Partial Public Class Superman
                 lastVelocity = train.Velocity
                 lastLivery = train.Livery
                 lastLivery = train.Livery
-                lastPrimary = train.SecondaryColor
+                lastPrimary = train.PrimaryColor
+                lastSecondary = train.SecondaryColor
                 lastCustomPrimary = train.CustomPrimaryColor
                 lastCustomSecondary = train.CustomSecondaryColor
                 pedList.Clear()
