@@ -21,6 +21,7 @@ Partial Public Class Superman
     Private bController As Boolean
     Private bPressOne As Boolean
     Private bPauseAction As Boolean
+    Private bGrabKeyHeldFromDrop As Boolean
 
     Private su As a
     Private Shared eb As Date
@@ -295,9 +296,9 @@ Partial Public Class Superman
                             End If
 
                             ' Grabbing needs the key held, while release below needs a fresh press
-                            ' of the same key. Release always calls both releaseGrabbedPed and
-                            ' leaveLiftedEntity.
-                            If grabEntityKey() Then
+                            ' of the same key; the key held on from that press grabs nothing.
+                            ' Release always calls both releaseGrabbedPed and leaveLiftedEntity.
+                            If grabEntityKey() AndAlso Not bGrabKeyHeldFromDrop Then
                                 su.liftEntity(targEnt)
                             End If
                         End If
@@ -307,8 +308,10 @@ Partial Public Class Superman
                     If leaveEntityKey() Then
                         su.releaseGrabbedPed()
                         su.leaveLiftedEntity()
+                        bGrabKeyHeldFromDrop = True
                     End If
                 End If
+                If Not grabEntityKey() Then bGrabKeyHeldFromDrop = False
                 '###############################################################################################################
                 '###################################################### FIN BUTTONS ############################################
                 '###############################################################################################################

@@ -94,6 +94,11 @@ Public Class MeleeTests
         Assert.That(WaitFor(Function() LastScreen().Contains("Press T to grab this person"), 1000), LastScreen())
         Run("hold INPUT_REPLAY_TOOLS")
         Assert.That(WaitFor(Function() victim.IsAttached(), 1500), "grabbed")
+        ' A press that lasts a few frames drops the person and does not grab again; the next press does.
+        Run("release INPUT_REPLAY_TOOLS", "wait 300", "hold INPUT_REPLAY_TOOLS", "wait 150", "release INPUT_REPLAY_TOOLS", "wait 300")
+        Assert.That(victim.IsAttached(), [Is].False, "dropped")
+        Run("hold INPUT_REPLAY_TOOLS")
+        Assert.That(WaitFor(Function() victim.IsAttached(), 1500), "grabbed again")
         Run("release INPUT_REPLAY_TOOLS", "wait 100", "tap INPUT_MELEE_ATTACK_LIGHT")
         Assert.That(WaitFor(Function() victim.Position.Y > Player.Position.Y + 20, 1500), "ped thrown ahead: " & victim.Position.ToString())
         Run("wait 1000")
