@@ -103,7 +103,7 @@ Partial Public Class Superman
     End Sub
 
     ''' <summary>
-    ''' After a respawn: the slow motion of the old life ends.
+    ''' After a respawn, or when the powers go off: the slow motion of the powers ends.
     ''' </summary>
     Private Sub refreshPlayer()
         bPauseAction = False

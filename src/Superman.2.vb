@@ -737,6 +737,7 @@ Partial Public Class Superman
             listSuper.Remove(su)
             su.remove(False)
             su = Nothing
+            If bPauseAction OrElse bChargingAttack Then refreshPlayer()
             suit.removeSuitParts(True, True)
             ' These animation and IK flags and screen effects are restored so the unpowered
             ' character behaves normally.

@@ -81,6 +81,9 @@ Public Class AttackTests
         Run("wait 200", "hold INPUT_REPLAY_TOOLS", "wait 50", "hold INPUT_AIM", "wait 50")
         Assert.That(Game.TimeScale, [Is].EqualTo(1.0F))
         Assert.That(WaitFor(Function() Game.TimeScale < 0.5F, 3000), "slow motion with the vehicle held")
+        ' Taking the suit off ends the slow motion.
+        Run("key F9", "wait 100")
+        Assert.That(Game.TimeScale, [Is].EqualTo(1.0F))
     End Sub
 
     <Test>
