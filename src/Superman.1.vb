@@ -5,8 +5,8 @@ Imports GTA.Native
 Partial Public Class Superman
     Inherits Script
 
-    ' Live laser shots of the cops (ᙅ), and the pool of their projectile props.
-    Private Shared B30AA As New List(Of ᙅ), C30A1 As New List(Of Prop)
+    ' Live laser shots of the cops (ShootObj), and the pool of their projectile props.
+    Private Shared B30AA As New List(Of ShootObj), C30A1 As New List(Of Prop)
     ' Max flight speed.
     Private Shared eo As Double = 1000
 

@@ -23,7 +23,7 @@ Partial Public Class Superman
     Private bPauseAction As Boolean
     Private bGrabKeyHeldFromDrop As Boolean
 
-    Private su As a
+    Private su As THero
     Private Shared eb As Date
 
     Private npcs As List(Of Ped)
@@ -151,7 +151,7 @@ Partial Public Class Superman
                         End If
                     End If
                     If isButtonPressed(controls.INPUT_MELEE_ATTACK_LIGHT) Then
-                        If meleeAttack() Then su.attack(targEnt, a.TAttackMode.melee)
+                        If meleeAttack() Then su.attack(targEnt, THero.TAttackMode.melee)
                         If su.keepChargingMeleeAttack() Then
                             Game.TimeScale = 0.2
                             bChargingAttack = True
@@ -216,11 +216,11 @@ Partial Public Class Superman
                 If changeAttackMode() Then
                     su.attackMode += 1
 
-                    If su.attackMode = a.TAttackMode.melee Then
+                    If su.attackMode = THero.TAttackMode.melee Then
                         su.attackMode += 1
                     End If
                     If su.attackMode > 5 Then
-                        su.attackMode = a.TAttackMode.wind
+                        su.attackMode = THero.TAttackMode.wind
                     End If
                     su.lastAttackMode = su.attackMode
                     UI.ShowSubtitle("Special Attack mode: " & attackModeToString(su.attackMode))
@@ -230,7 +230,7 @@ Partial Public Class Superman
                 ' toggle vision mode
 
                 If changeVisionMode() Then
-                    su.toogleVisionMode(a.TVisionMode.normal)
+                    su.toogleVisionMode(THero.TVisionMode.normal)
 
                 End If
 
@@ -427,7 +427,7 @@ Partial Public Class Superman
             updateHumanCops()
         End If
 
-        ' Only cops in npcs are armed, and only once they are already shooting. A ᙅ shot is
+        ' Only cops in npcs are armed, and only once they are already shooting. A ShootObj shot is
         ' created only when the current weapon is a railgun with ammo left; otherwise the railgun
         ' is given first.
         For Each guy As Ped In npcs
@@ -436,7 +436,7 @@ Partial Public Class Superman
                     If guy.IsShooting Then
                         If guy.Weapons.Current.Hash = WeaponHash.Railgun AndAlso guy.Weapons.Current.Ammo <> 0 Then
                             guy.Weapons.Give(WeaponHash.Railgun, 1000, True, True)
-                            Dim shoot As ᙅ = New ᙅ(guy)
+                            Dim shoot As ShootObj = New ShootObj(guy)
                         Else
                             guy.Weapons.Give(WeaponHash.Railgun, 1000, True, True)
                         End If
@@ -652,16 +652,16 @@ Partial Public Class Superman
     End Sub
 
 
-    Private Function attackModeToString(mod1 As a.TAttackMode) As String
-        If mod1 = a.TAttackMode.laser Then
+    Private Function attackModeToString(mod1 As THero.TAttackMode) As String
+        If mod1 = THero.TAttackMode.laser Then
             Return "Heat vision"
-        ElseIf mod1 = a.TAttackMode.laserBlast Then
+        ElseIf mod1 = THero.TAttackMode.laserBlast Then
             Return "Heat vision blast"
-        ElseIf mod1 = a.TAttackMode.melee Then
+        ElseIf mod1 = THero.TAttackMode.melee Then
             Return "Melee attacks"
-        ElseIf mod1 = a.TAttackMode.wind Then
+        ElseIf mod1 = THero.TAttackMode.wind Then
             Return "Wind blow"
-        ElseIf mod1 = a.TAttackMode.freeze Then
+        ElseIf mod1 = THero.TAttackMode.freeze Then
             Return "Freeze wind"
         End If
         Return "None"
@@ -727,7 +727,7 @@ Partial Public Class Superman
             End If
             suit = st
             suit.equip(Game.Player.Character, False, True, True)
-            su = New a(Game.Player.Character, suit)
+            su = New THero(Game.Player.Character, suit)
             listSuper.Add(su)
             Dim sound As THelper.T3DSoundPlayer = play3DSound(soundsPath & "flightCharge.mp3", Game.Player.Character, False, 0.1, 150.0)
             Wait(10)
@@ -759,7 +759,7 @@ Partial Public Class Superman
     ''' Matches by handle against every registered ability's user.
     ''' </summary>
     Private Shared Function gd(p As Ped) As Boolean
-        For Each ability As a In listSuper
+        For Each ability As THero In listSuper
             If (ability.bEnemy OrElse ability.bKiller) AndAlso Exists(ability.user) AndAlso ability.user.Handle = p.Handle Then
                 Return True
             End If

@@ -13,7 +13,7 @@ Partial Public Class Superman
     ''' no longer exists, give False.
     ''' </summary>
     Private Shared Function ge(ByVal ent As Entity) As Boolean
-        For Each c As a In listSuper
+        For Each c As THero In listSuper
             If c.bAlly AndAlso Exists(c.user) AndAlso c.user.Handle = ent.Handle Then Return True
         Next
         Return False
@@ -59,7 +59,7 @@ Partial Public Class Superman
     ''' <summary>
     ''' A single laser shot. It lives in Superman.B30AA until it hits something or 1000 ms pass.
     ''' </summary>
-    Private Class ᙅ
+    Private Class ShootObj
         Private gi, gj As Vector3
         Private B8AAA As List(Of Integer) = New List(Of Integer)
         Private C8AA1 As Date
@@ -149,7 +149,7 @@ Partial Public Class Superman
                         ' A weapon impact recorded for the shooter also counts as a hit when it
                         ' lands within 1 unit of a target.
                         If rRay.DitHitAnything OrElse v3Impact <> Vector3.Zero Then
-                            For Each target As a In Superman.listSuper
+                            For Each target As THero In Superman.listSuper
                                 If Exists(target.user) AndAlso CBool(Exists(rRay.HitEntity) AndAlso target.user.Handle = rRay.HitEntity.Handle OrElse v3Impact.DistanceTo(target.user.Position) < 1.0F) Then
                                     ' Each hit takes 10% of max health. At the default 5000, that
                                     ' is 500.
@@ -183,7 +183,7 @@ Partial Public Class Superman
         End Sub
     End Class
 
-    Partial Private Class a
+    Partial Private Class THero
 
 #Region "variables"
 
@@ -213,7 +213,7 @@ Partial Public Class Superman
         Public defaultXVisionmode As TVisionMode = TVisionMode.v6
 
 
-        Private Shared BBAAA As List(Of ᙃ) = New List(Of ᙃ)
+        Private Shared BBAAA As List(Of TrainListener) = New List(Of TrainListener)
 
         ' ATTACK VARS
         Private loadedEntities As List(Of Entity) = New List(Of Entity)

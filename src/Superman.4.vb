@@ -7,7 +7,7 @@ Imports GTA.Math
 Partial Public Class Superman
     Inherits Script
 
-    Partial Private Class a
+    Partial Private Class THero
         '=======================================
         'SUPERMAN MELEE STUFF
         '=======================================

@@ -5,7 +5,7 @@ Imports GTA.Math
 Partial Public Class Superman
     Inherits Script
 
-    Partial Private Class a
+    Partial Private Class THero
         Private timerPainAnim As Double
         Private sprintBoostFactor As Double
 

@@ -4,7 +4,7 @@ Imports GTA.Math
 Partial Public Class Superman
     Inherits Script
 
-    Partial Private Class a
+    Partial Private Class THero
 
         ''' <summary>
         ''' Runs once per tick and does nothing unless bFlying is set. Each steering input counts as
@@ -271,7 +271,7 @@ Partial Public Class Superman
         ''' <summary>
         ''' Keeps pushing a crashed train for a while after the hit.
         ''' </summary>
-        Private Class ᙃ
+        Private Class TrainListener
 
             Public train As Vehicle = Nothing
             Public vel As Vector3
@@ -347,7 +347,7 @@ Partial Public Class Superman
 
         Partial Public Class TMelee
 
-            Dim parent As a
+            Dim parent As THero
             Public meleeAttack As THelper.TMeleeAttack = Nothing
             Public bFlyingAttack As Boolean = False
             Public bGroundSmash As Boolean = False
@@ -367,7 +367,7 @@ Partial Public Class Superman
             Public timeHitAnim As Double = 0.0
             Public timeEndAnim As Double = 0.0
             Public target As Entity = Nothing
-            Sub New(pSuper As Superman.a, tMeleeAttack As THelper.TMeleeAttack)
+            Sub New(pSuper As Superman.THero, tMeleeAttack As THelper.TMeleeAttack)
                 Me.parent = pSuper
                 Me.meleeAttack = tMeleeAttack
             End Sub

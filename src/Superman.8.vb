@@ -5,7 +5,7 @@ Imports GTA.Native
 Partial Public Class Superman
     Inherits Script
 
-    Partial Private Class a
+    Partial Private Class THero
 
         Partial Public Class TMelee
 
@@ -133,7 +133,7 @@ Partial Public Class Superman
                         Else
                             addExplosion(parent.user.Position + Vector3.WorldDown * 2.0F, THelper.TExplosionType.Boat, 0.001, 0.1, False, True, parent.user)
                         End If
-                        a.groundImpact(parent.user, 0.25)
+                        THero.groundImpact(parent.user, 0.25)
                         ' Reset pitch for the dash, and restart trigger: it is the 2 s budget for
                         ' both step 3 and step 6.
                         currPitch = 0
@@ -242,7 +242,7 @@ Partial Public Class Superman
                         End If
                         If ray.DitHitAnything Then
                             makeDecals(5)
-                            a.groundImpact(parent.user, 1.0)
+                            THero.groundImpact(parent.user, 1.0)
                             If parent.bPlayer Then
                                 If Not Superman.bDontShakeCamera Then
                                     THelper.shakePlayerCam(2, 0.2)
@@ -476,7 +476,7 @@ Partial Public Class Superman
 
     End Class
 
-    Partial Private Class d
+    Partial Private Class TFrozenPed
         Dim intscheiben As Integer = 0
         Dim lPtfx As List(Of Integer)
 

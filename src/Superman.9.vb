@@ -10,7 +10,7 @@ Imports Superman_Dot_Net.THelper
 Partial Public Class Superman
     Inherits Script
 
-    Partial Private Class d
+    Partial Private Class TFrozenPed
         Private mn As Entity
         Private mp As Date
         Public thePed As Ped

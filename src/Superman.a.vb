@@ -6,7 +6,7 @@ Imports GTA.Native
 Partial Public Class Superman
     Inherits Script
 
-    Partial Private Class a
+    Partial Private Class THero
 
         ''' <summary>
         ''' This draws vision-mode highlights, for the player only. loadedEntities is refilled when iTickCounter is

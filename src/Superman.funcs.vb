@@ -7,7 +7,7 @@ Imports GTA.Native
 Partial Public Class Superman
     Inherits Script
 
-    Partial Private Class a
+    Partial Private Class THero
 
         Private Sub playSupersonicStartFx(force As Double, Optional bLowVolume As Boolean = False)
 

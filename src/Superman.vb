@@ -65,9 +65,9 @@ Partial Public Class Superman : Inherits Script
     Private suitClass As TSuitClass = Nothing
     Private mPlayerModel As Model = Nothing
 
-    Private Shared listSuper As New List(Of a)
+    Private Shared listSuper As New List(Of THero)
     Private Shared hashPlayerBullet As Integer
-    Private Shared listTickObjects As New List(Of d)
+    Private Shared listTickObjects As New List(Of TFrozenPed)
 #End Region
 
 #Region "Constructor"
@@ -169,7 +169,7 @@ Partial Public Class Superman : Inherits Script
         Script.Wait(100)
         If THelper.Exists(newPed) Then
             tSuit.equip(newPed, False, False, False)
-            Dim nSuper As New a(newPed, tSuit)
+            Dim nSuper As New THero(newPed, tSuit)
             nSuper.AI_VIP = Game.Player.Character
             nSuper.user.CurrentBlip.Sprite = 293
             nSuper.user.CurrentBlip.Color = BlipColor.Blue
@@ -195,7 +195,7 @@ Partial Public Class Superman : Inherits Script
         Script.Wait(100)
         If THelper.Exists(newPed) Then
             tSuit.equip(newPed, False, False, False)
-            Dim nSuper As New a(newPed, tSuit)
+            Dim nSuper As New THero(newPed, tSuit)
             nSuper.AI_Target = Game.Player.Character
             nSuper.user.CurrentBlip.Sprite = 293
             nSuper.user.CurrentBlip.Color = BlipColor.Red

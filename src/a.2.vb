@@ -5,7 +5,7 @@ Imports GTA.Native
 Partial Public Class Superman
     Inherits GTA.Script
 
-    Partial Private Class a
+    Partial Private Class THero
 
         Private he As Entity
 

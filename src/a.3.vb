@@ -4,7 +4,7 @@ Imports GTA.Native
 Partial Public Class Superman
     Inherits GTA.Script
 
-    Partial Private Class a
+    Partial Private Class THero
         Private ij As Date
         Private ik As Date
         Private il As Date
@@ -97,17 +97,17 @@ Partial Public Class Superman
         End Sub
         Private Sub kz(ByVal victim As GTA.Ped)
             If Not THelper.Exists(victim) Then Exit Sub
-            Dim found As Superman.d = Nothing
+            Dim found As Superman.TFrozenPed = Nothing
             ' An existing record for this ped is reused so the same ped never gets two entries in
             ' listTickObjects. Entries whose ped no longer exists are skipped.
-            For Each item As Superman.d In Superman.listTickObjects
+            For Each item As Superman.TFrozenPed In Superman.listTickObjects
                 If THelper.Exists(item.thePed) AndAlso item.thePed.Handle = victim.Handle Then
                     found = item : Exit For
                 End If
             Next
 
             If found Is Nothing Then
-                found = New Superman.d(victim, Superman.es)
+                found = New Superman.TFrozenPed(victim, Superman.es)
                 Superman.listTickObjects.Add(found)
             End If
             found.freeze()

@@ -5,7 +5,7 @@ Imports GTA.Native
 Partial Public Class Superman
     Inherits Script
 
-    Partial Private Class a
+    Partial Private Class THero
 
         ''' <summary>
         ''' Runs once per frame for every hero, the player's and NPCs' (Superman.onTick). The player's
@@ -86,15 +86,15 @@ Partial Public Class Superman
         End Sub
 
         ''' <summary>
-        ''' A struck entity. Only a train needs more: one ᙃ per train, which
+        ''' A struck entity. Only a train needs more: one TrainListener per train, which
         ''' registers itself in BBAAA and keeps pushing it.
         ''' </summary>
         Private Sub ke(ByVal ent As Entity)
             If Not THelper.isVehicle(ent) OrElse Not ent.Model.IsTrain Then Exit Sub
-            For Each listener As ᙃ In BBAAA
+            For Each listener As TrainListener In BBAAA
                 If THelper.Exists(listener.train) AndAlso listener.train.Handle = ent.Handle Then Exit Sub
             Next
-            Dim crash As New ᙃ(CType(ent, Vehicle))
+            Dim crash As New TrainListener(CType(ent, Vehicle))
         End Sub
 
         ''' <summary>

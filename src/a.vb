@@ -5,7 +5,7 @@ Imports GTA.Native
 Partial Public Class Superman
     Inherits Script
 
-    Partial Private Class a
+    Partial Private Class THero
 
         Public attackDir As Vector3
         Public bFlying As Boolean

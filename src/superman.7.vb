@@ -7,7 +7,7 @@ Imports System.Windows.Forms
 Partial Public Class Superman
     Inherits Script
 
-    Private Partial Class a
+    Private Partial Class THero
 
         Partial Public Class TMelee
 
