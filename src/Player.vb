@@ -36,9 +36,9 @@ Partial Public Class Superman
             checkParticles()
 
             'unload resources
-            If du Mod 500 = 0 Then
+            If iTickCounter Mod 500 = 0 Then
 
-                ' Runs when du is a multiple of 500. Impacts are reset only if no attack is in
+                ' Runs when iTickCounter is a multiple of 500. Impacts are reset only if no attack is in
                 ' progress.
                 clearNearbyResources()
 
@@ -105,8 +105,8 @@ Partial Public Class Superman
 
             End If
 
-            ' trainsWrecked is emptied whenever du is a multiple of 100.
-            If du Mod 100 = 0 Then
+            ' trainsWrecked is emptied whenever iTickCounter is a multiple of 100.
+            If iTickCounter Mod 100 = 0 Then
                 trainsWrecked.Clear()
             End If
 

@@ -6,9 +6,9 @@ Partial Public Class Superman
     Inherits Script
 
     ' Live laser shots of the cops (ShootObj), and the pool of their projectile props.
-    Private Shared B30AA As New List(Of ShootObj), C30A1 As New List(Of Prop)
+    Private Shared listCopShots As New List(Of ShootObj), copShotPropPool As New List(Of Prop)
     ' Max flight speed.
-    Private Shared eo As Double = 1000
+    Private Shared maxFlightSpeed As Double = 1000
 
     ''' <summary>
     ''' The script's start: the first call sets up everything the ticks use. Ticks wait until the
@@ -22,8 +22,8 @@ Partial Public Class Superman
             nonConsciousNpcs = New List(Of Ped)
             nearbyEntities = New List(Of Entity)
             soundsPath = sFilesPath
-            et = New Model("w_pi_pistol")
-            et.Request()
+            helperPropModel = New Model("w_pi_pistol")
+            helperPropModel.Request()
             hashPlayerBullet = &H1B06D571 ' the pistol
             iniFile = New CustomIniFile(sFilesPath & "settings.ini")
             menuIniFile = New CustomIniFile(".\scripts\menu.ini")
@@ -73,11 +73,11 @@ Partial Public Class Superman
     ''' </summary>
     Private Sub handlePlayerPowers()
         mainTick()
-        For i As Integer = B30AA.Count - 1 To 0 Step -1
+        For i As Integer = listCopShots.Count - 1 To 0 Step -1
             Try
-                B30AA(i).tick()
+                listCopShots(i).tick()
             Catch ex As Exception
-                B30AA.RemoveAt(i)
+                listCopShots.RemoveAt(i)
             End Try
         Next
     End Sub
@@ -96,8 +96,8 @@ Partial Public Class Superman
     ''' </summary>
     Private Sub addSuit(ByVal bAdd As Boolean)
         If Not bAdd Then
-            If su IsNot Nothing Then togglePowers(Nothing)
-        ElseIf suit IsNot Nothing AndAlso su Is Nothing Then
+            If playerHero IsNot Nothing Then togglePowers(Nothing)
+        ElseIf suit IsNot Nothing AndAlso playerHero Is Nothing Then
             togglePowers(suit)
         End If
     End Sub

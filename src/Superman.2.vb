@@ -23,8 +23,8 @@ Partial Public Class Superman
     Private bPauseAction As Boolean
     Private bGrabKeyHeldFromDrop As Boolean
 
-    Private su As THero
-    Private Shared eb As Date
+    Private playerHero As THero
+    Private Shared flightCamKeepTime As Date
 
     Private npcs As List(Of Ped)
     Private nonConsciousNpcs As List(Of Ped)
@@ -44,7 +44,7 @@ Partial Public Class Superman
         ' Powers are stripped on death. If the character is alive after removal it is killed
         ' again, and bForce makes the first living tick re-add the suit and refresh the player.
         If Game.Player.Character.IsDead Then
-            Dim bHadPowers As Boolean = Not su Is Nothing
+            Dim bHadPowers As Boolean = Not playerHero Is Nothing
             If bHadPowers Then
                 togglePowers(Nothing)
             End If
@@ -64,7 +64,7 @@ Partial Public Class Superman
                 refreshPlayer()
             End If
 
-            If Not su Is Nothing Then
+            If Not playerHero Is Nothing Then
                 ' When iTickCounter is a multiple of 1000, a wanted level of 1 is raised to 2
                 ' unless the stars are about to drop.
                 If iTickCounter Mod 1000 = 0 AndAlso Game.Player.WantedLevel = 1 AndAlso Not Native.Function.Call(Of Boolean)(Hash.ARE_PLAYER_FLASHING_STARS_ABOUT_TO_DROP, Game.Player) Then
@@ -74,11 +74,11 @@ Partial Public Class Superman
                 handleFriendAI()
                 bController = usingController()
                 bMelee = Game.Player.Character.Weapons.Current.Hash = WeaponHash.Unarmed
-                ' The flight camera keeps running for 100 ms after eb, except in
+                ' The flight camera keeps running for 100 ms after flightCamKeepTime, except in
                 ' follow-cam view mode 4.
-                If (su.bFlying OrElse Now.Subtract(eb).TotalMilliseconds < 100) AndAlso Native.Function.Call(Of Integer)(Hash.GET_FOLLOW_PED_CAM_VIEW_MODE) <> 4 Then
+                If (playerHero.bFlying OrElse Now.Subtract(flightCamKeepTime).TotalMilliseconds < 100) AndAlso Native.Function.Call(Of Integer)(Hash.GET_FOLLOW_PED_CAM_VIEW_MODE) <> 4 Then
                     camTick(Game.Player.Character, 1.0)
-                ElseIf (Not su.groundSmashAttack.flightAttack2 OrElse Not su.groundSmashAttack.performingMeleeAttack()) AndAlso Not su.attackInProgress() Then
+                ElseIf (Not playerHero.groundSmashAttack.flightAttack2 OrElse Not playerHero.groundSmashAttack.performingMeleeAttack()) AndAlso Not playerHero.attackInProgress() Then
                     deactivateCam()
                 End If
 
@@ -103,30 +103,30 @@ Partial Public Class Superman
 
                 ' Within one tick forward wins over backward, left over right and up over down.
                 If bFlyFwd Then
-                    su.timerMovingFwd = Now
+                    playerHero.timerMovingFwd = Now
                 ElseIf flyBackward() Then
-                    su.timerMovingBwd = Now
+                    playerHero.timerMovingBwd = Now
                 End If
 
                 If flyLeft() Then
-                    su.timerMovingLeft = Now
+                    playerHero.timerMovingLeft = Now
                 ElseIf flyRight() Then
-                    su.timerMovingRight = Now
+                    playerHero.timerMovingRight = Now
                 End If
 
                 If bFlyUp Then
-                    su.timerMovingUp = Now
+                    playerHero.timerMovingUp = Now
                 ElseIf flyDown() Then
-                    su.timerMovingDown = Now
+                    playerHero.timerMovingDown = Now
                 End If
 
 
-                If su.bFlying Then
-                    su.flightRot = directionToRotation(getPlayerForwardVector(), 0.0)
+                If playerHero.bFlying Then
+                    playerHero.flightRot = directionToRotation(getPlayerForwardVector(), 0.0)
                 End If
                 hideControls()
-                su.attackDir = getPlayerForwardVector()
-                su.moveDir = su.attackDir
+                playerHero.attackDir = getPlayerForwardVector()
+                playerHero.moveDir = playerHero.attackDir
                 '##################################################################################################################
                 '##################################################### BUTTONS ####################################################
                 '##################################################################################################################
@@ -137,22 +137,22 @@ Partial Public Class Superman
                     ' before the melee check each tick. So the 0.2 scale set below lasts while the
                     ' key is held and the attack still charges.
                     If keepLaseAttack() Then
-                        su.attack(targEnt)
+                        playerHero.attack(targEnt)
                         If bChargingAttack Then
                             bChargingAttack = False
                             Game.TimeScale = 1.0F
                         End If
 
                     Else
-                        su.endLaserAttack()
+                        playerHero.endLaserAttack()
                         If bChargingAttack Then
                             bChargingAttack = False
                             Game.TimeScale = 1.0F
                         End If
                     End If
                     If isButtonPressed(controls.INPUT_MELEE_ATTACK_LIGHT) Then
-                        If meleeAttack() Then su.attack(targEnt, THero.TAttackMode.melee)
-                        If su.keepChargingMeleeAttack() Then
+                        If meleeAttack() Then playerHero.attack(targEnt, THero.TAttackMode.melee)
+                        If playerHero.keepChargingMeleeAttack() Then
                             Game.TimeScale = 0.2
                             bChargingAttack = True
                         End If
@@ -161,8 +161,8 @@ Partial Public Class Superman
 
 
                 If groundSmash() Then
-                    If Not su.attackInProgress() Then
-                        su.groundAttack(targEnt, False, su.bFlying)
+                    If Not playerHero.attackInProgress() Then
+                        playerHero.groundAttack(targEnt, False, playerHero.bFlying)
                     End If
                 End If
 
@@ -174,11 +174,11 @@ Partial Public Class Superman
                 Dim chargingJumpSeconds As Double = 0
                 If flyUp() Then
                     chargingJumpSeconds = Now.Subtract(chargingAttackTimer).TotalMilliseconds / 1000
-                    If chargingJumpSeconds > 0.2 AndAlso (bFlyUp OrElse su.bFlying) Then
+                    If chargingJumpSeconds > 0.2 AndAlso (bFlyUp OrElse playerHero.bFlying) Then
                         ' This timer is used not charge the bubble in the same press
 
                     Else
-                        su.toggleFlight()
+                        playerHero.toggleFlight()
                     End If
                 End If
 
@@ -186,16 +186,16 @@ Partial Public Class Superman
                 ' sprinting or with sprintStep of 1 or more, holding past 0.2 s starts the
                 ' supersonic charge, e.g. jump held 0.3 s while flying.
                 If Not jumpKey() Then
-                    su.bCancelNextChargeSupersonic = False
+                    playerHero.bCancelNextChargeSupersonic = False
                     chargingAttackTimer = Now
                 Else
                     chargingJumpSeconds = Now.Subtract(chargingAttackTimer).TotalMilliseconds / 1000
-                    If Not bFlyUp AndAlso Not (su.bFlying OrElse su.sprintStep >= 1) Then
+                    If Not bFlyUp AndAlso Not (playerHero.bFlying OrElse playerHero.sprintStep >= 1) Then
 
-                        su.chargeFlight()
+                        playerHero.chargeFlight()
                     ElseIf chargingJumpSeconds > 0.2 Then
 
-                        su.startChargeSupersonic()
+                        playerHero.startChargeSupersonic()
                     End If
                 End If
 
@@ -203,34 +203,34 @@ Partial Public Class Superman
                 ' timerSprinting follows the forward key, not sprint.
                 Dim bRun As Boolean = bFlyFwd
                 If bRun Then
-                    su.timerSprinting = Now
+                    playerHero.timerSprinting = Now
                 End If
 
                 If sprintSpeedUp() Then
-                    su.incSprintSpeed()
+                    playerHero.incSprintSpeed()
                 End If
 
 
                 ' Values above 5 wrap back to wind, and melee is skipped, so the cycle never lands
                 ' on melee.
                 If changeAttackMode() Then
-                    su.attackMode += 1
+                    playerHero.attackMode += 1
 
-                    If su.attackMode = THero.TAttackMode.melee Then
-                        su.attackMode += 1
+                    If playerHero.attackMode = THero.TAttackMode.melee Then
+                        playerHero.attackMode += 1
                     End If
-                    If su.attackMode > 5 Then
-                        su.attackMode = THero.TAttackMode.wind
+                    If playerHero.attackMode > 5 Then
+                        playerHero.attackMode = THero.TAttackMode.wind
                     End If
-                    su.lastAttackMode = su.attackMode
-                    UI.ShowSubtitle("Special Attack mode: " & attackModeToString(su.attackMode))
+                    playerHero.lastAttackMode = playerHero.attackMode
+                    UI.ShowSubtitle("Special Attack mode: " & attackModeToString(playerHero.attackMode))
                 End If
 
 
                 ' toggle vision mode
 
                 If changeVisionMode() Then
-                    su.toogleVisionMode(THero.TVisionMode.normal)
+                    playerHero.toogleVisionMode(THero.TVisionMode.normal)
 
                 End If
 
@@ -250,19 +250,19 @@ Partial Public Class Superman
                 ' Slow motion is allowed only outside throw steps 1-4, lift steps 1-5, grab steps
                 ' 1-3 and ground-smash steps 1-6. bPauseAction ensures the reset to 1.0 only
                 ' undoes a time scale this block set.
-                If (bFreezeCtrls OrElse bPressOne) AndAlso ((su.thrownEntStep > 4 OrElse su.thrownEntStep < 1) AndAlso (su.liftEntityStep < 1 OrElse su.liftEntityStep > 5) AndAlso (su.grabPedStep < 1 OrElse su.grabPedStep > 3) AndAlso (su.groundSmashAttack.attackStep < 1 OrElse su.groundSmashAttack.attackStep > 6)) Then
+                If (bFreezeCtrls OrElse bPressOne) AndAlso ((playerHero.thrownEntStep > 4 OrElse playerHero.thrownEntStep < 1) AndAlso (playerHero.liftEntityStep < 1 OrElse playerHero.liftEntityStep > 5) AndAlso (playerHero.grabPedStep < 1 OrElse playerHero.grabPedStep > 3) AndAlso (playerHero.groundSmashAttack.attackStep < 1 OrElse playerHero.groundSmashAttack.attackStep > 6)) Then
                     Game.TimeScale = 0.2
                     bPauseAction = True
-                    su.bSlowMo = True
+                    playerHero.bSlowMo = True
                 ElseIf bPauseAction Then
                     bPauseAction = False
                     Game.TimeScale = 1.0
-                    su.bSlowMo = False
+                    playerHero.bSlowMo = False
                 End If
 
                 ' lift ent or grab ped
 
-                If Not Exists(su.liftedEntity) AndAlso Not Exists(su.grabbedPed) Then
+                If Not Exists(playerHero.liftedEntity) AndAlso Not Exists(playerHero.grabbedPed) Then
                     Dim dir As Vector3 = GameplayCamera.Direction
                     Dim ray As RaycastResult = World.RaycastCapsule(Game.Player.Character.Position, Game.Player.Character.Position + dir * 5, 0.15, IntersectOptions.Everything, Game.Player.Character)
                     Dim npcDirEntity As Entity = ray.HitEntity
@@ -299,15 +299,15 @@ Partial Public Class Superman
                             ' of the same key; the key held on from that press grabs nothing.
                             ' Release always calls both releaseGrabbedPed and leaveLiftedEntity.
                             If grabEntityKey() AndAlso Not bGrabKeyHeldFromDrop Then
-                                su.liftEntity(targEnt)
+                                playerHero.liftEntity(targEnt)
                             End If
                         End If
 
                     End If
                 Else
                     If leaveEntityKey() Then
-                        su.releaseGrabbedPed()
-                        su.leaveLiftedEntity()
+                        playerHero.releaseGrabbedPed()
+                        playerHero.leaveLiftedEntity()
                         bGrabKeyHeldFromDrop = True
                     End If
                 End If
@@ -557,7 +557,7 @@ Partial Public Class Superman
                 Dim n As Ped = arr(i)
 
                 Try
-                    If Exists(n) AndAlso n.Handle <> Game.Player.Character.Handle AndAlso n.IsAlive AndAlso Not (Exists(su.liftedEntity) AndAlso su.liftedEntity.Handle = n.Handle) AndAlso
+                    If Exists(n) AndAlso n.Handle <> Game.Player.Character.Handle AndAlso n.IsAlive AndAlso Not (Exists(playerHero.liftedEntity) AndAlso playerHero.liftedEntity.Handle = n.Handle) AndAlso
                         getRoomOfEntity(n) = getRoomOfEntity(Game.Player.Character) Then
 
 
@@ -574,7 +574,7 @@ Partial Public Class Superman
             For iv As Integer = 0 To arrVeh.Length - 1
                 Dim veh As Vehicle = arrVeh(iv)
                 Try
-                    If Exists(veh) AndAlso Not (Exists(su.liftedEntity) AndAlso su.liftedEntity.Handle = veh.Handle) AndAlso getRoomOfEntity(veh) = getRoomOfEntity(Game.Player.Character) Then
+                    If Exists(veh) AndAlso Not (Exists(playerHero.liftedEntity) AndAlso playerHero.liftedEntity.Handle = veh.Handle) AndAlso getRoomOfEntity(veh) = getRoomOfEntity(Game.Player.Character) Then
 
                         nearbyEntities.Add(veh)
                     End If
@@ -600,16 +600,16 @@ Partial Public Class Superman
             Dim listTargetEnt As List(Of Integer) = New List(Of Integer)
 
 
-            If Exists(su.liftedEntity) Then
-                listTargetEnt.Add(su.liftedEntity.Handle)
+            If Exists(playerHero.liftedEntity) Then
+                listTargetEnt.Add(playerHero.liftedEntity.Handle)
             End If
 
-            If Exists(su.grabbedPed) Then
-                listTargetEnt.Add(su.grabbedPed.Handle)
+            If Exists(playerHero.grabbedPed) Then
+                listTargetEnt.Add(playerHero.grabbedPed.Handle)
             End If
 
-            If Exists(su.grabPedEntAux) Then
-                listTargetEnt.Add(su.grabPedEntAux.Handle)
+            If Exists(playerHero.grabPedEntAux) Then
+                listTargetEnt.Add(playerHero.grabPedEntAux.Handle)
             End If
 
 
@@ -633,11 +633,11 @@ Partial Public Class Superman
             ' A target that is a held entity, or attached to one, is cleared so the player never
             ' targets what is being carried.
             If Exists(targEnt) Then
-                If Exists(su.liftedEntity) AndAlso (listTargetEnt.Contains(targEnt.Handle) OrElse targEnt.IsAttachedTo(su.liftedEntity)) Then
+                If Exists(playerHero.liftedEntity) AndAlso (listTargetEnt.Contains(targEnt.Handle) OrElse targEnt.IsAttachedTo(playerHero.liftedEntity)) Then
                     targEnt = Nothing
-                ElseIf Exists(su.grabbedPed) AndAlso (listTargetEnt.Contains(targEnt.Handle) OrElse targEnt.IsAttachedTo(su.grabbedPed)) Then
+                ElseIf Exists(playerHero.grabbedPed) AndAlso (listTargetEnt.Contains(targEnt.Handle) OrElse targEnt.IsAttachedTo(playerHero.grabbedPed)) Then
                     targEnt = Nothing
-                ElseIf Exists(su.grabPedEntAux) AndAlso (listTargetEnt.Contains(targEnt.Handle) OrElse targEnt.IsAttachedTo(su.grabPedEntAux)) Then
+                ElseIf Exists(playerHero.grabPedEntAux) AndAlso (listTargetEnt.Contains(targEnt.Handle) OrElse targEnt.IsAttachedTo(playerHero.grabPedEntAux)) Then
                     targEnt = Nothing
                 End If
 
@@ -704,7 +704,7 @@ Partial Public Class Superman
             lastLookBackButtonTime = Now
         End If
         If Now.Subtract(lastLookBackButtonTime).TotalMilliseconds > 400 Then
-            If su.bFlying AndAlso Not camAux Is Nothing Then
+            If playerHero.bFlying AndAlso Not camAux Is Nothing Then
                 lastLookDirection = camAux.Direction
             Else
                 lastLookDirection = GameplayCamera.Direction
@@ -720,23 +720,23 @@ Partial Public Class Superman
     ''' Nothing rely on powers being on.
     ''' </summary>
     Private Sub togglePowers(st As TSuit)
-        If su Is Nothing Then
+        If playerHero Is Nothing Then
             If Exists(Game.Player.Character.CurrentVehicle) Then
                 UI.ShowSubtitle("Can't toggle powers while in a vehicle...", 5000)
                 Return
             End If
             suit = st
             suit.equip(Game.Player.Character, False, True, True)
-            su = New THero(Game.Player.Character, suit)
-            listSuper.Add(su)
+            playerHero = New THero(Game.Player.Character, suit)
+            listSuper.Add(playerHero)
             Dim sound As THelper.T3DSoundPlayer = play3DSound(soundsPath & "flightCharge.mp3", Game.Player.Character, False, 0.1, 150.0)
             Wait(10)
             sound.stopPlay()
         Else
-            ' The ability is unregistered before removal, so gd no longer sees it.
-            listSuper.Remove(su)
-            su.remove(False)
-            su = Nothing
+            ' The ability is unregistered before removal, so isEnemyOrKiller no longer sees it.
+            listSuper.Remove(playerHero)
+            playerHero.remove(False)
+            playerHero = Nothing
             If bPauseAction OrElse bChargingAttack Then refreshPlayer()
             suit.removeSuitParts(True, True)
             ' These animation and IK flags and screen effects are restored so the unpowered
@@ -749,16 +749,16 @@ Partial Public Class Superman
             Native.Function.Call(Hash.SET_PED_CAN_LEG_IK, Game.Player.Character, True)
             Native.Function.Call(Hash.SET_PED_CAN_TORSO_IK, Game.Player.Character, True)
             Native.Function.Call(Hash.SET_PED_CAN_HEAD_IK, Game.Player.Character, True)
-            gg("RaceTurbo")
-            gg("MP_Celeb_Preload_Fade")
-            gg("FocusIn")
+            stopScreenEffect("RaceTurbo")
+            stopScreenEffect("MP_Celeb_Preload_Fade")
+            stopScreenEffect("FocusIn")
         End If
     End Sub
 
     ''' <summary>
     ''' Matches by handle against every registered ability's user.
     ''' </summary>
-    Private Shared Function gd(p As Ped) As Boolean
+    Private Shared Function isEnemyOrKiller(p As Ped) As Boolean
         For Each ability As THero In listSuper
             If (ability.bEnemy OrElse ability.bKiller) AndAlso Exists(ability.user) AndAlso ability.user.Handle = p.Handle Then
                 Return True

@@ -92,8 +92,8 @@ Partial Public Class Superman
                     ' A grabbed ped takes priority over a lifted entity as the thing thrown.
                     If (Exists(grabbedPed)) Then ENTToMove = grabbedPed
 
-                    If (Exists(he)) Then
-                        throwDir = Vector3.Normalize(he.Position - ENTToMove.GetOffsetInWorldCoords(Vector3.Zero))
+                    If (Exists(attackTarget)) Then
+                        throwDir = Vector3.Normalize(attackTarget.Position - ENTToMove.GetOffsetInWorldCoords(Vector3.Zero))
                     Else
                         throwDir = attackDir
                     End If
@@ -127,9 +127,9 @@ Partial Public Class Superman
                             anim_setAnimSpeed(user, "weapons@first_person@aim_rng@generic@projectile@thermal_charge@thermal_charge_str", "throw_m_fb_forward", 1.2)
                         End If
                     ElseIf (thrownEntStep = 3) Then
-                        ' The wind-up is held 200 ms × kv(). During it peds sway
+                        ' The wind-up is held 200 ms × getSlowMoSpeedMult(). During it peds sway
                         ' at speed 0.25, while props keep it frozen.
-                        If ((Now.Subtract(throwHoldStart)).TotalMilliseconds > (200 * kv())) Then
+                        If ((Now.Subtract(throwHoldStart)).TotalMilliseconds > (200 * getSlowMoSpeedMult())) Then
                             thrownEntStep = 4
                             anim_setAnimSpeed(user, "weapons@first_person@aim_rng@generic@projectile@thermal_charge@thermal_charge_str", "throw_m_fb_forward", 1.2)
                         Else
@@ -164,9 +164,9 @@ Partial Public Class Superman
                                 If (Not (Superman.bDontShakeCamera)) Then
                                     shakePlayerCam(2, 0.1)
                                 End If
-                                ' The blast is blamed on BAAAA() for the player and on
+                                ' The blast is blamed on playerAttacker() for the player and on
                                 ' the user otherwise.
-                                addExplosion((user.Position + Vector3.WorldDown * 2), TExplosionType.Boat, 0.005, 0, False, False, BAAAA())
+                                addExplosion((user.Position + Vector3.WorldDown * 2), TExplosionType.Boat, 0.005, 0, False, False, playerAttacker())
                             Else
                                 addExplosion((user.Position + Vector3.WorldDown * 2), TExplosionType.Boat, 0.005, 0.5, False, False, user)
                             End If
@@ -205,8 +205,8 @@ Partial Public Class Superman
                                 flungPedHits.Clear()
                             End If
                             ' The push lasts 50 ms for props or 100 ms for peds, scaled by
-                            ' kv(). After that it ends.
-                            If ((Now.Subtract(thrownEntTime)).TotalMilliseconds < (timeout * kv())) Then
+                            ' getSlowMoSpeedMult(). After that it ends.
+                            If ((Now.Subtract(thrownEntTime)).TotalMilliseconds < (timeout * getSlowMoSpeedMult())) Then
                                 [Function].Call(Hash.SET_ENTITY_MAX_SPEED, ENTToMove, 1000.0)
 
                                 If (bWasPed) Then
@@ -278,7 +278,7 @@ Partial Public Class Superman
             End If
 
             anim_stopPedAnim(user, "veh@aligns@bike@ds", "pickup", 2)
-            anim_stopPedAnim(user, hg, BCAAA, 2)
+            anim_stopPedAnim(user, liftAnimDict, liftAnimName, 2)
 
             liftedEntity = Nothing
             liftEntityStep = 0
@@ -287,12 +287,12 @@ Partial Public Class Superman
 
         ''' <summary>
         ''' Does nothing during any other attack, while charging or preparing, or when flying faster
-        ''' than jw.
+        ''' than minSupersonicSpeed.
         ''' </summary>
         Public Sub groundAttack(ByVal pTarget As Entity, ByVal pFlyingSupersonic As Boolean, ByVal pFlying As Boolean)
             If (attackInProgress() OrElse bChargingSupersonic OrElse bPreparingAttack) Then Exit Sub
 
-            If (bFlying AndAlso CA0A1 > jw) Then Exit Sub
+            If (bFlying AndAlso currentSpeed > minSupersonicSpeed) Then Exit Sub
 
             ' A lifted entity is dropped before the flight checks below, so it is dropped even if
             ' the attack then exits.
@@ -323,11 +323,11 @@ Partial Public Class Superman
 
             Dim ballTrailWidth As Double = 0.7
 
-            ' Trail handles on both hands and feet are collected in hp.
-            hp.Add(ptfx_startOnPedBone(user, Bone.SKEL_L_Hand, "scr_tennis_ball_trail", "scr_minigametennis", New Vector3(0, 0, 0), Vector3.Zero, ballTrailWidth, 2.3))
-            hp.Add(ptfx_startOnPedBone(user, Bone.SKEL_R_Hand, "scr_tennis_ball_trail", "scr_minigametennis", New Vector3(0, 0, 0), Vector3.Zero, ballTrailWidth, 2.3))
-            hp.Add(ptfx_startOnPedBone(user, Bone.SKEL_L_Foot, "scr_tennis_ball_trail", "scr_minigametennis", New Vector3(0, 0, 0), Vector3.Zero, ballTrailWidth, 2.3))
-            hp.Add(ptfx_startOnPedBone(user, Bone.SKEL_R_Foot, "scr_tennis_ball_trail", "scr_minigametennis", New Vector3(0, 0, 0), Vector3.Zero, ballTrailWidth, 2.3))
+            ' Trail handles on both hands and feet are collected in ptfxHandles.
+            ptfxHandles.Add(ptfx_startOnPedBone(user, Bone.SKEL_L_Hand, "scr_tennis_ball_trail", "scr_minigametennis", New Vector3(0, 0, 0), Vector3.Zero, ballTrailWidth, 2.3))
+            ptfxHandles.Add(ptfx_startOnPedBone(user, Bone.SKEL_R_Hand, "scr_tennis_ball_trail", "scr_minigametennis", New Vector3(0, 0, 0), Vector3.Zero, ballTrailWidth, 2.3))
+            ptfxHandles.Add(ptfx_startOnPedBone(user, Bone.SKEL_L_Foot, "scr_tennis_ball_trail", "scr_minigametennis", New Vector3(0, 0, 0), Vector3.Zero, ballTrailWidth, 2.3))
+            ptfxHandles.Add(ptfx_startOnPedBone(user, Bone.SKEL_R_Foot, "scr_tennis_ball_trail", "scr_minigametennis", New Vector3(0, 0, 0), Vector3.Zero, ballTrailWidth, 2.3))
         End Sub
 
         '=== returns TRUE if the player is doing something that
@@ -353,8 +353,8 @@ Partial Public Class Superman
 
             If (Superman.iTickCounter Mod 500 = 0) Then
                 ' Every 500 frames ragdoll is re-enabled once more than 1 s has passed since
-                ' hq.
-                If ((Now.Subtract(hq)).TotalMilliseconds > 1000) Then
+                ' ragdollBlockTime.
+                If ((Now.Subtract(ragdollBlockTime)).TotalMilliseconds > 1000) Then
                     [Function].Call(Hash.SET_PED_CAN_RAGDOLL, user, True)
                 End If
             End If
@@ -383,11 +383,11 @@ Partial Public Class Superman
             playSoundFromEntity(-1, "Explosion_02", pPed, "FBI_HEIST_ELEVATOR_SHAFT_DEBRIS_SOUNDS")
             play3DSound(Superman.soundsPath & "flightCharge2.mp3", pPed.Position, False, 0.15, 150)
 
-            If (Superman.gh()) Then
+            If (Superman.ensureEffectsProp()) Then
                 For i As Short = 1 To 5
                     ' Five rock bursts fall within 3 × strength × a random fraction of the ped,
                     ' half a unit below it.
-                    ptfx_triggerOnEntity(Superman.es, "ent_dst_rocks", "core", Superman.es.GetOffsetFromWorldCoords(pPed.Position.Around(pStrength * 3 * Superman.rndGen.NextDouble) + (Vector3.WorldDown * 0.5)), Vector3.Zero, System.Math.Max(0.5, 1.25 * pStrength))
+                    ptfx_triggerOnEntity(Superman.effectsProp, "ent_dst_rocks", "core", Superman.effectsProp.GetOffsetFromWorldCoords(pPed.Position.Around(pStrength * 3 * Superman.rndGen.NextDouble) + (Vector3.WorldDown * 0.5)), Vector3.Zero, System.Math.Max(0.5, 1.25 * pStrength))
                 Next
             End If
 

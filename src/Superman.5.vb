@@ -20,9 +20,9 @@ Partial Public Class Superman
                 ' effect intensity
                 Dim fIntensity As Double = 1
                 Dim minDist As Double = 0.05
-                ' BFAAA makes effects 15 times larger (0.1 becomes 1.5, plus up to 0.2
+                ' bLaserBurst makes effects 15 times larger (0.1 becomes 1.5, plus up to 0.2
                 ' at random) and spaces them at least 0.2 apart.
-                If BFAAA Then
+                If bLaserBurst Then
                     fIntensity = 15
                     minDist = 0.2
                 End If
@@ -56,9 +56,9 @@ Partial Public Class Superman
                         vehHits.Add(hit.HitEntity.Handle)
                         THelper.ptfx_triggerOnEntity(hit.HitEntity, "ent_sht_petrol_fire", "core", hit.HitEntity.GetOffsetFromWorldCoords(hit.HitCoords), Vector3.Zero, 0.1 * fIntensity + rndGen.NextDouble * 0.2)
                     Else
-                        ' map hits have no entity, so the effect is anchored to es at
+                        ' map hits have no entity, so the effect is anchored to effectsProp at
                         ' the matching local offset.
-                        THelper.ptfx_triggerOnEntity(es, "ent_sht_petrol_fire", "core", es.GetOffsetFromWorldCoords(hit.HitCoords), Vector3.Zero, 0.1 * fIntensity + rndGen.NextDouble * 0.2)
+                        THelper.ptfx_triggerOnEntity(effectsProp, "ent_sht_petrol_fire", "core", effectsProp.GetOffsetFromWorldCoords(hit.HitCoords), Vector3.Zero, 0.1 * fIntensity + rndGen.NextDouble * 0.2)
                     End If
                     THelper.ptfx_setAlpha(-1, 0.15)
                 End If
@@ -94,9 +94,9 @@ Partial Public Class Superman
                 hits = New vehHitDataStruct(veh)
                 vehHitData.Add(hits)
             End If
-            ' a left-hand hit sets the record to 200 hits and removes all doors and four windows
+            ' a laser burst hit sets the record to 200 hits and removes all doors and four windows
             ' before the hit is applied.
-            If BFAAA Then
+            If bLaserBurst Then
                 hits.hits = 200
                 veh.BreakDoor(VehicleDoor.BackLeftDoor)
                 veh.BreakDoor(VehicleDoor.BackRightDoor)
@@ -121,7 +121,7 @@ Partial Public Class Superman
 
             ' above speed 20 the probes reach 1 unit ahead with two more at ±0.35 to the side; the
             ' centre probe runs twice, so an entity there can be hit twice per call.
-            If CA0A1 > 20 Then
+            If currentSpeed > 20 Then
                 doFistMeleeAttack(Vector3.RelativeFront * 1.0F)
                 doFistMeleeAttack(Vector3.RelativeFront * 1.0F)
                 doFistMeleeAttack(Vector3.RelativeFront * 1.0F + Vector3.RelativeRight * 0.35F)
@@ -167,7 +167,7 @@ Partial Public Class Superman
                     Dim ped As Ped = CType(hitResult.HitEntity, Ped)
                     ' slow movement, and ragdolled peds lying below the user, do not count as
                     ' hits.
-                    If CA0A1 < 2 OrElse (ped.IsRagdoll AndAlso ped.Position.Z < user.Position.Z) Then Return
+                    If currentSpeed < 2 OrElse (ped.IsRagdoll AndAlso ped.Position.Z < user.Position.Z) Then Return
                     If ped.MaxHealth > 200 OrElse ped.IsRagdoll OrElse ped.IsDead Then Return
 
                     THelper.playPainSound(ped, THelper.TPainType.pain_punch_1)
@@ -186,19 +186,19 @@ Partial Public Class Superman
                     ped.ApplyForce(ped.Velocity.Length() * Vector3.Normalize(ped.Position - user.Position), Vector3.WorldNorth + Vector3.WorldEast)
                 Else
                     If isUserVehicle(hitResult.HitEntity) Then Return
-                    ke(hitResult.HitEntity)
+                    registerHitEntity(hitResult.HitEntity)
                 End If
 
                 ' push the hit entity away
-                Dim minForce As Double = System.Math.Max(4, CA0A1 * 1.05)
+                Dim minForce As Double = System.Math.Max(4, currentSpeed * 1.05)
                 Dim dir As Vector3 = Vector3.Normalize(hitResult.HitEntity.Position - user.Position)
                 ' dir.Z is at least 0.1, so every push lifts slightly.
                 dir.Z = CSng(System.Math.Max(0.1, dir.Z))
-                Dim hitPower As Double = System.Math.Min(1, CA0A1 / 20)
+                Dim hitPower As Double = System.Math.Min(1, currentSpeed / 20)
                 Dim entPower As Double = System.Math.Min(1.0F, hitResult.HitEntity.Velocity.Length() / 20.0F)
                 ' an entity already moving faster than the punch is slowed to 10% of its speed
                 ' along dir; otherwise it gets 75% and only if that is faster than its current
-                ' speed. At CA0A1 20, minForce is 21 and newVel is 15.75.
+                ' speed. At currentSpeed 20, minForce is 21 and newVel is 15.75.
                 If entPower > hitPower Then
                     hitPower = entPower
                     hitResult.HitEntity.Velocity = CSng(System.Math.Max(minForce, hitResult.HitEntity.Velocity.Length())) * dir * 0.1F
@@ -236,8 +236,8 @@ Partial Public Class Superman
 
             ' rock debris appears only when flying faster than 10 and hitting the map, not an
             ' entity.
-            If bFlying AndAlso CA0A1 > 10 AndAlso hitResult.DitHitAnything AndAlso Not hitResult.DitHitEntity AndAlso gh() Then
-                THelper.ptfx_triggerOnEntity(es, "ent_dst_rocks", "core", es.GetOffsetFromWorldCoords(hitResult.HitCoords), Vector3.Zero, 0.75)
+            If bFlying AndAlso currentSpeed > 10 AndAlso hitResult.DitHitAnything AndAlso Not hitResult.DitHitEntity AndAlso ensureEffectsProp() Then
+                THelper.ptfx_triggerOnEntity(effectsProp, "ent_dst_rocks", "core", effectsProp.GetOffsetFromWorldCoords(hitResult.HitCoords), Vector3.Zero, 0.75)
             End If
         End Sub
         Private Function isUserVehicle(ByVal ent As Entity) As Boolean
@@ -275,7 +275,7 @@ Partial Public Class Superman
                 ' and the ped is not flying.
                 If sprintStep > -1 AndAlso Date.Now.Subtract(timerSprinting).TotalMilliseconds < 150 AndAlso Not bFlying Then
                     ' start move speed boost
-                    iy = True
+                    bSuperBoostMoving = True
                     bSprintBoostActive = True
                     If Not THelper.anim_isPlayingPedAnim(user, "move_m@generic", "sprint", 1) Then
                         If THelper.canTaskPlayAnim(user) Then
@@ -286,18 +286,18 @@ Partial Public Class Superman
                         End If
                     Else
                         If liftEntityStep = 6 Then
-                            If Not THelper.anim_isPlayingPedAnim(user, hg, BCAAA, 1) Then
+                            If Not THelper.anim_isPlayingPedAnim(user, liftAnimDict, liftAnimName, 1) Then
                                 If THelper.canTaskPlayAnim(user) Then
                                     If Not bPlayer Then
                                         user.Task.ClearAllImmediately()
                                     End If
-                                    THelper.anim_playPedAnim(user, hg, BCAAA, 10, THelper.animFlags.loop Or THelper.animFlags.notInterruptable Or THelper.animFlags.upperBody Or THelper.animFlags.secondary, False)
+                                    THelper.anim_playPedAnim(user, liftAnimDict, liftAnimName, 10, THelper.animFlags.loop Or THelper.animFlags.notInterruptable Or THelper.animFlags.upperBody Or THelper.animFlags.secondary, False)
                                 End If
                             End If
                         End If
                         ' playback rate rises once animSpeed passes 35% of maxSpeed, e.g.
                         ' animSpeed = 0.7 * maxSpeed gives 2 before the superboost multiplier.
-                        THelper.anim_setAnimSpeed(user, "move_m@generic", "sprint", System.Math.Max(1, animSpeed / (maxSpeed * 0.35)) * kv())
+                        THelper.anim_setAnimSpeed(user, "move_m@generic", "sprint", System.Math.Max(1, animSpeed / (maxSpeed * 0.35)) * getSlowMoSpeedMult())
 
                         ' angle is only nonzero while left or right input was seen within the last
                         ' 100 ms.
@@ -350,7 +350,7 @@ Partial Public Class Superman
                         End If
 
                         ' boost
-                        user.Velocity = inputDir * CSng(kv())
+                        user.Velocity = inputDir * CSng(getSlowMoSpeedMult())
 
                         ' boost the trail
                         If sprintStep > 0 Then
@@ -402,7 +402,7 @@ Partial Public Class Superman
             listTrail.Clear()
         End Sub
         Private Sub endsuperSpeed(Optional ByVal bAllowFlightThusAvoidEndFlight As Boolean = False)
-            iy = False
+            bSuperBoostMoving = False
             bSprintBoostActive = False
             If sprintStep > 1 Then
                 stopBlackout()
@@ -419,8 +419,8 @@ Partial Public Class Superman
             End If
             bTrailsEnding = True
             If bPlayer Then
-                gg("RaceTurbo")
-                gg("FocusIn")
+                stopScreenEffect("RaceTurbo")
+                stopScreenEffect("FocusIn")
             End If
             timerEndSpeedBoost = Date.Now
         End Sub

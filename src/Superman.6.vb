@@ -10,7 +10,7 @@ Partial Public Class Superman
         ''' Runs once per tick and does nothing unless bFlying is set. Each steering input counts as
         ''' held for 100 ms after its timer was last stamped.
         ''' </summary>
-        Private Sub ly()
+        Private Sub processFlight()
             If Me.bFlying Then
                 If Me.user.IsDead OrElse Me.user.IsRagdoll Then
                     ' Flight is toggled while bFlying is set, and the step stops here so no
@@ -21,7 +21,7 @@ Partial Public Class Superman
 
                 ' Runs only when iTickCounter is a multiple of 1000, zero included.
                 If iTickCounter Mod 1000 = 0 Then
-                    Native.Function.Call(CType(&HE46A3FCBDE2A1B1L, Native.Hash), {Me.user, eo * 1.1})
+                    Native.Function.Call(CType(&HE46A3FCBDE2A1B1L, Native.Hash), {Me.user, maxFlightSpeed * 1.1})
                 End If
 
                 If THelper.entHitAnything(Me.user) Then
@@ -32,21 +32,21 @@ Partial Public Class Superman
                     THelper.setEntRecordsCollision(Me.user, True)
 
                     Dim velPrev As Vector3 = user.Velocity
-                    Dim upDir As Vector3 = THelper.RotationToDirection(Me.flightRot)
+                    Dim forwardDir As Vector3 = THelper.RotationToDirection(Me.flightRot)
                     ' The ray runs from one unit behind to two units ahead along the flightRot
                     ' direction, three units in all, and hits only the map.
-                    Dim ray As RaycastResult = World.Raycast(user.Position - upDir, user.Position + upDir * 2.0F, IntersectOptions.Map, user)
+                    Dim ray As RaycastResult = World.Raycast(user.Position - forwardDir, user.Position + forwardDir * 2.0F, IntersectOptions.Map, user)
                     If ray.DitHitAnything Then
 
-                        ' With jx set, a ray from one unit above and behind the ped to three units
+                        ' With bSupersonic set, a ray from one unit above and behind the ped to three units
                         ' below decides the landing. Return keeps the flight velocity below from
                         ' overwriting the downward velocity set here.
-                        If jx Then
+                        If bSupersonic Then
                             Dim ray2 As RaycastResult = World.Raycast(user.Position + Vector3.WorldUp - THelper.HeadingToDirection(user.Heading), user.Position + Vector3.WorldDown * 3.0F, IntersectOptions.Everything, user)
                             If ray2.DitHitAnything Then
                                 land(False)
                                 user.Velocity = Vector3.WorldDown
-                                groundAttack(he, True, False)
+                                groundAttack(attackTarget, True, False)
                                 Return
                             End If
                         End If
@@ -56,7 +56,7 @@ Partial Public Class Superman
                         Me.flightVel = velPrev
                         Me.flightCoef = velPrev.Length()
 
-                        jx = False
+                        bSupersonic = False
                     End If
                 End If
 
@@ -65,70 +65,70 @@ Partial Public Class Superman
                 If Me.grabPedStep > 0 AndAlso Me.grabPedStep < 4 Then Return
                 If Me.liftEntityStep > 0 AndAlso Me.liftEntityStep < 6 Then Return
 
-                ' The factor is never below 1.0. For example, kv() = 2 gives 1.5 times flightVel.
-                Me.user.Velocity = Me.flightVel * CSng(System.Math.Max(1.0, Me.kv() * 0.75))
+                ' The factor is never below 1.0. For example, getSlowMoSpeedMult() = 2 gives 1.5 times flightVel.
+                Me.user.Velocity = Me.flightVel * CSng(System.Math.Max(1.0, Me.getSlowMoSpeedMult() * 0.75))
 
                 Dim extraRot As Vector3 = Vector3.Zero
 
-                jt = 0
+                flightStep = 0
 
-                If (Now.Subtract(jz).TotalMilliseconds < 500) Then
-                    ' For 500 ms after jz, speed is held at no less than 1.1 * jw.
-                    If Me.flightCoef < jw * 1.1 Then Me.flightCoef = jw * 1.1
+                If (Now.Subtract(supersonicStartTime).TotalMilliseconds < 500) Then
+                    ' For 500 ms after supersonicStartTime, speed is held at no less than 1.1 * minSupersonicSpeed.
+                    If Me.flightCoef < minSupersonicSpeed * 1.1 Then Me.flightCoef = minSupersonicSpeed * 1.1
                 End If
 
-                ' jt = 2 is the only state that starts camera shake and trails and keeps the
+                ' flightStep = 2 is the only state that starts camera shake and trails and keeps the
                 ' flightRot pitch.
-                If (Me.CA0A1 > jw OrElse Now.Subtract(jz).TotalMilliseconds < 500) Then
-                    jt = 2
+                If (Me.currentSpeed > minSupersonicSpeed OrElse Now.Subtract(supersonicStartTime).TotalMilliseconds < 500) Then
+                    flightStep = 2
 
                     If Not bDontShakeCamera Then
                         If Me.bPlayer AndAlso THelper.camAux IsNot Nothing AndAlso Not THelper.camAux.IsShaking Then
                             ' Shake is started only when none is running, so it is not restarted
-                            ' every tick. Amplitude is 5 * CA0A1 / eo with a floor of 0.5, so
-                            ' CA0A1 = eo / 2 gives 2.5.
-                            THelper.camAux.Shake(CameraShake.SkyDiving, CSng(System.Math.Max(0.5, 5.0 * (Me.CA0A1 / eo))))
+                            ' every tick. Amplitude is 5 * currentSpeed / maxFlightSpeed with a floor of 0.5, so
+                            ' currentSpeed = maxFlightSpeed / 2 gives 2.5.
+                            THelper.camAux.Shake(CameraShake.SkyDiving, CSng(System.Math.Max(0.5, 5.0 * (Me.currentSpeed / maxFlightSpeed))))
                         End If
                     End If
 
                 Else
-                    jx = False
+                    bSupersonic = False
                     If THelper.camAux IsNot Nothing AndAlso THelper.camAux.IsShaking Then THelper.camAux.StopShaking()
 
-                    ' Tilt scales up to -55 when CA0A1 reaches jy. CA0A1 = jy / 2 gives -27.5.
-                    extraRot = New Vector3(CSng(-55.0 * System.Math.Min(1.0, CA0A1 / jy)), 0.0F, 0.0F)
+                    ' Tilt scales up to -55 when currentSpeed reaches maxNormalFlightSpeed. currentSpeed = maxNormalFlightSpeed / 2 gives -27.5.
+                    extraRot = New Vector3(CSng(-55.0 * System.Math.Min(1.0, currentSpeed / maxNormalFlightSpeed)), 0.0F, 0.0F)
 
-                    If Me.CA0A1 > 4.0 AndAlso Now.Subtract(Me.timerMovingFwd).TotalMilliseconds < 100 Then
+                    If Me.currentSpeed > 4.0 AndAlso Now.Subtract(Me.timerMovingFwd).TotalMilliseconds < 100 Then
 
                         ' With forward input above speed 4, the tilt is at least -35.
-                        extraRot = New Vector3(CSng(System.Math.Min(-35.0, -55.0 * System.Math.Min(1.0, CA0A1 / jy))), 0.0F, 0.0F)
-                        jt = 1
+                        extraRot = New Vector3(CSng(System.Math.Min(-35.0, -55.0 * System.Math.Min(1.0, currentSpeed / maxNormalFlightSpeed))), 0.0F, 0.0F)
+                        flightStep = 1
 
                     End If
                 End If
 
-                ' The heading change since the last tick is scaled by 10 with jx, 1 with jt = 0,
-                ' and 5 otherwise. A 2-degree turn at jt = 1 gives 10. jv keeps this tick's
+                ' The heading change since the last tick is scaled by 10 with bSupersonic, 1 with flightStep = 0,
+                ' and 5 otherwise. A 2-degree turn at flightStep = 1 gives 10. flightPrevAngle keeps this tick's
                 ' heading for the next diff.
                 Dim headingNeeded As Double = THelper.directionToHeading(THelper.RotationToDirection(Me.flightRot))
                 Dim headingDeltaExtra As Double = 5.0
-                If jx Then
+                If bSupersonic Then
                     headingDeltaExtra = 10
-                ElseIf jt = 0 Then
+                ElseIf flightStep = 0 Then
                     headingDeltaExtra = 1
                 End If
-                extraRot.Y = CSng(THelper.headingDiff(Me.jv, headingNeeded) * headingDeltaExtra)
-                jv = headingNeeded
+                extraRot.Y = CSng(THelper.headingDiff(Me.flightPrevAngle, headingNeeded) * headingDeltaExtra)
+                flightPrevAngle = headingNeeded
 
-                If Me.attackInProgress() AndAlso jt < 2 AndAlso Me.thrownEntStep = 0 Then extraRot.Z = extraRot.Z + 15.0F
+                If Me.attackInProgress() AndAlso flightStep < 2 AndAlso Me.thrownEntStep = 0 Then extraRot.Z = extraRot.Z + 15.0F
 
                 ' Eases 5% toward the target each tick, so a step change is about 64% done after
                 ' 20 ticks.
                 Me.flightRotExtra += (extraRot - Me.flightRotExtra) * 0.05F
 
                 Dim targetRot As Vector3 = Me.flightRot
-                ' Below jt = 2 the body stays level, and only the extra rotation tilts it.
-                If jt < 2 Then targetRot.X = 0.0F
+                ' Below flightStep = 2 the body stays level, and only the extra rotation tilts it.
+                If flightStep < 2 Then targetRot.X = 0.0F
                 targetRot += Me.flightRotExtra
                 Native.Function.Call(CType(&H8524A8B0171D5E07UL, Native.Hash), Me.user, targetRot.X, targetRot.Y, targetRot.Z, 0, True)
                 Native.Function.Call(CType(&HE46A3FCBDE2A1B1L, Native.Hash), {Me.user, System.Math.Max(1000.0, Me.flightCoef * 1.2)})
@@ -146,19 +146,19 @@ Partial Public Class Superman
                     End If
                 End If
                 ' The cap is applied before sideways drift is added, so drift can take the speed
-                ' up to 20 past jy.
-                If Not jx AndAlso Me.flightVel.Length() > jy Then Me.flightVel = Vector3.Normalize(Me.flightVel) * CSng(jy)
+                ' up to 20 past maxNormalFlightSpeed.
+                If Not bSupersonic AndAlso Me.flightVel.Length() > maxNormalFlightSpeed Then Me.flightVel = Vector3.Normalize(Me.flightVel) * CSng(maxNormalFlightSpeed)
 
                 ' Forward wins over backward in the same tick. Speed grows by 0.2 below 20, then
-                ' by 0.5 up to 0.9 * jw, and never grows past that by this input.
+                ' by 0.5 up to 0.9 * minSupersonicSpeed, and never grows past that by this input.
                 If Now.Subtract(Me.timerMovingFwd).TotalMilliseconds < 100 Then
                     If Me.flightCoef < 20.0 Then
                         Me.flightCoef += 0.2
-                    ElseIf Me.flightCoef < jw * 0.9 Then
+                    ElseIf Me.flightCoef < minSupersonicSpeed * 0.9 Then
                         Me.flightCoef += 0.5
                     End If
                 ElseIf Now.Subtract(Me.timerMovingBwd).TotalMilliseconds < 100 Then
-                    If Me.iy Then Me.endsuperSpeed(False)
+                    If Me.bSuperBoostMoving Then Me.endsuperSpeed(False)
                     ' Braking continues past zero, so flightCoef can turn negative and the hero
                     ' flies backwards. It stops just below -10.
                     If Me.flightCoef > 100.0 Then
@@ -209,32 +209,32 @@ Partial Public Class Superman
                 End If
 
 
-                If jt > 1 Then
+                If flightStep > 1 Then
                     ' Two sets of four trails are placed on the same bones. The second set starts
-                    ' 500 ms after the first, and neither restarts until lz clears the lists.
-                    If Me.kc.Count = 0 Then
+                    ' 500 ms after the first, and neither restarts until finiFxFly clears the lists.
+                    If Me.supersonicTrailFx.Count = 0 Then
                         Dim radius As Double = 0.25
                         Dim scale As Double = 0.15
-                        Me.kc.Add(THelper.ptfx_startOnPedBone(Me.user, 18905, "scr_tennis_ball_trail", "scr_minigametennis", New Vector3(0.0F, 0.0F, 0.0F), Vector3.Zero, radius, scale))
-                        Me.kc.Add(THelper.ptfx_startOnPedBone(Me.user, 57005, "scr_tennis_ball_trail", "scr_minigametennis", New Vector3(0.0F, 0.0F, 0.0F), Vector3.Zero, radius, scale))
-                        Me.kc.Add(THelper.ptfx_startOnPedBone(Me.user, 14201, "scr_tennis_ball_trail", "scr_minigametennis", New Vector3(0.0F, 0.0F, 0.0F), Vector3.Zero, radius, scale))
-                        Me.kc.Add(THelper.ptfx_startOnPedBone(Me.user, 52301, "scr_tennis_ball_trail", "scr_minigametennis", New Vector3(0.0F, 0.0F, 0.0F), Vector3.Zero, radius, scale))
-                        Me.C00A1 = Now
+                        Me.supersonicTrailFx.Add(THelper.ptfx_startOnPedBone(Me.user, 18905, "scr_tennis_ball_trail", "scr_minigametennis", New Vector3(0.0F, 0.0F, 0.0F), Vector3.Zero, radius, scale))
+                        Me.supersonicTrailFx.Add(THelper.ptfx_startOnPedBone(Me.user, 57005, "scr_tennis_ball_trail", "scr_minigametennis", New Vector3(0.0F, 0.0F, 0.0F), Vector3.Zero, radius, scale))
+                        Me.supersonicTrailFx.Add(THelper.ptfx_startOnPedBone(Me.user, 14201, "scr_tennis_ball_trail", "scr_minigametennis", New Vector3(0.0F, 0.0F, 0.0F), Vector3.Zero, radius, scale))
+                        Me.supersonicTrailFx.Add(THelper.ptfx_startOnPedBone(Me.user, 52301, "scr_tennis_ball_trail", "scr_minigametennis", New Vector3(0.0F, 0.0F, 0.0F), Vector3.Zero, radius, scale))
+                        Me.timerSupersonicTrail = Now
                     End If
 
-                    If Me.B00AA.Count = 0 AndAlso Now.Subtract(Me.C00A1).TotalMilliseconds > 500 Then
+                    If Me.supersonicTrailFx2.Count = 0 AndAlso Now.Subtract(Me.timerSupersonicTrail).TotalMilliseconds > 500 Then
                         Dim radius As Double = 0.25
                         Dim scale As Double = 0.15
-                        Me.B00AA.Add(THelper.ptfx_startOnPedBone(Me.user, 18905, "scr_tennis_ball_trail", "scr_minigametennis", New Vector3(0.0F, 0.0F, 0.0F), Vector3.Zero, radius, scale))
-                        Me.B00AA.Add(THelper.ptfx_startOnPedBone(Me.user, 57005, "scr_tennis_ball_trail", "scr_minigametennis", New Vector3(0.0F, 0.0F, 0.0F), Vector3.Zero, radius, scale))
-                        Me.B00AA.Add(THelper.ptfx_startOnPedBone(Me.user, 14201, "scr_tennis_ball_trail", "scr_minigametennis", New Vector3(0.0F, 0.0F, 0.0F), Vector3.Zero, radius, scale))
-                        Me.B00AA.Add(THelper.ptfx_startOnPedBone(Me.user, 52301, "scr_tennis_ball_trail", "scr_minigametennis", New Vector3(0.0F, 0.0F, 0.0F), Vector3.Zero, radius, scale))
-                        Me.C00A1 = Now
+                        Me.supersonicTrailFx2.Add(THelper.ptfx_startOnPedBone(Me.user, 18905, "scr_tennis_ball_trail", "scr_minigametennis", New Vector3(0.0F, 0.0F, 0.0F), Vector3.Zero, radius, scale))
+                        Me.supersonicTrailFx2.Add(THelper.ptfx_startOnPedBone(Me.user, 57005, "scr_tennis_ball_trail", "scr_minigametennis", New Vector3(0.0F, 0.0F, 0.0F), Vector3.Zero, radius, scale))
+                        Me.supersonicTrailFx2.Add(THelper.ptfx_startOnPedBone(Me.user, 14201, "scr_tennis_ball_trail", "scr_minigametennis", New Vector3(0.0F, 0.0F, 0.0F), Vector3.Zero, radius, scale))
+                        Me.supersonicTrailFx2.Add(THelper.ptfx_startOnPedBone(Me.user, 52301, "scr_tennis_ball_trail", "scr_minigametennis", New Vector3(0.0F, 0.0F, 0.0F), Vector3.Zero, radius, scale))
+                        Me.timerSupersonicTrail = Now
                     End If
 
                 Else
-                    ' Trails run only while jt = 2.
-                    Me.lz()
+                    ' Trails run only while flightStep = 2.
+                    Me.finiFxFly()
 
                 End If
 
@@ -244,25 +244,25 @@ Partial Public Class Superman
         ''' <summary>
         ''' Stops every trail id and then clears the list, so the next fast phase starts new trails.
         ''' </summary>
-        Private Sub lz()
-            If Me.kc.Count > 0 Then
-                For Each id As Integer In Me.kc
+        Private Sub finiFxFly()
+            If Me.supersonicTrailFx.Count > 0 Then
+                For Each id As Integer In Me.supersonicTrailFx
                     THelper.ptfx_stop(id)
                 Next
-                Me.kc.Clear()
+                Me.supersonicTrailFx.Clear()
             End If
-            If Me.B00AA.Count > 0 Then
-                For Each id As Integer In Me.B00AA
+            If Me.supersonicTrailFx2.Count > 0 Then
+                For Each id As Integer In Me.supersonicTrailFx2
                     THelper.ptfx_stop(id)
                 Next
-                Me.B00AA.Clear()
+                Me.supersonicTrailFx2.Clear()
             End If
         End Sub
 
-        Private Sub ma()
-            If THelper.Exists(go) Then go.IsVisible = False
-            If THelper.Exists(gn) Then
-                gn.IsVisible = True
+        Private Sub updateCapeVisibility()
+            If THelper.Exists(capeAnchorProp) Then capeAnchorProp.IsVisible = False
+            If THelper.Exists(capeProp) Then
+                capeProp.IsVisible = True
             End If
         End Sub
 
@@ -275,7 +275,7 @@ Partial Public Class Superman
 
             Public train As Vehicle = Nothing
             Public vel As Vector3
-            Dim mb As Date
+            Dim crashTime As Date
 
             Sub New(v As Vehicle)
                 Me.train = v
@@ -283,12 +283,12 @@ Partial Public Class Superman
                 If THelper.Exists(Me.train) Then
 
                     ' The push target is 1.25 times the train's velocity at creation. The entry
-                    ' registers in BBAAA only if the train exists.
+                    ' registers in trainListeners only if the train exists.
                     Me.vel = Me.train.Velocity * 1.25F
 
-                    Me.mb = Now
+                    Me.crashTime = Now
 
-                    BBAAA.Add(Me)
+                    trainListeners.Add(Me)
 
                 End If
 
@@ -299,7 +299,7 @@ Partial Public Class Superman
 
                     ' After 30 s the train is deleted if it is more than 75 from the camera,
                     ' otherwise it is released.
-                    If (Now.Subtract(mb).TotalSeconds > 30) Then
+                    If (Now.Subtract(crashTime).TotalSeconds > 30) Then
                         If Not THelper.Exists(Me.train) Then Throw New Exception("gone")
                         If Me.train.Position.DistanceTo(GameplayCamera.Position) > 75 Then
                             Me.train.Delete()
@@ -324,7 +324,7 @@ Partial Public Class Superman
 
                         ' After 3 s the stored velocity decays 1% per tick. A value of 20 falls
                         ' below 0.2 in about 459 ticks.
-                        If Now.Subtract(Me.mb).TotalMilliseconds > 3000 Then
+                        If Now.Subtract(Me.crashTime).TotalMilliseconds > 3000 Then
                             Me.vel *= 0.99F
                         End If
 
@@ -332,8 +332,8 @@ Partial Public Class Superman
 
                 Catch bug As Exception
 
-                    ' Any exception, including the one thrown above, drops this entry from BBAAA.
-                    BBAAA.Remove(Me)
+                    ' Any exception, including the one thrown above, drops this entry from trainListeners.
+                    trainListeners.Remove(Me)
 
                 End Try
 
@@ -353,13 +353,13 @@ Partial Public Class Superman
             Public bGroundSmash As Boolean = False
             Public attackStep As Short = 0
             Dim tsLastStep As Date
-            Dim md As Vector3
-            Dim [me] As Double
+            Dim posTarget As Vector3
+            Dim attackStartSpeed As Double
             Public flightAttack As Boolean = False
             Public flightAttack2 As Boolean = False
             Dim flightDir As Vector3
             Dim currPitch As Double = 0.0
-            Dim mh As Date
+            Dim attackTriggerTime As Date
             Public anim As String = ""
             Public animSet As String = ""
             Public timeStartAnim As Double = 0.0
@@ -387,20 +387,20 @@ Partial Public Class Superman
                 End If
 
                 If THelper.Exists(Me.target) Then
-                    Me.md = Me.target.Position
+                    Me.posTarget = Me.target.Position
                 Else
                     ' A Vector3.Zero destination counts as not given, and the point 100 ahead of
                     ' the ped is used instead.
                     If pAttackDestPos = Nothing Then
-                        Me.md = Me.parent.user.GetOffsetInWorldCoords(Vector3.RelativeFront * 100.0F)
+                        Me.posTarget = Me.parent.user.GetOffsetInWorldCoords(Vector3.RelativeFront * 100.0F)
                     Else
-                        Me.md = pAttackDestPos
+                        Me.posTarget = pAttackDestPos
                     End If
                 End If
-                Me.C9AA1 = Vector3.Normalize(Me.md - Me.parent.user.Position)
-                Me.[me] = Me.parent.user.Velocity.Length()
+                Me.lungeDir = Vector3.Normalize(Me.posTarget - Me.parent.user.Position)
+                Me.attackStartSpeed = Me.parent.user.Velocity.Length()
                 Me.currPitch = 0.0
-                Me.mh = Now
+                Me.attackTriggerTime = Now
                 Me.wasFlying = False
             End Sub
 
@@ -426,7 +426,7 @@ Partial Public Class Superman
 
             Public wasFlying As Boolean
             Public finalRotOffset As Vector3
-            Dim C9AA1 As Vector3
+            Dim lungeDir As Vector3
 
         End Class
 

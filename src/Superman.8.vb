@@ -19,22 +19,22 @@ Partial Public Class Superman
             Private Sub stepThrough()
 
 
-                ' If the target is gone, md keeps its last known position.
+                ' If the target is gone, posTarget keeps its last known position.
                 If Exists(target) Then
-                    md = target.Position
+                    posTarget = target.Position
                 End If
 
                 ' The dash direction is re-aimed only while winding up. Steps 2 and 3 keep the
                 ' last value.
                 If attackStep = 1 AndAlso flightAttack2 Then
-                    flightDir = Vector3.Normalize(md - parent.user.Position)
+                    flightDir = Vector3.Normalize(posTarget - parent.user.Position)
                 End If
 
                 If attackStep = 1 Then
-                    ' Abort if the wind-up has not completed within 2 s of trigger, or if the user
+                    ' Abort if the wind-up has not completed within 2 s of attackTriggerTime, or if the user
                     ' is ragdolled. All three animations are stopped, and the freeze from the wait
                     ' below is released.
-                    If DateAndTime.Now.Subtract(mh).TotalMilliseconds > 2000 OrElse parent.user.IsRagdoll Then
+                    If DateAndTime.Now.Subtract(attackTriggerTime).TotalMilliseconds > 2000 OrElse parent.user.IsRagdoll Then
                         anim_stopPedAnim(parent.user, "swimming@swim", "melee_underwater_still_unarmed", 2)
                         anim_stopPedAnim(parent.user, "rcmfanatic1", "kneel_exit", 2)
                         anim_stopPedAnim(parent.user, "melee@small_wpn@streamed_core", "ground_attack_on_spot", 2)
@@ -128,16 +128,16 @@ Partial Public Class Superman
                             If Not Superman.bDontShakeCamera Then
                                 THelper.shakePlayerCam(2, 0.2)
                             End If
-                            gf("MP_Celeb_Preload_Fade", 2000, False)
-                            addExplosion(parent.user.Position + Vector3.WorldDown * 2.0F, THelper.TExplosionType.Boat, 0.001, 0, False, True, parent.BAAAA())
+                            startScreenEffect("MP_Celeb_Preload_Fade", 2000, False)
+                            addExplosion(parent.user.Position + Vector3.WorldDown * 2.0F, THelper.TExplosionType.Boat, 0.001, 0, False, True, parent.playerAttacker())
                         Else
                             addExplosion(parent.user.Position + Vector3.WorldDown * 2.0F, THelper.TExplosionType.Boat, 0.001, 0.1, False, True, parent.user)
                         End If
                         THero.groundImpact(parent.user, 0.25)
-                        ' Reset pitch for the dash, and restart trigger: it is the 2 s budget for
+                        ' Reset pitch for the dash, and restart attackTriggerTime: it is the 2 s budget for
                         ' both step 3 and step 6.
                         currPitch = 0
-                        mh = DateAndTime.Now
+                        attackTriggerTime = DateAndTime.Now
                     End If
                 ElseIf attackStep = 3 Then
                     Dim rot As Vector3 = directionToRotation(flightDir, 0)
@@ -158,7 +158,7 @@ Partial Public Class Superman
                         anim_setAnimTime(parent.user, "swimming@swim", "melee_underwater_still_unarmed", 0.334)
                     End If
                     ' If there is no impact within 2 s, skip the slam and go straight to recovery.
-                    If DateAndTime.Now.Subtract(mh).TotalMilliseconds > 2000 Then
+                    If DateAndTime.Now.Subtract(attackTriggerTime).TotalMilliseconds > 2000 Then
                         attackStep = 7
                     Else
                         ' The ray runs from 1 unit behind to 2 units ahead and 1 unit down,
@@ -189,7 +189,7 @@ Partial Public Class Superman
                         attackStep = 5
                         tsLastStep = DateAndTime.Now
                         If parent.bPlayer Then
-                            gf("RaceTurbo", 2000, False)
+                            startScreenEffect("RaceTurbo", 2000, False)
                         End If
                     End If
                 ElseIf attackStep = 5 Then
@@ -200,9 +200,9 @@ Partial Public Class Superman
                     End If
 
                     If Not flightAttack AndAlso Not flightAttack2 Then
-                        ' The ground variant leaps along its heading at half of [me] with
-                        ' 25 upward. For example, [me] 20 gives a horizontal speed of 10.
-                        Dim tmpVelo As Vector3 = HeadingToDirection(parent.user.Heading) * [me] * 0.5
+                        ' The ground variant leaps along its heading at half of attackStartSpeed with
+                        ' 25 upward. For example, attackStartSpeed 20 gives a horizontal speed of 10.
+                        Dim tmpVelo As Vector3 = HeadingToDirection(parent.user.Heading) * attackStartSpeed * 0.5
                         tmpVelo.Z = 25
                         parent.user.Velocity = tmpVelo
                     End If
@@ -232,8 +232,8 @@ Partial Public Class Superman
                     Dim ray As RaycastResult = World.Raycast(parent.user.GetOffsetInWorldCoords(Vector3.RelativeBack * 0.35F), parent.user.Position + Vector3.WorldDown, IntersectOptions.Map, parent.user)
 
                     ' Slam if this is a flight variant, if ground is hit, if the user is more than
-                    ' 1 unit below the target's height, or if 2 s have passed since trigger.
-                    If flightAttack OrElse flightAttack2 OrElse ray.DitHitAnything OrElse parent.user.Position.Z - md.Z < -1 OrElse DateAndTime.Now.Subtract(mh).TotalMilliseconds > 2000 Then
+                    ' 1 unit below the target's height, or if 2 s have passed since attackTriggerTime.
+                    If flightAttack OrElse flightAttack2 OrElse ray.DitHitAnything OrElse parent.user.Position.Z - posTarget.Z < -1 OrElse DateAndTime.Now.Subtract(attackTriggerTime).TotalMilliseconds > 2000 Then
                         attackStep = 7
                         ' Retry with a longer ray that also hits entities, so landing on a vehicle
                         ' or ped still counts.
@@ -247,7 +247,7 @@ Partial Public Class Superman
                                 If Not Superman.bDontShakeCamera Then
                                     THelper.shakePlayerCam(2, 0.2)
                                 End If
-                                addExplosion(parent.user.Position, THelper.TExplosionType.Boat, 0.5, 0.0, False, True, parent.BAAAA())
+                                addExplosion(parent.user.Position, THelper.TExplosionType.Boat, 0.5, 0.0, False, True, parent.playerAttacker())
                             Else
                                 addExplosion(parent.user.Position, THelper.TExplosionType.Boat, 0.5, 0.5, False, True, parent.user)
                             End If
@@ -303,7 +303,7 @@ Partial Public Class Superman
                                             End If
                                             tmpEnt.Velocity = dirTmp * 100 * dist
                                         Else
-                                            parent.ke(tmpEnt)
+                                            parent.registerHitEntity(tmpEnt)
                                         End If
                                         tmpEnt.ApplyForce(dirTmp * 50 * dist, Vector3.WorldEast + Vector3.WorldNorth)
                                         If tmpEnt.Model.IsHelicopter OrElse tmpEnt.Model.IsPlane Then
@@ -320,8 +320,8 @@ Partial Public Class Superman
                         ' recovery ends on the next tick.
                         tsLastStep = DateAndTime.Now
                         If parent.bPlayer Then
-                            gg("MP_Celeb_Preload_Fade")
-                            gg("RaceTurbo")
+                            stopScreenEffect("MP_Celeb_Preload_Fade")
+                            stopScreenEffect("RaceTurbo")
                         End If
                         ' A small downward velocity replaces the fast drop after impact.
                         parent.user.Velocity = Vector3.WorldDown
@@ -485,7 +485,7 @@ Partial Public Class Superman
             lPtfx = New List(Of Integer)
             If Exists(pPed) Then
                 Me.thePed = pPed
-                mn = pFloorEnt
+                ptfxAnchorEnt = pFloorEnt
                 ptfx_triggerOnEntity(thePed, "ent_ray_pro_tree_crash_snow", "des_pro_tree_crash", thePed.Position, Vector3.Zero, 0.5)
                 ' Next(1, 4) picks 1, 2 or 3.
                 play3DSound(soundsPath & "freeze_" & CStr(rndgen.Next(1, 4)) & ".mp3", thePed, False, 1.0, 150.0)
@@ -498,7 +498,7 @@ Partial Public Class Superman
                 lPtfx.Add(THelper.ptfx_startOnEntity(thePed, "ent_amb_dry_ice_area", "core", New Vector3(0, -0.1, -0.5), New Vector3(90, 0, 0), 1, 5))
                 lPtfx.Add(THelper.ptfx_startOnEntity(thePed, "ent_amb_dry_ice_area", "core", New Vector3(0, 0.1, -0.5), New Vector3(90, 180, 0), 1, 5))
                 lPtfx.Add(THelper.ptfx_startOnEntity(thePed, "ent_ray_pro_tree_crash_snow_slush", "des_pro_tree_crash", New Vector3(0.3, 0.3, -0.8), New Vector3(-35, 90, 90), 0.2, 2))
-                mp = DateAndTime.Now
+                triggerTime = DateAndTime.Now
             End If
         End Sub
 

@@ -11,8 +11,8 @@ Partial Public Class Superman
     Inherits Script
 
     Partial Private Class TFrozenPed
-        Private mn As Entity
-        Private mp As Date
+        Private ptfxAnchorEnt As Entity
+        Private triggerTime As Date
         Public thePed As Ped
 
         Public Sub tick()
@@ -29,35 +29,35 @@ Partial Public Class Superman
                     THelper.anim_setAnimSpeed(thePed, "ragdoll@human", "electrocute", 0)
                 End If
             End If
-            ' Fires once the freeze has lasted over 3000 ms since mp. Resetting mp restarts the
+            ' Fires once the freeze has lasted over 3000 ms since triggerTime. Resetting triggerTime restarts the
             ' window so the shatter does not repeat on the next tick.
-            If Now.Subtract(mp).TotalMilliseconds > 3000 Then
-                mp = Now
+            If Now.Subtract(triggerTime).TotalMilliseconds > 3000 Then
+                triggerTime = Now
                 destroyPed()
             End If
         End Sub
 
         Private Sub shatterIce()
-            ' All bursts are placed at offsets relative to mn, worked out from the ped's bones.
-            ' Nothing is spawned when mn is gone.
-            If THelper.Exists(mn) Then
-                THelper.ptfx_triggerOnEntity(mn, "ent_ray_pro_tree_crash_snow", "des_pro_tree_crash", mn.GetOffsetFromWorldCoords(thePed.GetBoneCoord(Bone.SKEL_Head)), Vector3.Zero, 0.2)
-                THelper.ptfx_triggerOnEntity(mn, "ent_dst_snow_tombs", "core", mn.GetOffsetFromWorldCoords(thePed.GetBoneCoord(Bone.SKEL_Head)), Vector3.Zero, 0.5)
-                THelper.ptfx_triggerOnEntity(mn, "ent_ray_pro_tree_crash_snow", "des_pro_tree_crash", mn.GetOffsetFromWorldCoords(thePed.GetBoneCoord(Bone.SKEL_L_UpperArm)), Vector3.Zero, 0.2)
-                THelper.ptfx_triggerOnEntity(mn, "ent_ray_pro_tree_crash_snow", "des_pro_tree_crash", mn.GetOffsetFromWorldCoords(thePed.GetBoneCoord(Bone.SKEL_R_UpperArm)), Vector3.Zero, 0.2)
-                THelper.ptfx_triggerOnEntity(mn, "ent_ray_pro_tree_crash_snow", "des_pro_tree_crash", mn.GetOffsetFromWorldCoords(thePed.GetBoneCoord(Bone.SKEL_Spine0)), Vector3.Zero, 0.35)
-                THelper.ptfx_triggerOnEntity(mn, "ent_dst_snow_tombs", "core", mn.GetOffsetFromWorldCoords(thePed.GetBoneCoord(Bone.SKEL_Spine0)), Vector3.Zero, 0.5)
-                THelper.ptfx_triggerOnEntity(mn, "ent_ray_pro_tree_crash_snow", "des_pro_tree_crash", mn.GetOffsetFromWorldCoords(thePed.GetBoneCoord(Bone.SKEL_L_Thigh)), Vector3.Zero, 0.2)
-                THelper.ptfx_triggerOnEntity(mn, "ent_ray_pro_tree_crash_snow", "des_pro_tree_crash", mn.GetOffsetFromWorldCoords(thePed.GetBoneCoord(Bone.SKEL_R_Thigh)), Vector3.Zero, 0.2)
-                THelper.ptfx_triggerOnEntity(mn, "ent_ray_pro_tree_crash_snow", "des_pro_tree_crash", mn.GetOffsetFromWorldCoords(thePed.GetBoneCoord(Bone.SKEL_L_Calf)), Vector3.Zero, 0.2)
-                THelper.ptfx_triggerOnEntity(mn, "ent_ray_pro_tree_crash_snow", "des_pro_tree_crash", mn.GetOffsetFromWorldCoords(thePed.GetBoneCoord(Bone.SKEL_R_Calf)), Vector3.Zero, 0.2)
+            ' All bursts are placed at offsets relative to ptfxAnchorEnt, worked out from the ped's bones.
+            ' Nothing is spawned when ptfxAnchorEnt is gone.
+            If THelper.Exists(ptfxAnchorEnt) Then
+                THelper.ptfx_triggerOnEntity(ptfxAnchorEnt, "ent_ray_pro_tree_crash_snow", "des_pro_tree_crash", ptfxAnchorEnt.GetOffsetFromWorldCoords(thePed.GetBoneCoord(Bone.SKEL_Head)), Vector3.Zero, 0.2)
+                THelper.ptfx_triggerOnEntity(ptfxAnchorEnt, "ent_dst_snow_tombs", "core", ptfxAnchorEnt.GetOffsetFromWorldCoords(thePed.GetBoneCoord(Bone.SKEL_Head)), Vector3.Zero, 0.5)
+                THelper.ptfx_triggerOnEntity(ptfxAnchorEnt, "ent_ray_pro_tree_crash_snow", "des_pro_tree_crash", ptfxAnchorEnt.GetOffsetFromWorldCoords(thePed.GetBoneCoord(Bone.SKEL_L_UpperArm)), Vector3.Zero, 0.2)
+                THelper.ptfx_triggerOnEntity(ptfxAnchorEnt, "ent_ray_pro_tree_crash_snow", "des_pro_tree_crash", ptfxAnchorEnt.GetOffsetFromWorldCoords(thePed.GetBoneCoord(Bone.SKEL_R_UpperArm)), Vector3.Zero, 0.2)
+                THelper.ptfx_triggerOnEntity(ptfxAnchorEnt, "ent_ray_pro_tree_crash_snow", "des_pro_tree_crash", ptfxAnchorEnt.GetOffsetFromWorldCoords(thePed.GetBoneCoord(Bone.SKEL_Spine0)), Vector3.Zero, 0.35)
+                THelper.ptfx_triggerOnEntity(ptfxAnchorEnt, "ent_dst_snow_tombs", "core", ptfxAnchorEnt.GetOffsetFromWorldCoords(thePed.GetBoneCoord(Bone.SKEL_Spine0)), Vector3.Zero, 0.5)
+                THelper.ptfx_triggerOnEntity(ptfxAnchorEnt, "ent_ray_pro_tree_crash_snow", "des_pro_tree_crash", ptfxAnchorEnt.GetOffsetFromWorldCoords(thePed.GetBoneCoord(Bone.SKEL_L_Thigh)), Vector3.Zero, 0.2)
+                THelper.ptfx_triggerOnEntity(ptfxAnchorEnt, "ent_ray_pro_tree_crash_snow", "des_pro_tree_crash", ptfxAnchorEnt.GetOffsetFromWorldCoords(thePed.GetBoneCoord(Bone.SKEL_R_Thigh)), Vector3.Zero, 0.2)
+                THelper.ptfx_triggerOnEntity(ptfxAnchorEnt, "ent_ray_pro_tree_crash_snow", "des_pro_tree_crash", ptfxAnchorEnt.GetOffsetFromWorldCoords(thePed.GetBoneCoord(Bone.SKEL_L_Calf)), Vector3.Zero, 0.2)
+                THelper.ptfx_triggerOnEntity(ptfxAnchorEnt, "ent_ray_pro_tree_crash_snow", "des_pro_tree_crash", ptfxAnchorEnt.GetOffsetFromWorldCoords(thePed.GetBoneCoord(Bone.SKEL_R_Calf)), Vector3.Zero, 0.2)
                 ' Glass bursts go half a unit below and 0.85 above the ped, rotated -90 and +90,
                 ' so they face opposite ways.
-                THelper.ptfx_triggerOnEntity(mn, "ent_ray_train_glass", "des_train_crash", mn.GetOffsetFromWorldCoords(thePed.GetOffsetInWorldCoords(Vector3.RelativeBottom * 0.5F)), New Vector3(-90.0F, 0.0F, 0.0F), 0.8)
+                THelper.ptfx_triggerOnEntity(ptfxAnchorEnt, "ent_ray_train_glass", "des_train_crash", ptfxAnchorEnt.GetOffsetFromWorldCoords(thePed.GetOffsetInWorldCoords(Vector3.RelativeBottom * 0.5F)), New Vector3(-90.0F, 0.0F, 0.0F), 0.8)
                 THelper.ptfx_setAlpha(-1, 10)
-                THelper.ptfx_triggerOnEntity(mn, "ent_ray_train_glass", "des_train_crash", mn.GetOffsetFromWorldCoords(thePed.GetOffsetInWorldCoords(Vector3.RelativeTop * 0.85F)), New Vector3(90.0F, 0.0F, 0.0F), 0.8)
+                THelper.ptfx_triggerOnEntity(ptfxAnchorEnt, "ent_ray_train_glass", "des_train_crash", ptfxAnchorEnt.GetOffsetFromWorldCoords(thePed.GetOffsetInWorldCoords(Vector3.RelativeTop * 0.85F)), New Vector3(90.0F, 0.0F, 0.0F), 0.8)
                 THelper.ptfx_setAlpha(-1, 10)
-                THelper.ptfx_triggerOnEntity(mn, "glass_smash", "core", mn.GetOffsetFromWorldCoords(thePed.Position), New Vector3(0.0F, 0.0F, 0.0F), 0.005)
+                THelper.ptfx_triggerOnEntity(ptfxAnchorEnt, "glass_smash", "core", ptfxAnchorEnt.GetOffsetFromWorldCoords(thePed.Position), New Vector3(0.0F, 0.0F, 0.0F), 0.005)
             End If
         End Sub
 

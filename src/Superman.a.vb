@@ -10,10 +10,10 @@ Partial Public Class Superman
 
         ''' <summary>
         ''' This draws vision-mode highlights, for the player only. loadedEntities is refilled when iTickCounter is
-        ''' divisible by 200 or when it is empty. hd records which on-screen entities have had their
+        ''' divisible by 200 or when it is empty. fadedEntities records which on-screen entities have had their
         ''' alpha changed.
         ''' </summary>
-        Private Sub kl()
+        Private Sub updateVisionHighlights()
             Dim intensity As Short
             Dim camDir As Vector3
             Dim isNew As Boolean
@@ -35,10 +35,10 @@ Partial Public Class Superman
                         If THelper.Exists(ent) Then
                             If ent.IsOnScreen Then
                                 isNew = False
-                                ' Membership is checked by handle, so an entity is added to hd
+                                ' Membership is checked by handle, so an entity is added to fadedEntities
                                 ' once, and a new entry gets its alpha set immediately.
-                                If Not THelper.entityListContains(hd, ent.Handle) Then
-                                    hd.Add(ent)
+                                If Not THelper.entityListContains(fadedEntities, ent.Handle) Then
+                                    fadedEntities.Add(ent)
                                     isNew = True
                                 End If
                                 If THelper.isPed(ent) Then
@@ -59,11 +59,11 @@ Partial Public Class Superman
                                     lightDistance = 0.5
                                     radiusFactor = 25
                                     lightColor = Color.White
-                                    ' Red is used when gd is true, blue when ge is true, and white
+                                    ' Red is used when isEnemyOrKiller is true, blue when isAlly is true, and white
                                     ' otherwise.
-                                    If Superman.gd(targetPed) Then
+                                    If Superman.isEnemyOrKiller(targetPed) Then
                                         lightColor = Color.FromArgb(255, 0, 0)
-                                    ElseIf Superman.ge(targetPed) Then
+                                    ElseIf Superman.isAlly(targetPed) Then
                                         lightColor = Color.FromArgb(0, 0, 255)
                                     End If
                                     ' The head light is lowered slightly and uses a 20 falloff,
@@ -94,11 +94,11 @@ Partial Public Class Superman
                                     If isNew OrElse Superman.iTickCounter Mod 100 = 0 Then ent.Alpha = 175
                                 End If
                             Else
-                                ' Alpha is reset only for entities in hd, so each one is reset
+                                ' Alpha is reset only for entities in fadedEntities, so each one is reset
                                 ' once after it leaves the screen.
-                                If THelper.entityListContains(hd, ent.Handle) Then
+                                If THelper.entityListContains(fadedEntities, ent.Handle) Then
                                     ent.ResetAlpha()
-                                    hd.Remove(ent)
+                                    fadedEntities.Remove(ent)
                                 End If
                             End If
                         End If
@@ -110,25 +110,25 @@ Partial Public Class Superman
 
         ''' <summary>
         ''' This returns True only the first time an entity is seen, and records its handle in
-        ''' BDAAA. Missing entities and peds sitting in a vehicle return False and are not recorded.
+        ''' breathHitEntities. Missing entities and peds sitting in a vehicle return False and are not recorded.
         ''' </summary>
-        Private Function km(ent As Entity) As Object
+        Private Function markFirstBreathHit(ent As Entity) As Object
             Dim listed As Boolean
             If Not THelper.Exists(ent) Then Return False
             If THelper.isPed(ent) AndAlso THelper.Exists(CType(ent, Ped).CurrentVehicle) Then Return False
-            listed = THelper.entityListContains(BDAAA, ent.Handle)
-            If Not listed Then BDAAA.Add(ent)
+            listed = THelper.entityListContains(breathHitEntities, ent.Handle)
+            If Not listed Then breathHitEntities.Add(ent)
             Return Not listed
         End Function
 
         Public Sub attack(pTarget As Entity, Optional pForcedAttackMode As TAttackMode = 0)
             ' Lift steps 1 to 5 are still picking up, so they block an attack. Step 6 is the held
             ' state, so it passes here and the attack becomes a throw.
-            If attackInProgress() OrElse bChargingSupersonic OrElse jk OrElse (liftEntityStep > 0 AndAlso liftEntityStep < 6) OrElse thrownEntStep > 0 OrElse CA0A1 > jw OrElse user.IsRagdoll Then Exit Sub
+            If attackInProgress() OrElse bChargingSupersonic OrElse bChargingFlight OrElse (liftEntityStep > 0 AndAlso liftEntityStep < 6) OrElse thrownEntStep > 0 OrElse currentSpeed > minSupersonicSpeed OrElse user.IsRagdoll Then Exit Sub
             endsuperSpeed(True)
-            he = pTarget
+            attackTarget = pTarget
             If THelper.Exists(liftedEntity) OrElse THelper.Exists(grabbedPed) Then
-                thrownEntity(he)
+                thrownEntity(attackTarget)
             Else
                 ' A forced mode of 0 means none, so the last mode is used.
                 If pForcedAttackMode <> 0 Then
@@ -137,15 +137,15 @@ Partial Public Class Superman
                     attackMode = lastAttackMode
                 End If
                 If attackMode = TAttackMode.melee Then
-                    kt()
+                    startMeleeAttack()
                 ElseIf attackMode = TAttackMode.laser Then
-                    lb(False)
+                    startLaserAttack(False)
                 ElseIf attackMode = TAttackMode.laserBlast Then
-                    lb(True)
+                    startLaserAttack(True)
                 ElseIf attackMode = TAttackMode.wind Then
-                    B1AAA(False)
+                    startBreathAttack(False)
                 ElseIf attackMode = TAttackMode.freeze Then
-                    B1AAA(True)
+                    startBreathAttack(True)
                 End If
             End If
         End Sub
@@ -153,7 +153,7 @@ Partial Public Class Superman
         ''' <summary>
         ''' Any current hold is dropped first, so only one of liftedEntity and grabbedPed is ever
         ''' set. Vehicles are lifted and peds are grabbed. Anything else leaves both empty and does
-        ''' not restart hf.
+        ''' not restart liftStartTime.
         ''' </summary>
         Public Sub liftEntity(ent As Entity)
             If THelper.Exists(liftedEntity) Then leaveLiftedEntity()
@@ -167,8 +167,8 @@ Partial Public Class Superman
             Else
                 Exit Sub
             End If
-            ' This is the start time for the 2000 ms timeouts in kn and B0AAA.
-            hf = Now
+            ' This is the start time for the 2000 ms timeouts in updateLiftedEntity and updateGrabbedPed.
+            liftStartTime = Now
         End Sub
 
         ''' <summary>
@@ -176,7 +176,7 @@ Partial Public Class Superman
         ''' plays. Step 2 closes in and attaches. Step 3 ends the animation at 0.25. Step 4 carries
         ''' the ped.
         ''' </summary>
-        Private Sub B0AAA()
+        Private Sub updateGrabbedPed()
             Dim bikeModel As Model
             Try
                 If grabPedStep > 0 Then
@@ -215,7 +215,7 @@ Partial Public Class Superman
                         user.ApplyForce(grabbedPed.Position - user.Position)
                         user.Heading += THelper.headingDiff(THelper.directionToHeading(Vector3.Normalize(grabbedPed.Position - user.Position)), user.Heading) * 0.25
                         grabbedPed.Velocity *= 0.5F
-                        If Now.Subtract(hf).TotalMilliseconds > 2000 Then
+                        If Now.Subtract(liftStartTime).TotalMilliseconds > 2000 Then
                             releaseGrabbedPed()
                             Exit Sub
                         End If
@@ -284,7 +284,7 @@ Partial Public Class Superman
         ''' <summary>
         ''' The ped is dropped into a 1000 ms ragdoll, with its alpha and visibility restored.
         ''' </summary>
-        Private Sub C0AA1()
+        Private Sub dropGrabbedPed()
             If THelper.Exists(grabbedPed) Then
                 grabbedPed.Detach()
                 THelper.setPedToRagdoll(grabbedPed, 1000, 1000, 0, True, True, False)
@@ -302,7 +302,7 @@ Partial Public Class Superman
                 Native.Function.Call(Hash.SET_ENTITY_NO_COLLISION_ENTITY, grabbedPed, user, True)
             End If
             THelper.anim_stopPedAnim(user, "swimming@swim", "melee_surface_moving_unarmed", 2)
-            C0AA1()
+            dropGrabbedPed()
             If THelper.Exists(grabPedEntAux) Then
                 grabPedEntAux.Detach()
                 grabPedEntAux.Delete()
@@ -317,13 +317,13 @@ Partial Public Class Superman
         ''' vehicle upward at animation times 0.482 and 0.697. Step 5 attaches it to the hand, and
         ''' step 6 holds it.
         ''' </summary>
-        Private Sub kn()
+        Private Sub updateLiftedEntity()
             Dim heightDiff As Double
             Try
                 If liftEntityStep <> 0 Then
-                    ' Any lift step before 6 gives up 2000 ms after hf. Steps 3 and 4 also give up
+                    ' Any lift step before 6 gives up 2000 ms after liftStartTime. Steps 3 and 4 also give up
                     ' as soon as the pickup animation stops.
-                    If (liftEntityStep < 6 AndAlso Now.Subtract(hf).TotalMilliseconds > 2000) OrElse (liftEntityStep > 2 AndAlso liftEntityStep < 5 AndAlso Not THelper.anim_isPlayingPedAnim(user, "veh@aligns@bike@ds", "pickup", 1)) Then
+                    If (liftEntityStep < 6 AndAlso Now.Subtract(liftStartTime).TotalMilliseconds > 2000) OrElse (liftEntityStep > 2 AndAlso liftEntityStep < 5 AndAlso Not THelper.anim_isPlayingPedAnim(user, "veh@aligns@bike@ds", "pickup", 1)) Then
                         leaveLiftedEntity()
                         Exit Sub
                     End If
@@ -362,11 +362,11 @@ Partial Public Class Superman
                                 liftedEntity.ApplyForce(Vector3.WorldUp * 5.0F)
                             End If
                         ElseIf liftEntityStep = 5 Then
-                            If Not THelper.anim_isPlayingPedAnim(user, hg, BCAAA, 1) Then
+                            If Not THelper.anim_isPlayingPedAnim(user, liftAnimDict, liftAnimName, 1) Then
                                 If THelper.canTaskPlayAnim(user) Then
                                     If Not bPlayer Then user.Task.ClearAllImmediately()
-                                    THelper.anim_playPedAnim(user, hg, BCAAA, 10, CType(57, THelper.animFlags), False)
-                                    THelper.anim_setAnimSpeed(user, hg, BCAAA, 1)
+                                    THelper.anim_playPedAnim(user, liftAnimDict, liftAnimName, 10, CType(57, THelper.animFlags), False)
+                                    THelper.anim_setAnimSpeed(user, liftAnimDict, liftAnimName, 1)
                                 End If
                             Else
                                 liftedEntity.Detach()
@@ -390,8 +390,8 @@ Partial Public Class Superman
                                 liftedEntity.Alpha = 100
                                 ' Speed 0.01 with the time pinned at 0.226 keeps the holding pose
                                 ' frozen.
-                                THelper.anim_setAnimSpeed(user, hg, BCAAA, 0.01)
-                                THelper.anim_setAnimTime(user, hg, BCAAA, 0.226)
+                                THelper.anim_setAnimSpeed(user, liftAnimDict, liftAnimName, 0.01)
+                                THelper.anim_setAnimTime(user, liftAnimDict, liftAnimName, 0.226)
                             End If
                         End If
                     Else
@@ -410,8 +410,8 @@ Partial Public Class Superman
         ''' </summary>
         Public Sub thrownEntity(pTarget As Entity)
             If THelper.Exists(liftedEntity) OrElse THelper.Exists(grabbedPed) Then
-                If THelper.Exists(pTarget) Then he = pTarget
-                THelper.anim_stopPedAnim(user, hg, BCAAA, 2)
+                If THelper.Exists(pTarget) Then attackTarget = pTarget
+                THelper.anim_stopPedAnim(user, liftAnimDict, liftAnimName, 2)
                 THelper.anim_stopPedAnim(user, "veh@aligns@bike@ds", "pickup", 2)
                 If bFlying Then stopFlightAnims()
                 liftEntityStep = 0

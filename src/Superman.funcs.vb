@@ -22,7 +22,7 @@ Partial Public Class Superman
             If bPlayer Then
 
                 If visionMode = TVisionMode.normal Then
-                    gf("MP_Celeb_Preload_Fade", 2000, False)
+                    startScreenEffect("MP_Celeb_Preload_Fade", 2000, False)
                 End If
 
                 If Not bManualStop AndAlso bFlying Then
@@ -58,7 +58,7 @@ Partial Public Class Superman
 
                     ptfx_triggerOnEntity(user, "scr_ojdg4_water_exp", "scr_oddjobtraffickingair", New Vector3(0.0!, i + zOff, xtraOff), New Vector3(90.0!, 0.0!, 0.0!), 0.5 * force)
                     ptfx_setAlpha(-1, coef)
-                    If iy Then
+                    If bSuperBoostMoving Then
                         timerSprinting = Now
                     End If
 
@@ -71,8 +71,8 @@ Partial Public Class Superman
             If bPlayer Then
 
                 If visionMode = TVisionMode.normal Then
-                    If force >= 0.5 Then gf("RaceTurbo", -1, True)
-                    gf("FocusIn", -1, False)
+                    If force >= 0.5 Then startScreenEffect("RaceTurbo", -1, True)
+                    startScreenEffect("FocusIn", -1, False)
                 End If
 
                 If Not bManualStop AndAlso bFlying Then
@@ -89,10 +89,10 @@ Partial Public Class Superman
         Private Sub stopPtfxVehThrowFx()
 
             ' An id of -1 marks an entry with no effect to stop. The list is emptied either way.
-            For Each ptfxId In hp
+            For Each ptfxId In ptfxHandles
                 If Not ptfxId = -1 Then ptfx_stop(ptfxId)
             Next
-            hp.Clear()
+            ptfxHandles.Clear()
 
         End Sub
 
@@ -101,11 +101,11 @@ Partial Public Class Superman
 
         Sub chargeFlight()
 
-            If isFlightBlocked() OrElse isChargeBlocked() OrElse liftEntityStep > 0 OrElse iy Then Exit Sub
+            If isFlightBlocked() OrElse isChargeBlocked() OrElse liftEntityStep > 0 OrElse bSuperBoostMoving Then Exit Sub
 
             If Not bFlying Then
 
-                jk = True
+                bChargingFlight = True
                 If bFlightChargeStart Then
                     bFlightChargeStart = False
                     flightChargeTime = Now
@@ -166,10 +166,10 @@ Partial Public Class Superman
                             If iTickCounter Mod 300 = 0 Then
 
                                 Dim location As Vector3 = getGroundPos(user.Position.Around(0.3!) + 2.0! * Vector3.WorldUp)
-                                If gh() Then
+                                If ensureEffectsProp() Then
                                     Dim ptfx As New List(Of String)
                                     ptfx.Add("ent_dst_ceramics")
-                                    ptfx_triggerOnEntity(es, ptfx(rndGen.Next(0, ptfx.Count)), "core", es.GetOffsetFromWorldCoords(location), Vector3.Zero, 0.35R + rndGen.NextDouble * 0.25R)
+                                    ptfx_triggerOnEntity(effectsProp, ptfx(rndGen.Next(0, ptfx.Count)), "core", effectsProp.GetOffsetFromWorldCoords(location), Vector3.Zero, 0.35R + rndGen.NextDouble * 0.25R)
                                 End If
 
                                 ' Decal size ranges from 1 to 2.5.
@@ -244,7 +244,7 @@ Partial Public Class Superman
                 [lib] = "weapons@first_person@aim_rng@generic@projectile@grenade_str" : anim = "throw_h_fb_backward" : startFrame = 0.0R : animFinishedTime = 0.35 : speed = 0.06R : rotX = -55 : rotZ = -10
 
                 ' If already supersonic, the wind-up is skipped and the boost is applied again.
-                If jx Then
+                If bSupersonic Then
                     launchChargedSupersonic()
                     Exit Sub
                 End If
@@ -342,7 +342,7 @@ Partial Public Class Superman
 
             If Not isFlightBlocked() AndAlso Not user.IsRagdoll Then
 
-                jk = False
+                bChargingFlight = False
                 If Not bFlying Then
 
                     bFlying = True
@@ -362,7 +362,7 @@ Partial Public Class Superman
                     ' Roll is cleared.
                     flightRot.Y = 0.0!
                     flightRotExtra.Y = 0.0!
-                    jv = directionToHeading(RotationToDirection(flightRot))
+                    flightPrevAngle = directionToHeading(RotationToDirection(flightRot))
                     ' -1 never equals a flight step, so the next playFlyAnims call treats the step
                     ' as changed and resets the animations.
                     flightPrevStep = -1
@@ -376,12 +376,12 @@ Partial Public Class Superman
                         playSoundFromEntity(-1, "Explosion_02", user, "FBI_HEIST_ELEVATOR_SHAFT_DEBRIS_SOUNDS")
                         play3DSound(soundsPath & "flightCharge2.mp3", user.Position, False, 0.5, 150.0R)
 
-                        If gh() Then
+                        If ensureEffectsProp() Then
 
                             ' Effect scale never drops below 0.2.
                             Dim coef As Double = Max(0.2R, flightChargeAmount)
-                            ptfx_triggerOnEntity(es, "scr_ojdg4_water_exp", "scr_oddjobtraffickingair", es.GetOffsetFromWorldCoords(user.Position + 0.9! * Vector3.WorldDown), Vector3.Zero, 0.75R * coef)
-                            ptfx_triggerOnEntity(es, "ent_dst_rocks", "core", es.GetOffsetFromWorldCoords(user.Position + 0.9! * Vector3.WorldDown), Vector3.Zero, 2.0R * coef)
+                            ptfx_triggerOnEntity(effectsProp, "scr_ojdg4_water_exp", "scr_oddjobtraffickingair", effectsProp.GetOffsetFromWorldCoords(user.Position + 0.9! * Vector3.WorldDown), Vector3.Zero, 0.75R * coef)
+                            ptfx_triggerOnEntity(effectsProp, "ent_dst_rocks", "core", effectsProp.GetOffsetFromWorldCoords(user.Position + 0.9! * Vector3.WorldDown), Vector3.Zero, 2.0R * coef)
 
                             If bPlayer Then
                                 Game.TimeScale = 0.5!
@@ -487,7 +487,7 @@ Partial Public Class Superman
             If bFlying Then
 
                 ' Runs even when the ground check below refuses the landing.
-                lz()
+                finiFxFly()
 
                 If user.IsAlive Then
 
@@ -556,11 +556,11 @@ Partial Public Class Superman
 
                 Dim animDuration As Double = 2.0R
 
-                If jt = 1 Then
+                If flightStep = 1 Then
 
                     airFistTimeCoef = 0.0R
 
-                ElseIf jt = 2 Then
+                ElseIf flightStep = 2 Then
 
                     animDuration = 4.0R
                     animDictX = "veh@van@exit_skydive" : animNameX = "van_rps_jump_out_skydive" : animX_finishAnimFrame = 0.968 : animDictIdle = "swimming@scuba" : animNameIdle = "dive_sprint" : speedX = 0.767 : forceStop = 0.015
@@ -595,8 +595,8 @@ Partial Public Class Superman
                         Exit Sub
                     End If
 
-                    animDictX = hg
-                    animNameX = BCAAA
+                    animDictX = liftAnimDict
+                    animNameX = liftAnimName
                     animX_finishAnimFrame = 0.226
 
                 ElseIf thrownEntStep > 0 Then
@@ -608,17 +608,17 @@ Partial Public Class Superman
 
                 End If
 
-                If jt <> flightPrevStep Then
+                If flightStep <> flightPrevStep Then
                     If flightPrevStep = 2 Then stopSupersonic()
-                    flightPrevStep = jt
+                    flightPrevStep = flightStep
                     anim_stopPedAnim(user, "random@car_thief@victimpoints_ig_3", "arms_waving", 2.0!)
                     anim_stopPedAnim(user, "skydive@freefall", "free_forward", 2.0!)
                     bCancelNextLoopAnimationCheck = True
                 End If
 
-                ' The beam (ig) and the breath (CEAA1) too: restarting the idle clears an NPC's
+                ' The beam (bFiringLaser) and the breath (breathStep) too: restarting the idle clears an NPC's
                 ' tasks, their wind-up with them.
-                If attackInProgress() OrElse bChargingSupersonic OrElse ig OrElse CEAA1 > 0 Then
+                If attackInProgress() OrElse bChargingSupersonic OrElse bFiringLaser OrElse breathStep > 0 Then
 
                     bCancelNextLoopAnimationCheck = True
 
@@ -627,7 +627,7 @@ Partial Public Class Superman
                     Dim startDropSpeed As Double = 8.0R
                     ' Supersonic uses a blend of 20 instead of 2 for the idle and 8 for the
                     ' upper-body layer.
-                    If jx Then animDuration = 20.0R : startDropSpeed = 20.0R
+                    If bSupersonic Then animDuration = 20.0R : startDropSpeed = 20.0R
 
                     ' Restarts only when the idle is not playing and its time is not positive.
                     If Not anim_isPlayingPedAnim(user, animDictIdle, animNameIdle, 1.0R) AndAlso anim_getAnimTime(user, animDictIdle, animNameIdle) <= 0.0R Then
@@ -720,35 +720,35 @@ Partial Public Class Superman
         Sub startSupersonicSpeed(Optional bExtraSupersonic As Boolean = False)
 
             ' With bExtraSupersonic, the boost can be reapplied while already supersonic.
-            If Not bExtraSupersonic AndAlso jx Then Exit Sub
+            If Not bExtraSupersonic AndAlso bSupersonic Then Exit Sub
 
             If Not bFlying Then toggleFlight()
 
             leaveLiftedEntity()
             releaseGrabbedPed()
 
-            jz = Now
+            supersonicStartTime = Now
             bChargingSupersonic = False
             anim_stopPedAnim(user, "weapons@first_person@aim_rng@generic@projectile@grenade_str", "throw_h_fb_backward", 2.0!)
             ' Half-strength effects are used only when the previous supersonic effects are still
             ' on. Since 0.5 is not below 0.5, these still count as a full start.
             Dim usingExtraSupersonic As Boolean = bExtraSupersonic AndAlso bSupersonicFx
-            jx = True
+            bSupersonic = True
             Dim coef As Double = 1.0!
             If usingExtraSupersonic Then coef = 0.5R
             playSupersonicStartFx(coef, False)
 
-            ' The speed is raised to at least jw times the coefficient. Otherwise,
+            ' The speed is raised to at least minSupersonicSpeed times the coefficient. Otherwise,
             ' a repeated boost doubles it: for example, 150 becomes 300.
-            If flightCoef < jw * supersonicMaxSpeedCoef Then
-                flightCoef = jw * supersonicMaxSpeedCoef
+            If flightCoef < minSupersonicSpeed * supersonicMaxSpeedCoef Then
+                flightCoef = minSupersonicSpeed * supersonicMaxSpeedCoef
             Else
                 If bExtraSupersonic Then flightCoef *= 2.0!
             End If
 
             flightVel = RotationToDirection(flightRot) * CSng(flightCoef)
             user.Velocity = flightVel
-            CA0A1 = flightVel.Length
+            currentSpeed = flightVel.Length
 
             bSupersonicFx = True
 
@@ -771,11 +771,11 @@ Partial Public Class Superman
 
             If bPlayer Then
 
-                gg("RaceTurbo")
-                gg("FocusIn")
+                stopScreenEffect("RaceTurbo")
+                stopScreenEffect("FocusIn")
 
-                gf("FocusOut", 2000, False)
-                gf("MinigameTransitionOut", 2000, False)
+                startScreenEffect("FocusOut", 2000, False)
+                startScreenEffect("MinigameTransitionOut", 2000, False)
 
             End If
 

@@ -366,7 +366,7 @@ Partial Public Class Superman : Inherits Script
             If mMenu.selectedItem.name = "close" Then
                 Exit Sub
             ElseIf mMenu.selectedItem.name.StartsWith("suit_") Then
-                If su IsNot Nothing Then
+                If playerHero IsNot Nothing Then
                     ' suit is read before setPlayerSuit(Nothing) runs. Choosing the equipped
                     ' suit again only unequips it, while a different suit is equipped after the
                     ' old one is removed.
@@ -378,7 +378,7 @@ Partial Public Class Superman : Inherits Script
 
                 setPlayerSuit(mMenu.selectedItem.obj)
             ElseIf mMenu.selectedItem.name = "powersOff" Then
-                If su IsNot Nothing Then setPlayerSuit(Nothing)
+                If playerHero IsNot Nothing Then setPlayerSuit(Nothing)
             ElseIf mMenu.selectedItem.name = "spawnAlly" Then
                 spawnAlly(Nothing)
             ElseIf mMenu.selectedItem.name = "spawnEnemy" Then
@@ -430,7 +430,7 @@ Partial Public Class Superman : Inherits Script
         Else
             Dim tSuit As TSuitClass.TSuit = suitClass.getSuitForHotkey(kKey)
             If tSuit IsNot Nothing Then
-                If su IsNot Nothing Then
+                If playerHero IsNot Nothing Then
                     ' Same toggle as the menu: pressing the hotkey of the equipped suit only
                     ' unequips it.
                     Dim temp As TSuitClass.TSuit = suit

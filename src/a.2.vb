@@ -7,44 +7,44 @@ Partial Public Class Superman
 
     Partial Private Class THero
 
-        Private he As Entity
+        Private attackTarget As Entity
 
-        Private Sub kt()
+        Private Sub startMeleeAttack()
             ' Only one melee attack runs at a time, and it needs a live target.
-            If attackInProgress() OrElse Not THelper.Exists(he) Then Exit Sub
+            If attackInProgress() OrElse Not THelper.Exists(attackTarget) Then Exit Sub
 
             If bFlying Then
                 ' Attacks with no animation cannot play in the air, so they are pruned from the
                 ' queue.
-                For i As Short = hr.Count - 1 To 0 Step -1
-                    If hr(i).anim = "" Then
-                        hr.RemoveAt(i)
+                For i As Short = groundMeleeQueue.Count - 1 To 0 Step -1
+                    If groundMeleeQueue(i).anim = "" Then
+                        groundMeleeQueue.RemoveAt(i)
                     End If
                 Next
 
                 Dim iniMeleeAmount As Short = 0
-                For Each ma As TMelee In CDAA1
-                    If ma.anim <> "" Then
+                For Each animAttack As TMelee In meleeAttackList
+                    If animAttack.anim <> "" Then
                         iniMeleeAmount = iniMeleeAmount + 1
                     End If
                 Next
                 ' The air queue is refilled in random order with distinct attacks that have an
-                ' animation, never groundSmashAttack. The loop ends only once CDAA1 holds
+                ' animation, never groundSmashAttack. The loop ends only once airMeleeQueue holds
                 ' iniMeleeAmount such attacks.
-                While hs.Count < iniMeleeAmount
-                    Dim i As Short = rndGen.Next(0, CDAA1.Count)
-                    If Not (CDAA1(i) Is groundSmashAttack OrElse hs.Contains(CDAA1(i)) OrElse CDAA1(i).anim = "") Then
-                        hs.Add(CDAA1(i))
+                While airMeleeQueue.Count < iniMeleeAmount
+                    Dim i As Short = rndGen.Next(0, meleeAttackList.Count)
+                    If Not (meleeAttackList(i) Is groundSmashAttack OrElse airMeleeQueue.Contains(meleeAttackList(i)) OrElse meleeAttackList(i).anim = "") Then
+                        airMeleeQueue.Add(meleeAttackList(i))
                     End If
                 End While
             Else
                 ' The ground queue is refilled in random order with every attack but one. The loop
-                ' ends only once CDAA1 holds Count - 1 distinct attacks other than
+                ' ends only once groundMeleeQueue holds Count - 1 distinct attacks other than
                 ' groundSmashAttack.
-                While hr.Count < CDAA1.Count - 1
-                    Dim i As Short = rndGen.Next(0, CDAA1.Count)
-                    If Not (CDAA1(i) Is groundSmashAttack OrElse hr.Contains(CDAA1(i))) Then
-                        hr.Add(CDAA1(i))
+                While groundMeleeQueue.Count < meleeAttackList.Count - 1
+                    Dim i As Short = rndGen.Next(0, meleeAttackList.Count)
+                    If Not (meleeAttackList(i) Is groundSmashAttack OrElse groundMeleeQueue.Contains(meleeAttackList(i))) Then
+                        groundMeleeQueue.Add(meleeAttackList(i))
                     End If
                 End While
             End If
@@ -62,29 +62,29 @@ Partial Public Class Superman
             If bFlying Then
                 ' The queues are never empty here, since they were refilled above. Each attack
                 ' plays once per round before any repeats.
-                nextAttack = hs(0)
+                nextAttack = airMeleeQueue(0)
             Else
-                nextAttack = hr(0)
+                nextAttack = groundMeleeQueue(0)
             End If
 
             currentMeleeAttack = nextAttack
 
-            currentMeleeAttack.attack(he, attackDir, Nothing)
+            currentMeleeAttack.attack(attackTarget, attackDir, Nothing)
 
             If bFlying Then
-                hs.Remove(nextAttack)
+                airMeleeQueue.Remove(nextAttack)
             Else
-                hr.Remove(nextAttack)
+                groundMeleeQueue.Remove(nextAttack)
             End If
 
-            ' Restarts the charge ramp. ht climbs from 0.5 to 1 in kw.
-            hu = Now()
-            ht = 0.5
+            ' Restarts the charge ramp. meleeChargeCoef climbs from 0.5 to 1 in processMeleeAttacks.
+            meleeChargeStart = Now()
+            meleeChargeCoef = 0.5
             user.Velocity = newVelocity
-            ia = False
+            bMeleeDashDone = False
         End Sub
 
-        Private Sub ku(vehicle As Vehicle)
+        Private Sub smashPunchedVehicle(vehicle As Vehicle)
             For i As Short = 0 To 7 Step 1
                 If rndGen.NextDouble() < 0.5 Then
                     vehicle.BreakDoor(i)
@@ -98,38 +98,38 @@ Partial Public Class Superman
         End Sub
 
         Public Function keepChargingMeleeAttack() As Boolean
-            ' Charging goes on while ht is below 1 and the attack asks for it. hv latches, so the
+            ' Charging goes on while meleeChargeCoef is below 1 and the attack asks for it. bMeleeChargeStopped latches, so the
             ' ramp restarts once each time charging resumes after a stop.
-            If (Not currentMeleeAttack Is Nothing) AndAlso ((ht < 1 AndAlso currentMeleeAttack.meleeAttack.keepCharging())) Then
-                If hv = True Then
-                    hv = False
-                    hu = Now()
-                    ht = 0.5
+            If (Not currentMeleeAttack Is Nothing) AndAlso ((meleeChargeCoef < 1 AndAlso currentMeleeAttack.meleeAttack.keepCharging())) Then
+                If bMeleeChargeStopped = True Then
+                    bMeleeChargeStopped = False
+                    meleeChargeStart = Now()
+                    meleeChargeCoef = 0.5
                 End If
                 Return True
             Else
-                If hv = False Then
-                    hv = True
+                If bMeleeChargeStopped = False Then
+                    bMeleeChargeStopped = True
                 End If
                 Return False
             End If
         End Function
 
-        Private Function kv() As Double
+        Private Function getSlowMoSpeedMult() As Double
             If bSlowMo Then
-                ' Time factor: 1 at normal speed, 5 in slow motion, 2 in slow motion when iy is
+                ' Time factor: 1 at normal speed, 5 in slow motion, 2 in slow motion when bSuperBoostMoving is
                 ' set or the user is flying.
-                If iy OrElse bFlying Then Return 2
+                If bSuperBoostMoving OrElse bFlying Then Return 2
                 Return 5
             Else
                 Return 1
             End If
         End Function
 
-        Private Sub kw()
+        Private Sub processMeleeAttacks()
             If meleeAttackInProgress() Then
-                If Not ia AndAlso THelper.Exists(he) Then
-                    attackDir = Vector3.Normalize(he.Position - user.Position)
+                If Not bMeleeDashDone AndAlso THelper.Exists(attackTarget) Then
+                    attackDir = Vector3.Normalize(attackTarget.Position - user.Position)
 
                     ' Dash speed is max(150, distance) plus the target's speed, times 3 in slow
                     ' motion. For example, 20 units to a target moving at 10 gives 160, or 480 in
@@ -140,7 +140,7 @@ Partial Public Class Superman
                         If bSlowMo Then
                             timeMultipiler = 3
                         End If
-                        user.Velocity = attackDir * (System.Math.Max(150, user.Position.DistanceTo(he.Position)) + he.Velocity.Length()) * timeMultipiler
+                        user.Velocity = attackDir * (System.Math.Max(150, user.Position.DistanceTo(attackTarget.Position)) + attackTarget.Velocity.Length()) * timeMultipiler
                     Else
                         user.Velocity = Vector3.Zero
                     End If
@@ -154,7 +154,7 @@ Partial Public Class Superman
                                 If Not bDontShakeCamera Then
                                     THelper.shakePlayerCam(2, 0.1)
                                 End If
-                                THelper.addExplosion(user.Position, THelper.TExplosionType.Boat, 0.25, 0, False, True, BAAAA())
+                                THelper.addExplosion(user.Position, THelper.TExplosionType.Boat, 0.25, 0, False, True, playerAttacker())
                             Else
                                 THelper.addExplosion(user.Position, THelper.TExplosionType.Boat, 0.25, 0.35, False, True, user)
                             End If
@@ -182,9 +182,9 @@ Partial Public Class Superman
 
                                 res.HitEntity.Velocity = attackDir * 100
                             Else
-                                ke(res.HitEntity)
+                                registerHitEntity(res.HitEntity)
                                 If THelper.isVehicle(res.HitEntity) Then
-                                    ku(res.HitEntity)
+                                    smashPunchedVehicle(res.HitEntity)
                                 End If
                             End If
                             res.HitEntity.ApplyForce(attackDir * 50, Vector3.WorldEast + Vector3.WorldNorth)
@@ -195,83 +195,83 @@ Partial Public Class Superman
                         End If
 
                         ' Set after any contact, so the dash and impact above run once per attack
-                        ' until kt clears ia.
-                        ia = True
+                        ' until startMeleeAttack clears bMeleeDashDone.
+                        bMeleeDashDone = True
                     End If
                 Else
                     user.Velocity = Vector3.Zero
                 End If
                 user.Heading = THelper.directionToHeading(attackDir)
-                ' ht ramps over 150 ms and is clamped to [0.5, 1]. At 120 ms it is 0.8, and at 150
+                ' meleeChargeCoef ramps over 150 ms and is clamped to [0.5, 1]. At 120 ms it is 0.8, and at 150
                 ' ms or more it is 1.
-                ht = System.Math.Max(0.5, System.Math.Min(1, (Now.Subtract(hu).TotalMilliseconds) / (150)))
+                meleeChargeCoef = System.Math.Max(0.5, System.Math.Min(1, (Now.Subtract(meleeChargeStart).TotalMilliseconds) / (150)))
             End If
             ' An exception in one attack skips only the rest of that attack's handling for this
             ' tick.
-            For j As Integer = CDAA1.Count - 1 To 0 Step -1
+            For j As Integer = meleeAttackList.Count - 1 To 0 Step -1
                 Try
-                    CDAA1(j).tick()
+                    meleeAttackList(j).tick()
 
 
                     ' Each trigger flag is cleared on read, so each event is handled once.
-                    If CDAA1(j).meleeAttack.wooshTrigered Then
-                        CDAA1(j).meleeAttack.wooshTrigered = False
-                        If ht > 0.5 Then
-                            ' The woosh argument follows the charge. ht = 1 gives 0.71, and ht at
+                    If meleeAttackList(j).meleeAttack.wooshTrigered Then
+                        meleeAttackList(j).meleeAttack.wooshTrigered = False
+                        If meleeChargeCoef > 0.5 Then
+                            ' The woosh argument follows the charge. meleeChargeCoef = 1 gives 0.71, and meleeChargeCoef at
                             ' or below 0.5 gives 0.3.
-                            playSupersonicStartFx(ht - 0.29, True)
+                            playSupersonicStartFx(meleeChargeCoef - 0.29, True)
                         Else
                             playSupersonicStartFx(0.3, True)
                         End If
                     End If
 
-                    If CDAA1(j).meleeAttack.hitTrigered Then
+                    If meleeAttackList(j).meleeAttack.hitTrigered Then
                         user.Velocity = Vector3.Zero
-                        CDAA1(j).meleeAttack.hitTrigered = False
+                        meleeAttackList(j).meleeAttack.hitTrigered = False
                         stopBlackout()
 
                         Dim ptfx_scale As Double = 1
-                        ' Effect handles are kept in hp.
-                        hp.Add(THelper.ptfx_startOnPedBone(user, 18905, "scr_tennis_ball_trail", "scr_minigametennis", New Vector3(0, 0, 0), Vector3.Zero, 0.5 * ptfx_scale, 2.3))
-                        hp.Add(THelper.ptfx_startOnPedBone(user, 57005, "scr_tennis_ball_trail", "scr_minigametennis", New Vector3(0, 0, 0), Vector3.Zero, 0.5 * ptfx_scale, 2.3))
+                        ' Effect handles are kept in ptfxHandles.
+                        ptfxHandles.Add(THelper.ptfx_startOnPedBone(user, 18905, "scr_tennis_ball_trail", "scr_minigametennis", New Vector3(0, 0, 0), Vector3.Zero, 0.5 * ptfx_scale, 2.3))
+                        ptfxHandles.Add(THelper.ptfx_startOnPedBone(user, 57005, "scr_tennis_ball_trail", "scr_minigametennis", New Vector3(0, 0, 0), Vector3.Zero, 0.5 * ptfx_scale, 2.3))
 
-                        hp.Add(THelper.ptfx_startOnPedBone(user, 14201, "scr_tennis_ball_trail", "scr_minigametennis", New Vector3(0, 0, 0), Vector3.Zero, 0.5 * ptfx_scale, 2.3))
-                        hp.Add(THelper.ptfx_startOnPedBone(user, 52301, "scr_tennis_ball_trail", "scr_minigametennis", New Vector3(0, 0, 0), Vector3.Zero, 0.5 * ptfx_scale, 2.3))
+                        ptfxHandles.Add(THelper.ptfx_startOnPedBone(user, 14201, "scr_tennis_ball_trail", "scr_minigametennis", New Vector3(0, 0, 0), Vector3.Zero, 0.5 * ptfx_scale, 2.3))
+                        ptfxHandles.Add(THelper.ptfx_startOnPedBone(user, 52301, "scr_tennis_ball_trail", "scr_minigametennis", New Vector3(0, 0, 0), Vector3.Zero, 0.5 * ptfx_scale, 2.3))
 
-                        hp.Add(THelper.ptfx_startOnPedBone(user, currentMeleeAttack.meleeAttack.fxBone, "scr_josh3_light_explosion",
+                        ptfxHandles.Add(THelper.ptfx_startOnPedBone(user, currentMeleeAttack.meleeAttack.fxBone, "scr_josh3_light_explosion",
                                                     "scr_josh3", New Vector3(0, 0, 0), Vector3.Zero, 0.01, 0.1))
-                        ' Hit-stop lasts 500 ms times CA0A1 / (eo * 0.01), clamped to [0.2, 1]. A
+                        ' Hit-stop lasts 500 ms times currentSpeed / (maxFlightSpeed * 0.01), clamped to [0.2, 1]. A
                         ' ratio of 0.5 gives 250 ms, and the floor is 100 ms. The value stays
                         ' within a Short.
-                        hx = 500 * System.Math.Min(1, System.Math.Max(0.2, CA0A1 / (eo * 0.01)))
-                        hw = True
-                        hy = Now()
+                        hitStopDuration = 500 * System.Math.Min(1, System.Math.Max(0.2, currentSpeed / (maxFlightSpeed * 0.01)))
+                        bMeleeHitStop = True
+                        hitStopStart = Now()
                     End If
 
-                    If hw Then
+                    If bMeleeHitStop Then
                         ' During hit-stop the animation almost freezes at speed 0.05. On the tick
                         ' it expires, it jumps to double playSpeed.
-                        hw = Now().Subtract(hy).TotalMilliseconds < hx
-                        If hw Then
+                        bMeleeHitStop = Now().Subtract(hitStopStart).TotalMilliseconds < hitStopDuration
+                        If bMeleeHitStop Then
                             THelper.anim_setAnimSpeed(user, currentMeleeAttack.meleeAttack.getAnimSet(), currentMeleeAttack.meleeAttack.anim, 0.05)
                         Else
                             THelper.anim_setAnimSpeed(user, currentMeleeAttack.meleeAttack.getAnimSet(), currentMeleeAttack.meleeAttack.anim, currentMeleeAttack.meleeAttack.playSpeed * 2)
                         End If
                     End If
 
-                    If CDAA1(j).meleeAttack.endTrigered Then
-                        CDAA1(j).meleeAttack.endTrigered = False
+                    If meleeAttackList(j).meleeAttack.endTrigered Then
+                        meleeAttackList(j).meleeAttack.endTrigered = False
                         stopBlackout()
                         stopPtfxVehThrowFx()
                         user.Velocity = Vector3.Zero
                     End If
 
-                    ' In slow motion the animation speed is doubled every tick. hz asks for a
+                    ' In slow motion the animation speed is doubled every tick. bRestoreMeleeAnimSpeed asks for a
                     ' one-time return to playSpeed.
                     If bSlowMo Then
                         THelper.anim_setAnimSpeed(user, currentMeleeAttack.meleeAttack.getAnimSet(), currentMeleeAttack.meleeAttack.anim, currentMeleeAttack.meleeAttack.playSpeed * 2)
-                    ElseIf hz Then
-                        hz = False
+                    ElseIf bRestoreMeleeAnimSpeed Then
+                        bRestoreMeleeAnimSpeed = False
                         THelper.anim_setAnimSpeed(user, currentMeleeAttack.meleeAttack.getAnimSet(), currentMeleeAttack.meleeAttack.anim, currentMeleeAttack.meleeAttack.playSpeed)
                     End If
                 Catch
@@ -279,35 +279,35 @@ Partial Public Class Superman
             Next
         End Sub
 
-        Private Sub B1AAA(freeze As Boolean)
-            ' A breath attack only starts from idle (state 0). ic chooses freeze (True) or wind.
-            If (CEAA1 = 0) Then
-                CEAA1 = 1
-                ic = freeze
-                ie.Clear()
-                THelper.getSoundID(ib)
+        Private Sub startBreathAttack(freeze As Boolean)
+            ' A breath attack only starts from idle (state 0). bBreathFreeze chooses freeze (True) or wind.
+            If (breathStep = 0) Then
+                breathStep = 1
+                bBreathFreeze = freeze
+                breathDetachedProps.Clear()
+                THelper.getSoundID(breathSoundId)
             End If
         End Sub
 
-        Private Sub C1AA1()
-            If (CEAA1 > 0) Then
+        Private Sub updateBreathAttack()
+            If (breathStep > 0) Then
                 If Not bFlying AndAlso ((Not IsPedDrivingVehicle())) Then
                     user.Heading = THelper.directionToHeading(attackDir)
                 End If
 
-                gp.Rotation = THelper.directionToRotation(attackDir, 0)
-                gp.IsVisible = False
-                gq.IsVisible = False
+                eyeFxProp.Rotation = THelper.directionToRotation(attackDir, 0)
+                eyeFxProp.IsVisible = False
+                eyeAnchorProp.IsVisible = False
 
                 ' If the intro animation stops once the breath is under way, the attack is ended.
-                If CEAA1 > 1 AndAlso ((Not THelper.anim_isPlayingPedAnim(user, "rcmbarry", "bar_1_attack_intro_aln", 1))) Then
-                    la()
+                If breathStep > 1 AndAlso ((Not THelper.anim_isPlayingPedAnim(user, "rcmbarry", "bar_1_attack_intro_aln", 1))) Then
+                    endBreathAttack()
                     Exit Sub
                 End If
 
                 ' States: 1 waits for the animation to start, 2 holds it at time 0.102, 3 spawns
                 ' the particles once, 4 sweeps hits each tick for 2000 ms.
-                If (CEAA1 = 1) Then
+                If (breathStep = 1) Then
                     If (Not THelper.anim_isPlayingPedAnim(user, "rcmbarry", "bar_1_attack_intro_aln", 1)) Then
                         If (THelper.canTaskPlayAnim(user)) Then
                             If (Not bPlayer) Then
@@ -324,58 +324,58 @@ Partial Public Class Superman
                             End If
                         End If
                     Else
-                        CEAA1 = 2
+                        breathStep = 2
                         Native.Function.Call(Hash.PLAY_FACIAL_ANIM, New InputArgument() {user, "mood_elkcal_1", "facials@p_m_one@variations@elkcall"})
-                        If (ic) Then
-                            THelper.playSoundFromEntity(ib, "Woosh_04", gp, "FBI_HEIST_ELEVATOR_SHAFT_DEBRIS_SOUNDS")
-                            THelper.play3DSound(soundsPath & "freeze_attack_" & rndGen.Next(1, 4) & ".mp3", gp, False, 0.5, 150)
+                        If (bBreathFreeze) Then
+                            THelper.playSoundFromEntity(breathSoundId, "Woosh_04", eyeFxProp, "FBI_HEIST_ELEVATOR_SHAFT_DEBRIS_SOUNDS")
+                            THelper.play3DSound(soundsPath & "freeze_attack_" & rndGen.Next(1, 4) & ".mp3", eyeFxProp, False, 0.5, 150)
                         Else
-                            THelper.playSoundFromEntity(ib, "Woosh_04", gp, "FBI_HEIST_ELEVATOR_SHAFT_DEBRIS_SOUNDS")
-                            THelper.play3DSound(soundsPath & "wind_attack_" & rndGen.Next(1, 4) & ".mp3", gp, False, 0.35, 150)
+                            THelper.playSoundFromEntity(breathSoundId, "Woosh_04", eyeFxProp, "FBI_HEIST_ELEVATOR_SHAFT_DEBRIS_SOUNDS")
+                            THelper.play3DSound(soundsPath & "wind_attack_" & rndGen.Next(1, 4) & ".mp3", eyeFxProp, False, 0.35, 150)
                         End If
                     End If
-                ElseIf (CEAA1 = 2) Then
+                ElseIf (breathStep = 2) Then
                     ' Slowed to 0.1 and pinned at 0.102 so the pose holds while the effects start.
                     If (THelper.anim_getAnimTime(user, "rcmbarry", "bar_1_attack_intro_aln") > 0.102) Then
                         THelper.anim_setAnimSpeed(user, "rcmbarry", "bar_1_attack_intro_aln", 0.1)
                         THelper.anim_setAnimTime(user, "rcmbarry", "bar_1_attack_intro_aln", 0.102)
-                        CEAA1 = 3
+                        breathStep = 3
                     End If
-                ElseIf CEAA1 = 3 Then
+                ElseIf breathStep = 3 Then
 
                     Dim ptfx_scale As Double = 1
                     Dim ptfx_timeScale As Double = 1
-                    If ic Then
+                    If bBreathFreeze Then
                         ' Freeze effects are drawn at a fifth of the size and run at double time
                         ' scale.
                         ptfx_scale = 0.2
                         ptfx_timeScale = 2
                     End If
 
-                    hp.Add(THelper.ptfx_startOnEntity(gp, "ent_brk_steam_burst", "core", New Vector3(0, 3.65 * ptfx_scale, -0.1), New Vector3(-90, 0, -5), 12 * ptfx_scale, 0.1 * ptfx_timeScale))
-                    hp.Add(THelper.ptfx_startOnEntity(gp, "ent_brk_steam_burst", "core", New Vector3(0, 1.65 * ptfx_scale, -0.125), New Vector3(-90, 0, -5), 7 * ptfx_scale, 0.2 * ptfx_timeScale))
-                    hp.Add(THelper.ptfx_startOnEntity(gp, "ent_brk_steam_burst", "core", New Vector3(0, 0.35 * ptfx_scale, -0.125), New Vector3(-90, 0, -15), 2 * ptfx_scale, 0.25 * ptfx_timeScale))
+                    ptfxHandles.Add(THelper.ptfx_startOnEntity(eyeFxProp, "ent_brk_steam_burst", "core", New Vector3(0, 3.65 * ptfx_scale, -0.1), New Vector3(-90, 0, -5), 12 * ptfx_scale, 0.1 * ptfx_timeScale))
+                    ptfxHandles.Add(THelper.ptfx_startOnEntity(eyeFxProp, "ent_brk_steam_burst", "core", New Vector3(0, 1.65 * ptfx_scale, -0.125), New Vector3(-90, 0, -5), 7 * ptfx_scale, 0.2 * ptfx_timeScale))
+                    ptfxHandles.Add(THelper.ptfx_startOnEntity(eyeFxProp, "ent_brk_steam_burst", "core", New Vector3(0, 0.35 * ptfx_scale, -0.125), New Vector3(-90, 0, -15), 2 * ptfx_scale, 0.25 * ptfx_timeScale))
 
-                    hp.Add(THelper.ptfx_startOnEntity(gp, "scr_pro_door_snow", "scr_prologue", New Vector3(0, 2 * ptfx_scale, -0.1), New Vector3(-90, 90, -5), 2 * ptfx_scale, 3 * ptfx_timeScale))
-                    BEAAA = Now()
-                    CEAA1 = 4
-                ElseIf CEAA1 = 4 Then
+                    ptfxHandles.Add(THelper.ptfx_startOnEntity(eyeFxProp, "scr_pro_door_snow", "scr_prologue", New Vector3(0, 2 * ptfx_scale, -0.1), New Vector3(-90, 90, -5), 2 * ptfx_scale, 3 * ptfx_timeScale))
+                    breathStartTime = Now()
+                    breathStep = 4
+                ElseIf breathStep = 4 Then
                     ' After 0.132 the animation is slowed further, to 0.025, for the rest of the
                     ' breath.
                     If (THelper.anim_getAnimTime(user, "rcmbarry", "bar_1_attack_intro_aln") > 0.132) Then
                         THelper.anim_setAnimSpeed(user, "rcmbarry", "bar_1_attack_intro_aln", 0.025)
                     End If
 
-                    kx()
+                    detectBreathHits()
 
-                    If (Now().Subtract(BEAAA).TotalMilliseconds > 2000) Then
-                        la()
+                    If (Now().Subtract(breathStartTime).TotalMilliseconds > 2000) Then
+                        endBreathAttack()
                     End If
                 End If
             End If
         End Sub
 
-        Private Sub kx()
+        Private Sub detectBreathHits()
             Dim aimDir As Vector3 = attackDir
 
             Dim hitEntities As New List(Of Entity)
@@ -392,7 +392,7 @@ Partial Public Class Superman
             ' sideways.
             sweepDir.X = 0
             sweepDir.Y = 0
-            If ic Then
+            If bBreathFreeze Then
                 scale = 0.75
             End If
 
@@ -423,7 +423,7 @@ Partial Public Class Superman
                             ' Line of sight: a capsule from the head must reach this entity first.
                             hit = World.RaycastCapsule(user.GetBoneCoord(Bone.SKEL_Head) + toEntity * 0.3, ent.Position + toEntity * 0.5, 0.15, IntersectOptions.Everything, user)
                             If hit.DitHitEntity AndAlso ((hit.HitEntity.Handle = ent.Handle)) Then
-                                ky(ent)
+                                applyBreathHit(ent)
                             End If
                         End If
                     End If
@@ -434,7 +434,7 @@ Partial Public Class Superman
             ' The centre capsule catches entities the grid missed.
             hit = World.RaycastCapsule(user.Position, user.GetOffsetInWorldCoords(Vector3.RelativeFront * 15 * scale + Vector3.RelativeTop), 0.2, IntersectOptions.Everything, user)
             If (hit.DitHitEntity) Then
-                ky(hit.HitEntity)
+                applyBreathHit(hit.HitEntity)
             End If
 
             ' Runs only when iTickCounter is a multiple of 500.

@@ -15,35 +15,35 @@ Partial Public Class Superman
         ''' </summary>
         Public Sub tick()
             ' The speed at the start of the frame; every job below reads it as the current speed.
-            CA0A1 = user.Velocity.Length()
+            currentSpeed = user.Velocity.Length()
 
             UserAIConsole()
 
-            kd()
-            ma()
+            updatePropsOnVehicleChange()
+            updateCapeVisibility()
             updateToughness()
-            kl()
+            updateVisionHighlights()
 
             processSupersonicCharge()
-            ly()
+            processFlight()
             processFlyAnims()
             doBoostSpeed()
             doGroundSmashFlightHitDetection()
 
-            kn()
-            B0AAA()
+            updateLiftedEntity()
+            updateGrabbedPed()
             updateThrownEntity()
 
-            lc()
-            C1AA1()
-            kw()
+            processLaserAttack()
+            updateBreathAttack()
+            processMeleeAttacks()
             doClosestMeleeAttack()
 
-            ' Crashed trains: BBAAA is shared, so only the hero at the head of listSuper ticks it. Walking
+            ' Crashed trains: trainListeners is shared, so only the hero at the head of listSuper ticks it. Walking
             ' from the end keeps the indices valid when a listener drops itself.
-            For m As Integer = If(Superman.listSuper(0) Is Me, BBAAA.Count - 1, -1) To 0 Step -1
+            For m As Integer = If(Superman.listSuper(0) Is Me, trainListeners.Count - 1, -1) To 0 Step -1
                 Try
-                    BBAAA(m).tick()
+                    trainListeners(m).tick()
                 Catch
                 End Try
             Next
@@ -60,38 +60,38 @@ Partial Public Class Superman
         End Sub
 
         ''' <summary>
-        ''' Builds the melee attacks in CDAA1: three punches that THelper.TMeleeAttack plays alone (no
+        ''' Builds the melee attacks in meleeAttackList: three punches that THelper.TMeleeAttack plays alone (no
         ''' TMelee anim, so ground only), two animated attacks driven by TMelee.doTick (the only ones
-        ''' kt uses in the air), and groundSmashAttack, which stays in CDAA1 so kw ticks it too. The
-        ''' first punch is the current attack until kt picks one.
+        ''' startMeleeAttack uses in the air), and groundSmashAttack, which stays in meleeAttackList so processMeleeAttacks ticks it too. The
+        ''' first punch is the current attack until startMeleeAttack picks one.
         ''' </summary>
-        Private Sub ks()
-            CDAA1.Add(New TMelee(Me, New THelper.TMeleeAttack(user, "melee@unarmed@streamed_core", "heavy_punch_a", 1.25, 0.35, Bone.SKEL_R_Hand)))
-            CDAA1.Add(New TMelee(Me, New THelper.TMeleeAttack(user, "melee@unarmed@streamed_core", "heavy_punch_b", 1.25, 0.35, Bone.SKEL_L_Hand)))
-            CDAA1.Add(New TMelee(Me, New THelper.TMeleeAttack(user, "melee@unarmed@streamed_core", "heavy_punch_c", 1.25, 0.35, Bone.SKEL_R_Hand)))
-            ' An animated attack's TMeleeAttack names the same clip, since kw's hit-stop sets that
+        Private Sub initMeleeAttacks()
+            meleeAttackList.Add(New TMelee(Me, New THelper.TMeleeAttack(user, "melee@unarmed@streamed_core", "heavy_punch_a", 1.25, 0.35, Bone.SKEL_R_Hand)))
+            meleeAttackList.Add(New TMelee(Me, New THelper.TMeleeAttack(user, "melee@unarmed@streamed_core", "heavy_punch_b", 1.25, 0.35, Bone.SKEL_L_Hand)))
+            meleeAttackList.Add(New TMelee(Me, New THelper.TMeleeAttack(user, "melee@unarmed@streamed_core", "heavy_punch_c", 1.25, 0.35, Bone.SKEL_R_Hand)))
+            ' An animated attack's TMeleeAttack names the same clip, since processMeleeAttacks's hit-stop sets that
             ' clip's speed. TMelee.doTick holds the clip at 0.2 until it hits, then jumps it to
             ' 0.32: the hit time 0.3 between them ends the charge at the hit.
             For Each clip As String In {"running_punch", "walking_punch"}
                 Dim airAttack As New TMelee(Me, New THelper.TMeleeAttack(user, "melee@unarmed@streamed_core", clip, 1.0, 0.3))
                 airAttack.animSet = "melee@unarmed@streamed_core" : airAttack.anim = clip
                 airAttack.timeStartAnim = 0.1 : airAttack.timeHoldAnim = 0.2 : airAttack.timeHitAnim = 0.4 : airAttack.timeEndAnim = 0.8
-                CDAA1.Add(airAttack)
+                meleeAttackList.Add(airAttack)
             Next
-            ' No anim: kt's air queue counts only attacks with one, and never takes this one.
+            ' No anim: startMeleeAttack's air queue counts only attacks with one, and never takes this one.
             groundSmashAttack = New TMelee(Me, New THelper.TMeleeAttack(user, "melee@small_wpn@streamed_core", "ground_attack_on_spot"))
             groundSmashAttack.bGroundSmash = True
-            CDAA1.Add(groundSmashAttack)
-            currentMeleeAttack = CDAA1(0)
+            meleeAttackList.Add(groundSmashAttack)
+            currentMeleeAttack = meleeAttackList(0)
         End Sub
 
         ''' <summary>
         ''' A struck entity. Only a train needs more: one TrainListener per train, which
-        ''' registers itself in BBAAA and keeps pushing it.
+        ''' registers itself in trainListeners and keeps pushing it.
         ''' </summary>
-        Private Sub ke(ByVal ent As Entity)
+        Private Sub registerHitEntity(ByVal ent As Entity)
             If Not THelper.isVehicle(ent) OrElse Not ent.Model.IsTrain Then Exit Sub
-            For Each listener As TrainListener In BBAAA
+            For Each listener As TrainListener In trainListeners
                 If THelper.Exists(listener.train) AndAlso listener.train.Handle = ent.Handle Then Exit Sub
             Next
             Dim crash As New TrainListener(CType(ent, Vehicle))
@@ -130,14 +130,14 @@ Partial Public Class Superman
         ''' Keeps the player's flight camera on as the hero leaves flight for the dash to the target.
         ''' </summary>
         Private Sub setWatchingFlyTarget(ByVal bWatching As Boolean)
-            If bWatching AndAlso bPlayer Then Superman.eb = Now
+            If bWatching AndAlso bPlayer Then Superman.flightCamKeepTime = Now
         End Sub
 
         ''' <summary>
         ''' Stamps the throw; updateToughness lets the hero ragdoll again only 1 s after it.
         ''' </summary>
         Private Sub setLastTimeShot()
-            hq = Now
+            ragdollBlockTime = Now
         End Sub
 
     End Class

@@ -222,7 +222,7 @@ Partial Public Class Superman
                     ' the hero's side.
                     If dist > 7 Then
                         If bFlying Then
-                            If dist2D > 10 AndAlso CA0A1 < distVeh Then
+                            If dist2D > 10 AndAlso currentSpeed < distVeh Then
                                 timerMovingFwd = Now
                             End If
                         ElseIf followOldPos.DistanceTo(AI_Target_Pos) > 1 OrElse (user.Velocity.Length < 0.2 AndAlso iTickCounter Mod 100 = 0) Then
@@ -231,9 +231,9 @@ Partial Public Class Superman
                         End If
                     Else
                         If bFlying Then
-                            If CA0A1 > AI_TargetVelocity Then
+                            If currentSpeed > AI_TargetVelocity Then
                                 user.Velocity *= 0.2 'stop immediatly
-                            ElseIf AI_TargetVelocity - CA0A1 > 2 Then
+                            ElseIf AI_TargetVelocity - currentSpeed > 2 Then
                                 timerMovingFwd = Now
                             End If
                         End If
@@ -246,7 +246,7 @@ Partial Public Class Superman
                     End If
                 End If
                 ' The laser stops 1500 ms after the last attack decision.
-                If ig Then
+                If bFiringLaser Then
                     Dim ts As TimeSpan = Now.Subtract(LastDamageAskUser)
                     If ts.TotalMilliseconds > 1500 Then
                         endLaserAttack()
@@ -264,10 +264,10 @@ Partial Public Class Superman
                     If dist < 25 Then
                         'Allowed to attack
                         Dim ts As TimeSpan = Now.Subtract(LastDamageAskUser)
-                        If ts.TotalMilliseconds > gz Then
+                        If ts.TotalMilliseconds > randomDamageDelay Then
                             'Anyway actualise LastDamageAsk
                             LastDamageAskUser = Now
-                            gz = CShort(rndGen.Next(2000, 5000))
+                            randomDamageDelay = CShort(rndGen.Next(2000, 5000))
                             ' While holding something, the attack is a throw toward a point 1.25
                             ' ahead of and 2 above the hero.
                             If liftEntityStep > 0 OrElse grabPedStep > 0 Then
@@ -423,9 +423,9 @@ Partial Public Class Superman
                     visionMode = forcedVisionMode
                 End If
 
-                'hd contains all the entities alpha value changed around the user
+                'fadedEntities contains all the entities alpha value changed around the user
                 'reset the original alpha
-                For Each ent As Entity In hd
+                For Each ent As Entity In fadedEntities
                     ' Alpha is restored before the list is cleared below, otherwise those entities
                     ' would stay faded.
                     Try
@@ -444,8 +444,8 @@ Partial Public Class Superman
                 End If
                 ' Night vision, thermal vision and the old time cycle are all turned off before
                 ' the new filter is applied, so modes never stack.
-                gf("MP_Celeb_Preload_Fade", 300, False)
-                hd.Clear()
+                startScreenEffect("MP_Celeb_Preload_Fade", 300, False)
+                fadedEntities.Clear()
                 'Disable nightVision
                 Native.Function.Call(Hash.SET_NIGHTVISION, False)
                 'Disable infrared vision
@@ -456,7 +456,7 @@ Partial Public Class Superman
                 loadedEntities.Clear()
                 ' Always true here, since the whole block runs only for the player.
                 If bPlayer Then
-                    gg("RaceTurbo")
+                    stopScreenEffect("RaceTurbo")
                 End If
                 'Normal visionmode or cinematic mode?
                 If visionMode <> TVisionMode.normal Then

@@ -13,7 +13,7 @@ Partial Public Class Superman
 
             Private Sub doTick()
                 If Me.attackStep > 0 Then
-                    Dim timeDiff As TimeSpan = DateAndTime.Now.Subtract(Me.mh)
+                    Dim timeDiff As TimeSpan = DateAndTime.Now.Subtract(Me.attackTriggerTime)
                     ' Aborts when the stored timestamp is over 2 s old or the user is ragdolled;
                     ' it stops the clip and unfreezes so the user is never left frozen.
                     If timeDiff.TotalMilliseconds > 2000 OrElse parent.user.IsRagdoll Then
@@ -22,16 +22,16 @@ Partial Public Class Superman
                         Exit Sub
                     End If
                     If wasFlying AndAlso parent.user.Handle = Game.Player.Character.Handle Then
-                        Superman.eb = DateAndTime.Now
+                        Superman.flightCamKeepTime = DateAndTime.Now
                     End If
                     ' The direction is only refreshed before the strike, so the final step keeps
                     ' the last direction toward the target.
                     If Me.attackStep < 3 AndAlso THelper.Exists(target) Then
-                        Me.md = Me.target.Position
-                        Me.C9AA1 = Vector3.Normalize(md - parent.user.Position)
+                        Me.posTarget = Me.target.Position
+                        Me.lungeDir = Vector3.Normalize(posTarget - parent.user.Position)
                     End If
 
-                    Dim ajustedRot As Vector3 = THelper.directionToRotation(Me.C9AA1, 0)
+                    Dim ajustedRot As Vector3 = THelper.directionToRotation(Me.lungeDir, 0)
 
                     If Me.attackStep = 3 Then
                         'this is the final anim
@@ -63,7 +63,7 @@ Partial Public Class Superman
                             parent.user.FreezePosition = False
                             ' Restarts the clock so the 300 ms recoil window below counts from the
                             ' start of step 2.
-                            Me.mh = DateAndTime.Now
+                            Me.attackTriggerTime = DateAndTime.Now
                             If Me.timeStartAnim > 0 Then
                                 THelper.anim_setAnimTime(parent.user, Me.animSet, Me.anim, Me.timeStartAnim)
                             End If
@@ -79,7 +79,7 @@ Partial Public Class Superman
                                 doAdjust = True
                             End If
                         End If
-                        timeDiff = DateAndTime.Now.Subtract(Me.mh)
+                        timeDiff = DateAndTime.Now.Subtract(Me.attackTriggerTime)
                         If timeDiff.TotalMilliseconds < 300 Then
                             'decelerate
                             Dim targetSpeed As Vector3 = Vector3.Zero
@@ -90,17 +90,17 @@ Partial Public Class Superman
                             ' For the first 300 ms the user moves back 10 units along the
                             ' direction, plus the target's velocity so the gap stays the same. In
                             ' slow motion that velocity is scaled by 5.
-                            parent.user.Velocity = Me.C9AA1 * -10 + targetSpeed * mult + Vector3.WorldUp * 0.2
+                            parent.user.Velocity = Me.lungeDir * -10 + targetSpeed * mult + Vector3.WorldUp * 0.2
                             Exit Sub
                         Else
                             ' Probes a capsule of radius 0.1 from 0.5 to 2 units ahead, ignoring
                             ' the user.
-                            Dim ray As RaycastResult = World.RaycastCapsule(parent.user.Position + Me.C9AA1 * 0.5,
-                                                                            parent.user.Position + Me.C9AA1 * 2, 0.1,
+                            Dim ray As RaycastResult = World.RaycastCapsule(parent.user.Position + Me.lungeDir * 0.5,
+                                                                            parent.user.Position + Me.lungeDir * 2, 0.1,
                                                                             IntersectOptions.Everything, parent.user)
                             ' More than 300 ms have already passed here, so a lost target alone
                             ' ends the lunge.
-                            If ray.DitHitAnything OrElse (Not THelper.Exists(target) AndAlso DateAndTime.Now.Subtract(Me.mh).TotalMilliseconds > 300) Then
+                            If ray.DitHitAnything OrElse (Not THelper.Exists(target) AndAlso DateAndTime.Now.Subtract(Me.attackTriggerTime).TotalMilliseconds > 300) Then
                                 Me.attackStep = 3 : parent.playSupersonicStartFx(0.5, True)
                                 THelper.anim_setAnimSpeed(parent.user, Me.animSet, Me.anim, 2)
                                 ' Jumps to 80% of the hit time at double speed so the strike lands
@@ -112,7 +112,7 @@ Partial Public Class Superman
                                             THelper.shakePlayerCam(2, 0.1)
                                         End If
                                         THelper.addExplosion(parent.user.Position, THelper.TExplosionType.Boat,
-                                                         0.5, 0, False, True, parent.BAAAA())
+                                                         0.5, 0, False, True, parent.playerAttacker())
                                     Else
                                         THelper.addExplosion(parent.user.Position, THelper.TExplosionType.Boat,
                                                          0.5, 0.5, False, True, parent.user)
@@ -140,12 +140,12 @@ Partial Public Class Superman
                                                         ' e.g. 2000 gives 200 and 1000 gives 150.
                                                         Superman.punchPed(ent, CInt(System.Math.Max(150, ent.MaxHealth * 0.1) * mult), True, Nothing)
                                                     End If
-                                                    ent.Velocity = Me.C9AA1 * 100 * mult
+                                                    ent.Velocity = Me.lungeDir * 100 * mult
                                                 End If
-                                                ent.ApplyForce(Me.C9AA1 * 50 * mult, Vector3.WorldEast + Vector3.WorldNorth)
-                                                parent.ke(ent)
+                                                ent.ApplyForce(Me.lungeDir * 50 * mult, Vector3.WorldEast + Vector3.WorldNorth)
+                                                parent.registerHitEntity(ent)
                                                 If THelper.isVehicle(ray.HitEntity) Then _
-                                                    parent.ku(ray.HitEntity)
+                                                    parent.smashPunchedVehicle(ray.HitEntity)
                                                 If ent.Model.IsHelicopter OrElse ent.Model.IsPlane Then
                                                     Native.Function.Call(Hash.SET_VEHICLE_OUT_OF_CONTROL, ent, False, True)
                                                 End If
@@ -156,7 +156,7 @@ Partial Public Class Superman
                                 End If
                                 ' Restarts the clock so step 3's 250 ms window counts from the
                                 ' hit.
-                                Me.mh = DateAndTime.Now
+                                Me.attackTriggerTime = DateAndTime.Now
                             ElseIf doAdjust Then
                                 Dim targetSpeed As Double = 30
                                 If THelper.Exists(target) Then _
@@ -165,13 +165,13 @@ Partial Public Class Superman
                                 If parent.bSlowMo Then mult = 5
                                 ' Lunge speed is 30 with no target, else 100 plus the target's
                                 ' speed, e.g. a target at 20 gives 120, times 5 in slow motion.
-                                parent.user.Velocity = Me.C9AA1 * targetSpeed * mult
+                                parent.user.Velocity = Me.lungeDir * targetSpeed * mult
                             End If
                         End If
                     ElseIf Me.attackStep = 3 Then
                         parent.user.Velocity = Vector3.Zero
                         ' decelerate
-                        timeDiff = DateAndTime.Now.Subtract(Me.mh)
+                        timeDiff = DateAndTime.Now.Subtract(Me.attackTriggerTime)
                         ' For 250 ms after the hit the clip is pinned at the hit frame at normal
                         ' speed, then runs on.
                         If timeDiff.TotalMilliseconds < 250 Then
