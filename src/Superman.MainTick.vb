@@ -344,7 +344,7 @@ Partial Public Class Superman
         End If
         Native.Function.Call(Hash.APPLY_DAMAGE_TO_PED, p, damage, True)
         If bEfx Then
-            ptfx_triggerOnPedBone(p, 31086, "ent_brk_blood", "core", New Vector3(0, 0.15, 0), New Vector3(-45, 0, 0), 1.0, 1.0)
+            ptfx_triggerOnPedBone(p, Bone.SKEL_Head, "ent_brk_blood", "core", New Vector3(0, 0.15, 0), New Vector3(-45, 0, 0), 1.0, 1.0)
         End If
 
         Native.Function.Call(Hash.PLAY_FACIAL_ANIM, p, "pain_4", "facials@p_m_zero@base")

@@ -57,7 +57,7 @@ Partial Public Class Superman
                 THelper.ptfx_setAlpha(-1, 10)
                 THelper.ptfx_triggerOnEntity(ptfxAnchorEnt, "ent_ray_train_glass", "des_train_crash", ptfxAnchorEnt.GetOffsetFromWorldCoords(thePed.GetOffsetInWorldCoords(Vector3.RelativeTop * 0.85F)), New Vector3(90.0F, 0.0F, 0.0F), 0.8)
                 THelper.ptfx_setAlpha(-1, 10)
-                THelper.ptfx_triggerOnEntity(ptfxAnchorEnt, "glass_smash", "core", ptfxAnchorEnt.GetOffsetFromWorldCoords(thePed.Position), New Vector3(0.0F, 0.0F, 0.0F), 0.005)
+                THelper.ptfx_triggerOnEntity(ptfxAnchorEnt, "glass_smash", "core", ptfxAnchorEnt.GetOffsetFromWorldCoords(thePed.Position), Vector3.Zero, 0.005)
             End If
         End Sub
 

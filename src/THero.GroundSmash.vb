@@ -289,7 +289,7 @@ Partial Public Class Superman
                                         Native.Function.Call(Hash.SET_ENTITY_MAX_SPEED, tmpEnt, 1000.0)
                                         Dim dirTmp As Vector3 = Vector3.Normalize(tmpEnt.Position - parent.user.Position)
                                         If isPed(tmpEnt) Then
-                                            setPedToRagdoll(tmpEnt, 1000, 1000, 0, True, True, False)
+                                            setPedToRagdoll(tmpEnt, 1000, 1000, THelper.TRagdollType.Normal, True, True, False)
                                             shootEntityWithBullet(tmpEnt, parent.user)
                                             ' The player character with MaxHealth under 300 takes
                                             ' 30 × factor, e.g. 15 at factor 0.5. Everyone else
