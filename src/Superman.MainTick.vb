@@ -201,8 +201,7 @@ Partial Public Class Superman
 
 
                 ' timerSprinting follows the forward key, not sprint.
-                Dim bRun As Boolean = bFlyFwd
-                If bRun Then
+                If bFlyFwd Then
                     playerHero.timerSprinting = Now
                 End If
 

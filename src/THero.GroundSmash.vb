@@ -278,12 +278,11 @@ Partial Public Class Superman
                             For Each tmpEnt As Entity In lHits
                                 Try
                                     If Exists(tmpEnt) Then
-                                        Dim tmpPos As Vector3 = tmpEnt.Position
                                         ' The force factor is the distance divided by 17, so it
                                         ' grows with distance: at 8.5 units it is 0.5 and at the
                                         ' 15-unit search edge about 0.88. Damage, velocity and
                                         ' force below all scale by it.
-                                        Dim dist As Double = tmpPos.DistanceTo(parent.user.Position) / 17
+                                        Dim dist As Double = tmpEnt.Position.DistanceTo(parent.user.Position) / 17
                                         ' Raise the entity's speed cap first, or the velocity and
                                         ' force set below would be clamped.
                                         Native.Function.Call(Hash.SET_ENTITY_MAX_SPEED, tmpEnt, 1000.0)
@@ -434,8 +433,7 @@ Partial Public Class Superman
                 Dim offset As Integer = veh.GetBoneIndex(wheelName)
                 If offset <> -1 Then
                     Dim maxRange As Double = 1.0
-                    Dim vehModel As Model = veh.Model
-                    Dim size As Vector3 = vehModel.GetDimensions
+                    Dim size As Vector3 = veh.Model.GetDimensions
                     ' Models taller than 3 units double the burst radius from 0.3 to 0.6.
                     If size.Z > 3 Then maxRange = 2.0
                     Dim wheelpos As Vector3 = veh.GetBoneCoord(offset)
