@@ -33,7 +33,7 @@ Partial Public Class Superman
                         If (flungPed.Velocity.Length > 5) Then
                             'hit some near entities
 
-                            Dim hitResult As RaycastResult = World.RaycastCapsule(flungPed.GetBoneCoord(Bone.SKEL_Spine3), flungPed.GetBoneCoord(Bone.MH_R_Knee), 0.25F, IntersectOptions.Everything, CType(flungPed, Entity))
+                            Dim hitResult As RaycastResult = World.RaycastCapsule(flungPed.GetBoneCoord(Bone.SKEL_Spine3), flungPed.GetBoneCoord(Bone.MH_R_Knee), 0.25F, IntersectOptions.Everything, flungPed)
 
                             ' Vehicles count on every hit. Peds count only if they are not the
                             ' user, have MaxHealth of 300 or less and are not already in
@@ -43,7 +43,7 @@ Partial Public Class Superman
                                 If (isPed(hitResult.HitEntity)) Then
                                     setPedToRagdoll(hitResult.HitEntity, 1000, 1000, TRagdollType.Normal, True, True, False)
                                     Superman.punchPed(CType(hitResult.HitEntity, Ped), 20, True, Nothing)
-                                    Superman.punchPed(CType(flungPed, Ped), 20, True, Nothing)
+                                    Superman.punchPed(flungPed, 20, True, Nothing)
                                     playSoundFromEntity(-1, "Architect_Fall", hitResult.HitEntity, "FBI_HEIST_SOUNDSET")
                                 Else
                                     playSoundFromEntity(-1, "FAMILY1_CAR_CRASH_BIG", hitResult.HitEntity, "")

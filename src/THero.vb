@@ -77,7 +77,7 @@ Partial Public Class Superman
                 Dim c As Prop = nearbyProps(i)
                 ' Errors while reading the weapon model are swallowed, and that prop is skipped.
                 Try
-                    If Exists(c) AndAlso CBool(c.Model.Hash = shooterPed.Weapons.Current.Model.Hash AndAlso c.IsAttachedTo(shooterPed)) Then
+                    If Exists(c) AndAlso (c.Model.Hash = shooterPed.Weapons.Current.Model.Hash AndAlso c.IsAttachedTo(shooterPed)) Then
                         gunProp = c
                         Exit For
                     End If
@@ -129,7 +129,7 @@ Partial Public Class Superman
                 Dim spent As Double = Now.Subtract(shotStartTime).TotalMilliseconds
                 If spent < 1000 Then
                     ' The shot moves 2 units per tick along shotDir. Its speed depends on frame rate.
-                    shotPos += shotDir * CSng(2.0)
+                    shotPos += shotDir * 2.0F
                     Dim v3Dir As Vector3 = shotDir + THelper.HeadingToDirection(90)
                     Dim i2 As Integer = 2
                     ' The spread grows with age. At 500 ms, fSpentPerc is 0.5, so effects 0 and 2
@@ -150,7 +150,7 @@ Partial Public Class Superman
                         ' lands within 1 unit of a target.
                         If rRay.DitHitAnything OrElse v3Impact <> Vector3.Zero Then
                             For Each target As THero In Superman.listSuper
-                                If Exists(target.user) AndAlso CBool(Exists(rRay.HitEntity) AndAlso target.user.Handle = rRay.HitEntity.Handle OrElse v3Impact.DistanceTo(target.user.Position) < 1.0F) Then
+                                If Exists(target.user) AndAlso (Exists(rRay.HitEntity) AndAlso target.user.Handle = rRay.HitEntity.Handle OrElse v3Impact.DistanceTo(target.user.Position) < 1.0F) Then
                                     ' Each hit takes 10% of max health. At the default 5000, that
                                     ' is 500.
                                     Dim currentHealth As Integer = CInt(target.user.MaxHealth * 0.1)
@@ -330,7 +330,7 @@ Partial Public Class Superman
                 eyeOffsetX = suit.loadCustomCFG("eye_offset_x", "general", 0, TSuitClass.TSuit.TConfigType.tpFloat)
                 eyeOffsetY = suit.loadCustomCFG("eye_offset_y", "general", -0.008, TSuitClass.TSuit.TConfigType.tpFloat)
                 eyeOffsetZ = suit.loadCustomCFG("eye_offset_z", "general", 0, TSuitClass.TSuit.TConfigType.tpFloat)
-                eyeAnchorProp.AttachTo(user, user.GetBoneIndex(Bone.SKEL_Head), New Vector3(CSng(0.115 + eyeOffsetX), CSng(0.1 + eyeOffsetY), CSng(eyeOffsetZ)), New Vector3(CSng(65), CSng(0), CSng(45)))
+                eyeAnchorProp.AttachTo(user, user.GetBoneIndex(Bone.SKEL_Head), New Vector3(CSng(0.115 + eyeOffsetX), CSng(0.1 + eyeOffsetY), CSng(eyeOffsetZ)), New Vector3(65.0F, 0.0F, 45.0F))
                 ' Gives the head attachment time to settle before eyeFxProp is physically attached to eyeAnchorProp.
                 Script.Wait(10)
                 setCollision(eyeFxProp, False, True)
