@@ -11,10 +11,9 @@ Partial Public Class Superman
 
         Private Sub doFlightLandEffect(ByVal hit As RaycastResult)
             Dim bImpactWithinOtherEffect As Boolean = False
-            Dim now As Date = Date.Now
 
             ' impact effect frequency
-            If now.Subtract(timerAttackSwitch).TotalMilliseconds > 20 Then
+            If Date.Now.Subtract(timerAttackSwitch).TotalMilliseconds > 20 Then
                 timerAttackSwitch = Date.Now
 
                 ' effect intensity
@@ -72,9 +71,7 @@ Partial Public Class Superman
 
             ' walks backwards so RemoveAt does not shift entries that are still unchecked.
             For i As Integer = vehHitData.Count - 1 To 0 Step -1
-                Dim _hits As vehHitDataStruct = vehHitData(i)
-
-                If Not THelper.Exists(_hits.veh) Then
+                If Not THelper.Exists(vehHitData(i).veh) Then
                     vehHitData.RemoveAt(i)
                 End If
             Next

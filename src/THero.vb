@@ -103,8 +103,7 @@ Partial Public Class Superman
             ' The shot's direction is the weapon's local right axis, turned by a fixed (-2.8, 0,
             ' 3) rotation.
             Dim v3Rot As Vector3 = THelper.directionToRotation(Vector3.Normalize(gunProp.GetOffsetInWorldCoords(Vector3.RelativeRight) - gunProp.GetOffsetInWorldCoords(Vector3.Zero)), 0)
-            Dim v3RotAdd As New Vector3(-2.8F, 0.0F, 3.0F)
-            Dim v3RotFin As Vector3 = v3Rot + v3RotAdd
+            Dim v3RotFin As Vector3 = v3Rot + New Vector3(-2.8F, 0.0F, 3.0F)
             shotDir = THelper.RotationToDirection(v3RotFin)
             Superman.listCopShots.Add(Me)
             Dim strength As Double = 0.08
@@ -153,8 +152,7 @@ Partial Public Class Superman
                                 If Exists(target.user) AndAlso (Exists(rRay.HitEntity) AndAlso target.user.Handle = rRay.HitEntity.Handle OrElse v3Impact.DistanceTo(target.user.Position) < 1.0F) Then
                                     ' Each hit takes 10% of max health. At the default 5000, that
                                     ' is 500.
-                                    Dim currentHealth As Integer = CInt(target.user.MaxHealth * 0.1)
-                                    Superman.punchPed(target.user, currentHealth, True, shooterPed.Position)
+                                    Superman.punchPed(target.user, CInt(target.user.MaxHealth * 0.1), True, shooterPed.Position)
 
                                     Superman.shootEntityWithBullet(target.user, shooterPed)
                                     target.user.ApplyForce(shotDir * 15.0F, Vector3.WorldNorth)
