@@ -173,7 +173,7 @@ Partial Public Class Superman
                         ' others take 5% of their max health.
                         If ped.Health < 201 Then
                             If Not ped.IsRagdoll Then punchPed(ped, 25, True, Nothing)
-                            THelper.setPedToRagdoll(ped, 1000, 1000, 0, True, True, False)
+                            THelper.setPedToRagdoll(ped, 1000, 1000, THelper.TRagdollType.Normal, True, True, False)
                         Else
                             punchPed(ped, CInt(ped.MaxHealth * 0.05), True, Nothing)
                         End If
@@ -360,14 +360,14 @@ Partial Public Class Superman
                                     If sprintStep = 3 Then boostMult = 1
 
                                     listTrail.Add(THelper.ptfx_startOnEntity(user, "scr_stuntplane_trail", "scr_minigamepilot", New Vector3(0, 0, -0.5F), Vector3.Zero, 2 * boostMult, 0.15))
-                                    listTrail.Add(THelper.ptfx_startOnPedBone(user, 31086, "proj_grenade_trail", "scr_agencyheistb", New Vector3(0, 0, 0), Vector3.Zero, 1.5 * boostMult, 2.3))
-                                    listTrail.Add(THelper.ptfx_startOnPedBone(user, 45509, "proj_grenade_trail", "scr_agencyheistb", New Vector3(0, 0, 0), Vector3.Zero, 1.5 * boostMult, 2.3))
-                                    listTrail.Add(THelper.ptfx_startOnPedBone(user, 40269, "proj_grenade_trail", "scr_agencyheistb", New Vector3(0, 0, 0), Vector3.Zero, 1.5 * boostMult, 2.3))
-                                    listTrail.Add(THelper.ptfx_startOnPedBone(user, 18905, "proj_grenade_trail", "scr_agencyheistb", New Vector3(0, 0, 0), Vector3.Zero, 1.5 * boostMult, 2.3))
-                                    listTrail.Add(THelper.ptfx_startOnPedBone(user, 57005, "proj_grenade_trail", "scr_agencyheistb", New Vector3(0, 0, 0), Vector3.Zero, 1.5 * boostMult, 2.3))
-                                    listTrail.Add(THelper.ptfx_startOnPedBone(user, 11816, "proj_grenade_trail", "scr_agencyheistb", New Vector3(0, 0, 0), Vector3.Zero, 1.5 * boostMult, 2.3))
-                                    listTrail.Add(THelper.ptfx_startOnPedBone(user, 63931, "proj_grenade_trail", "scr_agencyheistb", New Vector3(0, 0, 0), Vector3.Zero, 1.5 * boostMult, 2.3))
-                                    listTrail.Add(THelper.ptfx_startOnPedBone(user, 36864, "proj_grenade_trail", "scr_agencyheistb", New Vector3(0, 0, 0), Vector3.Zero, 1.5 * boostMult, 2.3))
+                                    listTrail.Add(THelper.ptfx_startOnPedBone(user, Bone.SKEL_Head, "proj_grenade_trail", "scr_agencyheistb", Vector3.Zero, Vector3.Zero, 1.5 * boostMult, 2.3))
+                                    listTrail.Add(THelper.ptfx_startOnPedBone(user, Bone.SKEL_L_UpperArm, "proj_grenade_trail", "scr_agencyheistb", Vector3.Zero, Vector3.Zero, 1.5 * boostMult, 2.3))
+                                    listTrail.Add(THelper.ptfx_startOnPedBone(user, Bone.SKEL_R_UpperArm, "proj_grenade_trail", "scr_agencyheistb", Vector3.Zero, Vector3.Zero, 1.5 * boostMult, 2.3))
+                                    listTrail.Add(THelper.ptfx_startOnPedBone(user, Bone.SKEL_L_Hand, "proj_grenade_trail", "scr_agencyheistb", Vector3.Zero, Vector3.Zero, 1.5 * boostMult, 2.3))
+                                    listTrail.Add(THelper.ptfx_startOnPedBone(user, Bone.SKEL_R_Hand, "proj_grenade_trail", "scr_agencyheistb", Vector3.Zero, Vector3.Zero, 1.5 * boostMult, 2.3))
+                                    listTrail.Add(THelper.ptfx_startOnPedBone(user, Bone.SKEL_Pelvis, "proj_grenade_trail", "scr_agencyheistb", Vector3.Zero, Vector3.Zero, 1.5 * boostMult, 2.3))
+                                    listTrail.Add(THelper.ptfx_startOnPedBone(user, Bone.SKEL_L_Calf, "proj_grenade_trail", "scr_agencyheistb", Vector3.Zero, Vector3.Zero, 1.5 * boostMult, 2.3))
+                                    listTrail.Add(THelper.ptfx_startOnPedBone(user, Bone.SKEL_R_Calf, "proj_grenade_trail", "scr_agencyheistb", Vector3.Zero, Vector3.Zero, 1.5 * boostMult, 2.3))
                                 End If
                             End If
                         End If

@@ -324,10 +324,10 @@ Partial Public Class Superman
             Dim ballTrailWidth As Double = 0.7
 
             ' Trail handles on both hands and feet are collected in ptfxHandles.
-            ptfxHandles.Add(ptfx_startOnPedBone(user, Bone.SKEL_L_Hand, "scr_tennis_ball_trail", "scr_minigametennis", New Vector3(0, 0, 0), Vector3.Zero, ballTrailWidth, 2.3))
-            ptfxHandles.Add(ptfx_startOnPedBone(user, Bone.SKEL_R_Hand, "scr_tennis_ball_trail", "scr_minigametennis", New Vector3(0, 0, 0), Vector3.Zero, ballTrailWidth, 2.3))
-            ptfxHandles.Add(ptfx_startOnPedBone(user, Bone.SKEL_L_Foot, "scr_tennis_ball_trail", "scr_minigametennis", New Vector3(0, 0, 0), Vector3.Zero, ballTrailWidth, 2.3))
-            ptfxHandles.Add(ptfx_startOnPedBone(user, Bone.SKEL_R_Foot, "scr_tennis_ball_trail", "scr_minigametennis", New Vector3(0, 0, 0), Vector3.Zero, ballTrailWidth, 2.3))
+            ptfxHandles.Add(ptfx_startOnPedBone(user, Bone.SKEL_L_Hand, "scr_tennis_ball_trail", "scr_minigametennis", Vector3.Zero, Vector3.Zero, ballTrailWidth, 2.3))
+            ptfxHandles.Add(ptfx_startOnPedBone(user, Bone.SKEL_R_Hand, "scr_tennis_ball_trail", "scr_minigametennis", Vector3.Zero, Vector3.Zero, ballTrailWidth, 2.3))
+            ptfxHandles.Add(ptfx_startOnPedBone(user, Bone.SKEL_L_Foot, "scr_tennis_ball_trail", "scr_minigametennis", Vector3.Zero, Vector3.Zero, ballTrailWidth, 2.3))
+            ptfxHandles.Add(ptfx_startOnPedBone(user, Bone.SKEL_R_Foot, "scr_tennis_ball_trail", "scr_minigametennis", Vector3.Zero, Vector3.Zero, ballTrailWidth, 2.3))
         End Sub
 
         '=== returns TRUE if the player is doing something that

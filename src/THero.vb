@@ -371,7 +371,7 @@ Partial Public Class Superman
                     Dim v3styleRot As Vector3 = user.Rotation
                     capeAnchorProp.IsVisible() = False
                     ' The cape hangs from the invisible spine anchor capeAnchorProp, not from the ped itself.
-                    attachEntToEnt(capeAnchorProp, user, 0, user.GetBoneIndex(Bone.SKEL_Spine3), New Vector3(0.3, -0.081, 0), New Vector3(0, 0, 0), False, False, False, False, True)
+                    attachEntToEnt(capeAnchorProp, user, 0, user.GetBoneIndex(Bone.SKEL_Spine3), New Vector3(0.3, -0.081, 0), Vector3.Zero, False, False, False, False, True)
                     capeProp.Alpha = 254
                     user.Rotation = Vector3.Zero
                     ' The ped's rotation is zeroed and the game is given 100 ms before the cape is
