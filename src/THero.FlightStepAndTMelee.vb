@@ -215,20 +215,20 @@ Partial Public Class Superman
                     If Me.supersonicTrailFx.Count = 0 Then
                         Dim radius As Double = 0.25
                         Dim scale As Double = 0.15
-                        Me.supersonicTrailFx.Add(THelper.ptfx_startOnPedBone(Me.user, 18905, "scr_tennis_ball_trail", "scr_minigametennis", Vector3.Zero, Vector3.Zero, radius, scale))
-                        Me.supersonicTrailFx.Add(THelper.ptfx_startOnPedBone(Me.user, 57005, "scr_tennis_ball_trail", "scr_minigametennis", Vector3.Zero, Vector3.Zero, radius, scale))
-                        Me.supersonicTrailFx.Add(THelper.ptfx_startOnPedBone(Me.user, 14201, "scr_tennis_ball_trail", "scr_minigametennis", Vector3.Zero, Vector3.Zero, radius, scale))
-                        Me.supersonicTrailFx.Add(THelper.ptfx_startOnPedBone(Me.user, 52301, "scr_tennis_ball_trail", "scr_minigametennis", Vector3.Zero, Vector3.Zero, radius, scale))
+                        Me.supersonicTrailFx.Add(THelper.ptfx_startOnPedBone(Me.user, Bone.SKEL_L_Hand, "scr_tennis_ball_trail", "scr_minigametennis", Vector3.Zero, Vector3.Zero, radius, scale))
+                        Me.supersonicTrailFx.Add(THelper.ptfx_startOnPedBone(Me.user, Bone.SKEL_R_Hand, "scr_tennis_ball_trail", "scr_minigametennis", Vector3.Zero, Vector3.Zero, radius, scale))
+                        Me.supersonicTrailFx.Add(THelper.ptfx_startOnPedBone(Me.user, Bone.SKEL_L_Foot, "scr_tennis_ball_trail", "scr_minigametennis", Vector3.Zero, Vector3.Zero, radius, scale))
+                        Me.supersonicTrailFx.Add(THelper.ptfx_startOnPedBone(Me.user, Bone.SKEL_R_Foot, "scr_tennis_ball_trail", "scr_minigametennis", Vector3.Zero, Vector3.Zero, radius, scale))
                         Me.timerSupersonicTrail = Now
                     End If
 
                     If Me.supersonicTrailFx2.Count = 0 AndAlso Now.Subtract(Me.timerSupersonicTrail).TotalMilliseconds > 500 Then
                         Dim radius As Double = 0.25
                         Dim scale As Double = 0.15
-                        Me.supersonicTrailFx2.Add(THelper.ptfx_startOnPedBone(Me.user, 18905, "scr_tennis_ball_trail", "scr_minigametennis", Vector3.Zero, Vector3.Zero, radius, scale))
-                        Me.supersonicTrailFx2.Add(THelper.ptfx_startOnPedBone(Me.user, 57005, "scr_tennis_ball_trail", "scr_minigametennis", Vector3.Zero, Vector3.Zero, radius, scale))
-                        Me.supersonicTrailFx2.Add(THelper.ptfx_startOnPedBone(Me.user, 14201, "scr_tennis_ball_trail", "scr_minigametennis", Vector3.Zero, Vector3.Zero, radius, scale))
-                        Me.supersonicTrailFx2.Add(THelper.ptfx_startOnPedBone(Me.user, 52301, "scr_tennis_ball_trail", "scr_minigametennis", Vector3.Zero, Vector3.Zero, radius, scale))
+                        Me.supersonicTrailFx2.Add(THelper.ptfx_startOnPedBone(Me.user, Bone.SKEL_L_Hand, "scr_tennis_ball_trail", "scr_minigametennis", Vector3.Zero, Vector3.Zero, radius, scale))
+                        Me.supersonicTrailFx2.Add(THelper.ptfx_startOnPedBone(Me.user, Bone.SKEL_R_Hand, "scr_tennis_ball_trail", "scr_minigametennis", Vector3.Zero, Vector3.Zero, radius, scale))
+                        Me.supersonicTrailFx2.Add(THelper.ptfx_startOnPedBone(Me.user, Bone.SKEL_L_Foot, "scr_tennis_ball_trail", "scr_minigametennis", Vector3.Zero, Vector3.Zero, radius, scale))
+                        Me.supersonicTrailFx2.Add(THelper.ptfx_startOnPedBone(Me.user, Bone.SKEL_R_Foot, "scr_tennis_ball_trail", "scr_minigametennis", Vector3.Zero, Vector3.Zero, radius, scale))
                         Me.timerSupersonicTrail = Now
                     End If
 
