@@ -185,7 +185,7 @@ Partial Public Class Superman
                                 ' that branch shakes the camera.
                                 If user.Handle = Game.Player.Character.Handle Then
 
-                                    If Not bDontShakeCamera Then shakePlayerCam(8, flightChargeAmount * 2.5R)
+                                    If Not bDontShakeCamera Then shakePlayerCam(CameraShake.SkyDiving, flightChargeAmount * 2.5R)
                                     addExplosion(user.Position + 5.0! * Vector3.WorldDown, TExplosionType.Bike, 0.0R, 0.0R, False, False, Nothing)
 
                                 Else
@@ -417,7 +417,7 @@ Partial Public Class Superman
                                             ' but are still pushed below. Full charge deals 25
                                             ' damage.
                                             If Not Exists(DirectCast(ent, Ped).CurrentVehicle) Then
-                                                setPedToRagdoll(DirectCast(ent, Ped), 1000, 1000, 0, True, True, False)
+                                                setPedToRagdoll(DirectCast(ent, Ped), 1000, 1000, TRagdollType.Normal, True, True, False)
                                                 punchPed(DirectCast(ent, Ped), CInt(25.0R * flightChargeAmount), True, Nothing)
                                             End If
 

@@ -129,7 +129,7 @@ Partial Public Class Superman
                                                 ' below is not clamped.
                                                 Native.Function.Call(Hash.SET_ENTITY_MAX_SPEED, ent, 1000.0)
                                                 If THelper.isPed(ent) Then
-                                                    THelper.setPedToRagdoll(ent, 1000, 1000, 0, True, True, False)
+                                                    THelper.setPedToRagdoll(ent, 1000, 1000, THelper.TRagdollType.Normal, True, True, False)
                                                     Superman.shootEntityWithBullet(ent, parent.user)
                                                     ' A player with max health under 300 takes a flat
                                                     ' 25.
