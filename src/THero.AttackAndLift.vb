@@ -192,7 +192,7 @@ Partial Public Class Superman
                         Script.Wait(0)
                         If THelper.Exists(grabPedEntAux) Then
                             grabPedEntAux.IsVisible = False
-                            grabPedEntAux.AttachTo(user, THelper.getPedBoneIndex(user, 57005), New Vector3(0.1F, 0.0F, 0.1F), Vector3.Zero)
+                            grabPedEntAux.AttachTo(user, THelper.getPedBoneIndex(user, Bone.SKEL_R_Hand), New Vector3(0.1F, 0.0F, 0.1F), Vector3.Zero)
                             grabPedEntAux.IsVisible = False
                         Else
                             releaseGrabbedPed()
@@ -375,7 +375,7 @@ Partial Public Class Superman
                                 ' used so the vehicle sits clear of the hand. For example, bone Z
                                 ' 10.0 and wheel Z 9.6 give 0.4, so the X offset is 1.35.
                                 heightDiff = System.Math.Abs(Native.Function.Call(Of Vector3)(Hash.GET_WORLD_POSITION_OF_ENTITY_BONE, liftedEntity, 0).Z - Native.Function.Call(Of Vector3)(Hash.GET_WORLD_POSITION_OF_ENTITY_BONE, liftedEntity, Native.Function.Call(Of Integer)(Hash.GET_ENTITY_BONE_INDEX_BY_NAME, liftedEntity, "wheel_lr")).Z)
-                                THelper.attachEntToEnt(liftedEntity, user, 0, THelper.getPedBoneIndex(user, 24818), New Vector3(0.95 + heightDiff, 0, 0), New Vector3(0, 90, 0), False, False, False, False, True)
+                                THelper.attachEntToEnt(liftedEntity, user, 0, THelper.getPedBoneIndex(user, Bone.SKEL_Spine3), New Vector3(0.95 + heightDiff, 0, 0), New Vector3(0, 90, 0), False, False, False, False, True)
                                 THelper.setCollision(liftedEntity, False, True)
                                 liftedEntity.ResetAlpha()
                                 liftedEntity.IsVisible = True

@@ -232,11 +232,11 @@ Partial Public Class Superman
 
                         Dim ptfx_scale As Double = 1
                         ' Effect handles are kept in ptfxHandles.
-                        ptfxHandles.Add(THelper.ptfx_startOnPedBone(user, 18905, "scr_tennis_ball_trail", "scr_minigametennis", New Vector3(0, 0, 0), Vector3.Zero, 0.5 * ptfx_scale, 2.3))
-                        ptfxHandles.Add(THelper.ptfx_startOnPedBone(user, 57005, "scr_tennis_ball_trail", "scr_minigametennis", New Vector3(0, 0, 0), Vector3.Zero, 0.5 * ptfx_scale, 2.3))
+                        ptfxHandles.Add(THelper.ptfx_startOnPedBone(user, Bone.SKEL_L_Hand, "scr_tennis_ball_trail", "scr_minigametennis", New Vector3(0, 0, 0), Vector3.Zero, 0.5 * ptfx_scale, 2.3))
+                        ptfxHandles.Add(THelper.ptfx_startOnPedBone(user, Bone.SKEL_R_Hand, "scr_tennis_ball_trail", "scr_minigametennis", New Vector3(0, 0, 0), Vector3.Zero, 0.5 * ptfx_scale, 2.3))
 
-                        ptfxHandles.Add(THelper.ptfx_startOnPedBone(user, 14201, "scr_tennis_ball_trail", "scr_minigametennis", New Vector3(0, 0, 0), Vector3.Zero, 0.5 * ptfx_scale, 2.3))
-                        ptfxHandles.Add(THelper.ptfx_startOnPedBone(user, 52301, "scr_tennis_ball_trail", "scr_minigametennis", New Vector3(0, 0, 0), Vector3.Zero, 0.5 * ptfx_scale, 2.3))
+                        ptfxHandles.Add(THelper.ptfx_startOnPedBone(user, Bone.SKEL_L_Foot, "scr_tennis_ball_trail", "scr_minigametennis", New Vector3(0, 0, 0), Vector3.Zero, 0.5 * ptfx_scale, 2.3))
+                        ptfxHandles.Add(THelper.ptfx_startOnPedBone(user, Bone.SKEL_R_Foot, "scr_tennis_ball_trail", "scr_minigametennis", New Vector3(0, 0, 0), Vector3.Zero, 0.5 * ptfx_scale, 2.3))
 
                         ptfxHandles.Add(THelper.ptfx_startOnPedBone(user, currentMeleeAttack.meleeAttack.fxBone, "scr_josh3_light_explosion",
                                                     "scr_josh3", New Vector3(0, 0, 0), Vector3.Zero, 0.01, 0.1))
