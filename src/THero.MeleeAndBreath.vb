@@ -232,14 +232,14 @@ Partial Public Class Superman
 
                         Dim ptfx_scale As Double = 1
                         ' Effect handles are kept in ptfxHandles.
-                        ptfxHandles.Add(THelper.ptfx_startOnPedBone(user, Bone.SKEL_L_Hand, "scr_tennis_ball_trail", "scr_minigametennis", New Vector3(0, 0, 0), Vector3.Zero, 0.5 * ptfx_scale, 2.3))
-                        ptfxHandles.Add(THelper.ptfx_startOnPedBone(user, Bone.SKEL_R_Hand, "scr_tennis_ball_trail", "scr_minigametennis", New Vector3(0, 0, 0), Vector3.Zero, 0.5 * ptfx_scale, 2.3))
+                        ptfxHandles.Add(THelper.ptfx_startOnPedBone(user, Bone.SKEL_L_Hand, "scr_tennis_ball_trail", "scr_minigametennis", Vector3.Zero, Vector3.Zero, 0.5 * ptfx_scale, 2.3))
+                        ptfxHandles.Add(THelper.ptfx_startOnPedBone(user, Bone.SKEL_R_Hand, "scr_tennis_ball_trail", "scr_minigametennis", Vector3.Zero, Vector3.Zero, 0.5 * ptfx_scale, 2.3))
 
-                        ptfxHandles.Add(THelper.ptfx_startOnPedBone(user, Bone.SKEL_L_Foot, "scr_tennis_ball_trail", "scr_minigametennis", New Vector3(0, 0, 0), Vector3.Zero, 0.5 * ptfx_scale, 2.3))
-                        ptfxHandles.Add(THelper.ptfx_startOnPedBone(user, Bone.SKEL_R_Foot, "scr_tennis_ball_trail", "scr_minigametennis", New Vector3(0, 0, 0), Vector3.Zero, 0.5 * ptfx_scale, 2.3))
+                        ptfxHandles.Add(THelper.ptfx_startOnPedBone(user, Bone.SKEL_L_Foot, "scr_tennis_ball_trail", "scr_minigametennis", Vector3.Zero, Vector3.Zero, 0.5 * ptfx_scale, 2.3))
+                        ptfxHandles.Add(THelper.ptfx_startOnPedBone(user, Bone.SKEL_R_Foot, "scr_tennis_ball_trail", "scr_minigametennis", Vector3.Zero, Vector3.Zero, 0.5 * ptfx_scale, 2.3))
 
                         ptfxHandles.Add(THelper.ptfx_startOnPedBone(user, currentMeleeAttack.meleeAttack.fxBone, "scr_josh3_light_explosion",
-                                                    "scr_josh3", New Vector3(0, 0, 0), Vector3.Zero, 0.01, 0.1))
+                                                    "scr_josh3", Vector3.Zero, Vector3.Zero, 0.01, 0.1))
                         ' Hit-stop lasts 500 ms times currentSpeed / (maxFlightSpeed * 0.01), clamped to [0.2, 1]. A
                         ' ratio of 0.5 gives 250 ms, and the floor is 100 ms. The value stays
                         ' within a Short.
