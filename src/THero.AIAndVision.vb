@@ -415,7 +415,7 @@ Partial Public Class Superman
                         End If
                     Else
                         visionMode += 1
-                        If visionMode > 14 Then
+                        If visionMode > TVisionMode.v14 Then
                             visionMode = TVisionMode.normal
                         End If
                     End If
