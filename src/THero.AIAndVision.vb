@@ -84,10 +84,9 @@ Partial Public Class Superman
                     'Has the VIP or the user been damaged?
                     If (iTickCounter Mod 1000 = 0) OrElse Native.Function.Call(Of Boolean)(Hash.HAS_ENTITY_BEEN_DAMAGED_BY_ANY_PED, vip) OrElse Native.Function.Call(Of Boolean)(Hash.HAS_ENTITY_BEEN_DAMAGED_BY_ANY_VEHICLE, vip) OrElse
                        Native.Function.Call(Of Boolean)(Hash.HAS_ENTITY_BEEN_DAMAGED_BY_ANY_PED, user) OrElse Native.Function.Call(Of Boolean)(Hash.HAS_ENTITY_BEEN_DAMAGED_BY_ANY_VEHICLE, user) Then
-                        Dim ts As TimeSpan = Now.Subtract(timerStartDriving)
                         ' Rescans at most once a second. ScanWorld resets timerStartDriving itself
                         ' as well.
-                        If ts.TotalMilliseconds > 1000 Then
+                        If Now.Subtract(timerStartDriving).TotalMilliseconds > 1000 Then
                             timerStartDriving = Now
                             ScanWorld()
                         End If
@@ -247,8 +246,7 @@ Partial Public Class Superman
                 End If
                 ' The laser stops 1500 ms after the last attack decision.
                 If bFiringLaser Then
-                    Dim ts As TimeSpan = Now.Subtract(LastDamageAskUser)
-                    If ts.TotalMilliseconds > 1500 Then
+                    If Now.Subtract(LastDamageAskUser).TotalMilliseconds > 1500 Then
                         endLaserAttack()
                     End If
                 End If
@@ -263,16 +261,14 @@ Partial Public Class Superman
                     ' 4999 ms. The delay is reset even when no attack is chosen.
                     If dist < 25 Then
                         'Allowed to attack
-                        Dim ts As TimeSpan = Now.Subtract(LastDamageAskUser)
-                        If ts.TotalMilliseconds > randomDamageDelay Then
+                        If Now.Subtract(LastDamageAskUser).TotalMilliseconds > randomDamageDelay Then
                             'Anyway actualise LastDamageAsk
                             LastDamageAskUser = Now
                             randomDamageDelay = CShort(rndGen.Next(2000, 5000))
                             ' While holding something, the attack is a throw toward a point 1.25
                             ' ahead of and 2 above the hero.
                             If liftEntityStep > 0 OrElse grabPedStep > 0 Then
-                                Dim offsetFrontAttackDir As Vector3 = user.GetOffsetInWorldCoords(Vector3.RelativeFront * 1.25 + Vector3.RelativeTop * 2)
-                                attackDir = Vector3.Normalize(offsetFrontAttackDir - user.Position)
+                                attackDir = Vector3.Normalize(user.GetOffsetInWorldCoords(Vector3.RelativeFront * 1.25 + Vector3.RelativeTop * 2) - user.Position)
                                 thrownEntity(Nothing)
                             Else
                                 Dim attackList As New List(Of TAttackMode)

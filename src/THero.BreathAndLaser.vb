@@ -149,10 +149,9 @@ Partial Public Class Superman
             End If
         End Sub
         Private Sub processLaserAttack()
-            Dim current As Date = Now, sinceLight As System.TimeSpan = current.Subtract(laserLastFireTime)
             ' laserLastFireTime is refreshed on every firing tick, so eyeFxProp keeps following attackDir, and eyeFxProp and eyeAnchorProp
             ' stay hidden, until 1000 ms after the last firing tick.
-            If sinceLight.TotalMilliseconds < 1000 Then
+            If Now.Subtract(laserLastFireTime).TotalMilliseconds < 1000 Then
                 eyeFxProp.Rotation = THelper.directionToRotation(attackDir, 0)
                 eyeFxProp.IsVisible = False : eyeAnchorProp.IsVisible = False
             End If
