@@ -112,7 +112,7 @@ Partial Public Class Superman
         ''' This returns True only the first time an entity is seen, and records its handle in
         ''' breathHitEntities. Missing entities and peds sitting in a vehicle return False and are not recorded.
         ''' </summary>
-        Private Function markFirstBreathHit(ent As Entity) As Object
+        Private Function markFirstBreathHit(ent As Entity) As Boolean
             Dim listed As Boolean
             If Not THelper.Exists(ent) Then Return False
             If THelper.isPed(ent) AndAlso THelper.Exists(CType(ent, Ped).CurrentVehicle) Then Return False

@@ -332,7 +332,7 @@ Partial Public Class Superman
 
         '=== returns TRUE if the player is doing something that
         '    requires him to not play animations
-        Public Function attackInProgress()
+        Public Function attackInProgress() As Boolean
             ' True during a circle attack, sky launch, melee, ground smash or any throw step.
             If (bCircleAttack OrElse skyLaunchStep > 0 OrElse meleeAttackInProgress()) OrElse groundSmashAttack.performingMeleeAttack() OrElse thrownEntStep > 0 Then Return True
 
