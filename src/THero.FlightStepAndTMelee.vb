@@ -242,7 +242,7 @@ Partial Public Class Superman
         End Sub
 
         ''' <summary>
-        ''' Stops every trail id and then clears the list, so the next fast phase starts new trails.
+        ''' Stops every trail id and then clears both trail lists, so the next fast phase starts new trails.
         ''' </summary>
         Private Sub finiFxFly()
             If Me.supersonicTrailFx.Count > 0 Then
